@@ -1,0 +1,529 @@
+Option Compare Text
+Imports System
+Imports System.Text
+Imports Microsoft.VisualBasic
+Imports System.Data
+Imports System.Data.SqlClient
+Imports System.Data.SqlTypes
+Imports System.Data.OleDb
+
+Partial Public Class comDB
+    Public Shared DBErrMsg As String
+    Public Shared DBIdxCount As Integer
+    Public Shared DBKeyHash As Microsoft.VisualBasic.Collection
+    Public Shared DBReadCnt As Integer
+
+    Public Shared Function webQueryAppend _
+    ( _
+    ByVal lDB As Integer, _
+    ByVal lRecData As String, _
+    ByRef lDs As System.Data.DataSet, _
+    ByRef lTableCls As TableCls, _
+    ByVal lSql As String, ByVal lTable As String _
+    ) As Integer
+        Dim xstr As String
+        Dim i As Integer
+        Dim s As String
+        Dim xds As New DataSet
+        Dim f As Integer
+        Dim xtable As DataTable
+        Dim imax As Integer
+        Dim itype() As Integer
+
+        Dim xrow As DataRow, zrow As DataRow
+        Dim rowcnt As Integer = 0
+        Dim rowappend As Integer = 300
+        Dim seqFld As Integer = -1
+        Dim lColumnCnt As Integer
+        Dim lString(2) As String
+        Dim lBb(0)() As Byte
+        Dim xfile As String = common.getRandom(6) & ".xml"
+        If InStr(DBSet(lDB).connect, ".jsp") > 0 Then
+            My.Computer.FileSystem.WriteAllText(xfile, lRecData, False, System.Text.Encoding.GetEncoding("Big5"))
+        Else
+            My.Computer.FileSystem.WriteAllText(xfile, lRecData, False)
+        End If
+
+        Try
+            With xds
+                .ReadXml(xfile) 'opendb machine defind
+                xtable = New DataTable
+                Dim hashfld As New Microsoft.VisualBasic.Collection
+
+                'read data view and filter
+                Dim xdata As DataTable = xds.Tables("data")
+
+                imax = xds.Tables("fld").Rows.Count
+                ReDim itype(imax)
+                imax = 0
+                For Each xrow In xds.Tables("fld").Rows
+                    itype(imax) = xrow("type")
+                    Select Case DBSet(lDB).jspMk
+                        Case 1
+                            Select Case itype(imax)
+                                Case 6, 7
+                                    itype(imax) = FieldCls.wkCls.adNumeric
+                                Case 2, 3, 4
+                                    itype(imax) = FieldCls.wkCls.adInteger
+                                Case 11
+                                    itype(imax) = FieldCls.wkCls.adBinary
+                                Case Else
+                                    itype(imax) = FieldCls.wkCls.adText
+                            End Select
+                        Case 2
+                        Case 3
+                    End Select
+                    If hashfld.Contains(xrow("name")) = False Then
+                        hashfld.Add(Key:=xrow("name"), Item:=itype(imax))
+                    End If
+
+                    Try
+                        Select Case LCase(xrow("name"))
+                            Case "sysseq"
+                                seqFld = imax
+                                xtable.Columns.Add(xrow("name"), GetType(System.Int64)) '行號(self)
+                            Case Else
+                                Select Case itype(imax)
+                                    Case FieldCls.wkCls.adInteger
+                                        xtable.Columns.Add(xrow("name"), GetType(System.Int64))
+                                    Case FieldCls.wkCls.adNumeric
+                                        xtable.Columns.Add(xrow("name"), GetType(System.Double))
+                                    Case FieldCls.wkCls.adDate
+                                        xtable.Columns.Add(xrow("name"), GetType(System.DateTime))
+                                    Case FieldCls.wkCls.adText
+                                        xtable.Columns.Add(xrow("name"), GetType(System.String))
+                                    Case Else
+                                        xtable.Columns.Add(xrow("name"), GetType(System.Byte()))
+                                        rowappend = 20
+                                End Select
+                        End Select
+                    Catch ex As Exception
+                        xtable.Columns.Add(xrow("name") & Format(imax), GetType(System.Byte()))
+                    End Try
+                    imax += 1
+                Next
+
+                'read data view and filter
+                If InStr(lRecData, "<key>") > 0 Then
+                    If DBKeyHash.Contains(lTable) = False Then
+                        DBIdxCount += 1
+                        Dim keyData As New DBIdxCls
+                        keyData.table = lTable
+                        keyData.count = 0
+                        With keyData
+                            Try
+                                If xds.Tables.Contains("key") Then
+                                    For Each xrow In xds.Tables("key").Rows
+                                        .keyfld(.count) = xrow("f")
+                                        If hashfld.Contains(xrow("f")) Then
+                                            .attr(.count) = Val(hashfld(xrow("f")))
+                                        End If
+                                        .count += 1
+                                    Next
+                                End If
+                            Catch ex As Exception
+                            End Try
+                        End With
+                        DBKeyHash.Add(Key:=lTable, Item:=keyData)
+                    End If
+                End If
+
+                If InStr(lRecData, "<row>") > 0 Then
+                    If .Tables.Contains("row") Then
+                        For Each xrow In xds.Tables("row").Rows
+
+
+                            zrow = xtable.NewRow
+                            rowcnt += 1
+
+                            For f = 0 To imax - 1
+                                Try
+                                    If IsDBNull(xrow(f)) Then
+                                        Select Case itype(f)
+                                            Case FieldCls.wkCls.adNumeric, FieldCls.wkCls.adInteger
+                                                zrow(f) = 0
+                                            Case FieldCls.wkCls.adDate
+                                                zrow(f) = New Date(19110101)
+                                            Case FieldCls.wkCls.adBinary
+                                            Case Else
+                                                zrow(f) = ""
+                                        End Select
+                                    Else
+                                        Select Case itype(f)
+                                            Case FieldCls.wkCls.adText, FieldCls.wkCls.adBinary
+                                                xstr = xrow(f)
+                                                If InStr(xstr, "&") > 0 Then
+
+                                                    If InStr(xstr, "&lt;") > 0 Then
+                                                        xstr = Replace(xstr, "&lt;", "<")
+                                                    End If
+                                                    If InStr(xstr, "&gt;") > 0 Then
+                                                        xstr = Replace(xstr, "&gt;", ">")
+                                                    End If
+                                                    If InStr(xstr, "&amp;") > 0 Then
+                                                        xstr = Replace(xstr, "&amp;", "&")
+                                                    End If
+                                                End If
+                                                If InStr(xstr, "@") > 0 Then
+                                                    If InStr(xstr, "@23@") > 0 Then
+                                                        xstr = Replace(xstr, "@23@", vbCrLf)
+                                                    End If
+                                                    If InStr(xstr, "@13@") > 0 Then
+                                                        xstr = Replace(xstr, "@13@", vbCr)
+                                                    End If
+                                                    If InStr(xstr, "@10@") > 0 Then
+                                                        xstr = Replace(xstr, "@10@", vbLf)
+                                                    End If
+                                                End If
+                                        End Select
+
+                                        Select Case itype(f)
+                                            Case FieldCls.wkCls.adInteger, FieldCls.wkCls.adNumeric
+                                                zrow(f) = xrow(f)
+                                            Case FieldCls.wkCls.adDate
+                                                If Len(xrow(f)) = 0 Then
+                                                    zrow(f) = New Date(19110101)
+                                                Else
+                                                    zrow(f) = xrow(f)
+                                                End If
+                                            Case FieldCls.wkCls.adBinary
+                                                If DBSet(lDB).jspMk = 0 Then
+                                                    zrow(f) = common.decodeStream(0, xstr, 0)
+                                                Else
+                                                    zrow(f) = restoreXml(xstr)
+                                                End If
+                                            Case FieldCls.wkCls.adText '* 字串
+                                                zrow(f) = xstr
+                                            Case Else
+                                                If IsDBNull(xrow(f)) = False Then
+                                                    zrow(f) = xrow(f)
+                                                End If
+                                        End Select
+                                    End If
+                                Catch ex As Exception
+                                End Try
+                            Next
+                            If seqFld >= 0 Then
+                                zrow(seqFld) = rowcnt
+                            End If
+                            xtable.Rows.Add(zrow)
+
+                            If rowcnt Mod rowappend = 0 Then
+                                xtable.AcceptChanges()
+                            End If
+                        Next
+                    End If
+                End If
+                xtable.AcceptChanges()
+
+                xtable.TableName = lTableCls.tableid
+                lDs.Tables.Add(xtable)
+                Try
+                    Kill(xfile)
+                Catch xerr As Exception
+                End Try
+
+                If xtable.Rows.Count > 0 Then
+                    Return True
+                End If
+                Return False
+            End With
+        Catch ex As Exception
+
+            showDBMessage("資料庫無法處理:" & lSql & ":" & ex.Message & ":" & xfile)
+        End Try
+        Return False
+    End Function
+    Public Shared Function tableReaderClose(ByRef lReader As RowReader) As Integer
+        On Error Resume Next
+        lReader.conn.Close()
+        lReader.Reader1.Close()
+        lReader.Reader1 = Nothing
+        lReader.conn = Nothing
+        lReader = Nothing
+    End Function
+    Public Shared Function tableReader(ByRef lDb As Integer, ByRef lSql As String) As RowReader
+        Return tableReader(lDb, lSql, 0)
+    End Function
+    Public Shared Function tableReader(ByRef lDb As Integer, ByRef lSql As String, ByVal lTimeOut As Integer) As RowReader
+        Dim comm2 As OleDbCommand
+        setDBMsg("")
+        lSql = getSqlInjection(lSql)
+        Try
+            Dim lReader As New RowReader
+            Select Case DBSet(lDb).mode
+                Case 0, 1
+                    lReader.conn = New SqlConnection
+                    With lReader.conn
+                        .ConnectionString = DBSet(lDb).connect
+                        .Open()
+                    End With
+                    lReader.comm = New SqlCommand(lSql, lReader.conn)
+                    If lTimeOut = 0 Then
+                        If checkSetTimeout(lSql) Then
+                            lReader.comm.CommandTimeout = 1800
+                        End If
+                    Else
+                        lReader.comm.CommandTimeout = lTimeOut
+                    End If
+                    lReader.Reader1 = lReader.comm.ExecuteReader()
+                    lReader.Table1 = lReader.Reader1.GetSchemaTable
+                    Return lReader
+                Case 2
+                    Dim cob As New OleDbConnection
+                    cob.ConnectionString = DBSet(lDb).connect
+                    cob.Open()
+                    comm2 = New OleDbCommand(lSql, cob)
+                    If lTimeOut = 0 Then
+                        If checkSetTimeout(lSql) Then
+                            comm2.CommandTimeout = 1800
+                        End If
+                    Else
+                        comm2.CommandTimeout = lTimeOut
+                    End If
+                    lReader.Reader2 = comm2.ExecuteReader()
+                    lReader.Table1 = lReader.Reader2.GetSchemaTable
+                    Return lReader
+                Case 3
+            End Select
+
+        Catch ex As Exception
+            showDBMessage("tableReaderOpen Err 3" & setDBMsg(ex.ToString) & "> " & Format(lDb) & " > " & DBSet(lDb).connect & "   >   " & lSql)
+        End Try
+        Return New RowReader
+    End Function
+    Public Shared Function tableReaderOpen( _
+        ByRef lDb As Integer, _
+        ByRef lTableCls As TableCls, _
+        ByRef lDsIdx As Integer, _
+        ByRef lSql As String, _
+        ByRef lTable As String _
+        ) As Integer
+        Dim xstr As String
+        Dim comm1 As SqlCommand
+        Dim comm2 As OleDbCommand
+
+        Err.Clear()
+        With lTableCls
+            dataBaseOpen(lDb)
+            lSql = getSqlInjection(lSql)
+            .orgtbl = lTable
+            .tableid = "tbl" & Format(lDsIdx)
+            .dbidx = lDb
+            .dbMode = DBSet(lDb).mode
+            .sql = lSql
+
+            If lDsIdx < 500 Then
+                'drop table
+                Try
+                    If DBSet(lDb).DS.Tables.Contains(.tableid) Then
+                        DBSet(lDb).DS.Tables.Remove(.tableid)
+                    End If
+                Catch ex As Exception
+                End Try
+            End If
+            .openmk = 0
+            Try
+                DBReadCnt += 1
+                If DBReadCnt > 10000000 Then
+                    DBReadCnt = 0
+                End If
+                Select Case .dbMode
+
+                    Case 0, 1 'sql
+                        .conn1 = New SqlConnection
+                        With .conn1
+                            .ConnectionString = DBSet(lDb).connect
+                            .Open()
+                        End With
+                        Dim comm As New SqlCommand(lSql, .conn1)
+                        If checkSetTimeout(lSql) Then
+                            comm.CommandTimeout = DBTimeOut
+                        End If
+                        .reader1 = New SqlDataAdapter
+                        .reader1.SelectCommand = comm
+                        .openmk = 1
+                        Return True
+                    Case 2 'mdb
+                        .conn2 = New OleDbConnection
+                        With .conn2
+                            .ConnectionString = DBSet(lDb).connect
+                            .Open()
+                        End With
+                        Dim comm As New OleDbCommand(lSql, .conn2)
+                        With comm
+                            If checkSetTimeout(lSql) Then
+                                .CommandTimeout = DBTimeOut
+                            End If
+                        End With
+                        .reader2 = New OleDbDataAdapter
+                        .reader2.SelectCommand = comm
+                        .openmk = 1
+                        Return True
+                    Case 3
+                        Return True
+                    Case 5
+                        Return True
+                    Case 6
+                End Select
+            Catch ex As Exception
+                showDBMessage("tableReaderOpen Err 4" & ex.ToString & "> " & Format(lDb) & " > " & DBSet(lDb).connect & "   >   " & lSql & ">" & lTable)
+            End Try
+        End With
+        Return 0
+    End Function
+    Public Shared Function checkSetTimeout(ByVal lSql As String) As Integer
+        If InStr(lSql, "select getdate()", CompareMethod.Text) > 0 Then
+            Return False
+        ElseIf InStr(lSql, "stm", CompareMethod.Text) > 0 OrElse _
+        InStr(lSql, "stw", CompareMethod.Text) > 0 OrElse _
+        InStr(lSql, "union", CompareMethod.Text) > 0 OrElse _
+        InStr(lSql, "join", CompareMethod.Text) > 0 Then
+            Return True
+        ElseIf InStr(lSql, " stc0", CompareMethod.Text) > 0 OrElse _
+        InStr(lSql, " stc1", CompareMethod.Text) > 0 Then
+            Return False
+        ElseIf InStr(lSql, " std0", CompareMethod.Text) > 0 OrElse _
+        InStr(lSql, " std1", CompareMethod.Text) > 0 Then
+            Return False
+        End If
+        Return True
+    End Function
+    Public Shared Function genCsvFile(ByVal lDB As Integer, ByVal lSql As String, ByVal lFile As String) As String
+        Dim lString(2) As String
+        Dim lBb(0)() As Byte
+        Dim xfile As String
+
+        lString(1) = lSql
+        lString(2) = ""
+        xfile = webQuery(lDB, 3, lString, lBb)
+        My.Computer.FileSystem.WriteAllText(lFile, xfile, False)
+        Return lFile
+    End Function
+    Public Shared Function genCsvFile(ByVal lDB As Integer, ByVal lSql As String) As String
+        Dim xfile As String
+        xfile = common.getRandom(6) & ".csv"
+        Return genCsvFile(lDB, lSql, xfile)
+    End Function
+    Public Shared Function tableOpenNoErr(ByVal lDb As Integer, ByVal lDsIdx As Integer, ByVal lSql As String, ByVal lTable As String) As Integer
+        Dim svShowMsg As Integer
+        Dim ret As Integer
+        svShowMsg = DBshowMsg
+        DBshowMsg = 1
+        ret = tableOpen(lDb, lDsIdx, lSql, lTable)
+        DBshowMsg = svShowMsg
+        If Len(DBErrMsg) > 0 Then
+            Return 0
+        End If
+        Return ret
+    End Function
+    Public Shared Sub setTableRow(ByVal lDsIdx As Integer)
+        With TblSet(lDsIdx)
+            .curPos = 0
+            .curTable = DBSet(.dbidx).DS.Tables(.tableid)
+        End With
+    End Sub
+    Public Shared Function getTableEOF(ByVal lDsIdx As Integer) As Integer
+        If IsNothing(TblSet(lDsIdx)) Then
+            Return 0
+        End If
+        With TblSet(lDsIdx)
+            If IsNothing(.curTable) Then
+                Return 0
+            End If
+            If .curTable.Rows.Count <= .curPos OrElse .curPos < 0 Then
+                Return -1
+            End If
+            Return 0
+        End With
+    End Function
+    Public Shared Function getTableRow(ByVal lDsIdx As Integer) As DataRow
+        Return TblSet(lDsIdx).curTable.Rows(TblSet(lDsIdx).curPos)
+    End Function
+    Public Shared Sub setTableRowNext(ByVal lDsIdx As Integer)
+        Dim xstr As String
+        If IsNothing(TblSet(lDsIdx)) Then
+            Exit Sub
+        End If
+        With TblSet(lDsIdx)
+            If IsNothing(.curTable) Then
+                Exit Sub
+            End If
+            If .curTable.Rows.Count > .curPos + 1 Then
+                .curPos += 1
+            Else
+                .curPos = -1
+            End If
+        End With
+    End Sub
+    Public Shared Sub setTableRowFirst(ByVal lDsIdx As Integer)
+        TblSet(lDsIdx).curPos = 0
+    End Sub
+    Public Shared Function getSqlInjection(ByVal lKind As Integer, ByVal lSql As String) As String
+        Dim oSb As New StringBuilder
+        Dim xstr As String = ""
+        Dim ystr As String
+        Dim xi, xj As Integer
+        Dim xipos As Integer = 1
+        Dim xaft As Integer = 1
+        Dim xsyb As String
+        Dim xcnt As Integer
+        'convert "--'" to"--"
+
+        If InStr(lSql, "--") = 0 Then Return lSql
+
+        lSql = common.getReplace(lSql, vbTab, " ")
+        lSql = common.getReplace(lSql, vbCrLf, vbLf)
+        lSql = common.getReplace(lSql, vbCr, vbLf) & vbLf
+        lSql = common.getReplace(lSql, "master.sys", "")
+        Do
+            xaft = InStr(xipos, lSql, vbLf)
+            If xaft = 0 Then
+                Exit Do
+            End If
+            xstr = Mid(lSql, xipos, xaft - xipos)
+
+            xipos = InStr(xstr, "--")
+
+            If xipos > 0 Then
+
+                Select Case lKind
+                    Case 0
+                        If InStr(Mid(xstr, xipos + 1), "'") = 0 Then
+                            'remove only
+                            xstr = Mid(xstr, 1, xipos - 1)
+                        Else
+                            xcnt = 0
+                            For xj = 1 To xipos - 1
+                                If Mid(xstr, xj, 1) = "'" Then
+                                    xcnt += 1
+                                End If
+                            Next
+                            If (xcnt Mod 2) = 0 Then
+                                xstr = Mid(xstr, 1, xipos - 1)
+                            End If
+                        End If
+                    Case Else
+                        xsyb = Mid(xstr, xipos)
+                        ystr = common.getReplace(xsyb, ";", ",")
+                        xstr = Mid(xstr, 1, xipos - 1) & ystr
+                End Select
+            End If
+            oSb.Append(xstr).Append(vbLf)
+            xipos = xaft + 1
+        Loop
+        Return oSb.ToString
+    End Function
+    Public Shared Function getSqlInjection(ByVal lSql As String) As String
+        Return getSqlInjection(0, lSql)
+    End Function
+    Public Shared Function clearSqlInjection(ByVal lSql As String) As String
+        Return clearSqlInjection(1, lSql)
+    End Function
+
+    Public Shared Function getSqlselfVar(ByVal lSql As String) As String
+        Dim xdata, xkeyf As String()
+        Dim xdata_imax As Integer
+        Return getSqlselfVar(lSql, xkeyf, xdata, xdata_imax)
+    End Function
+End Class
