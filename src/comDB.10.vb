@@ -20,11 +20,11 @@ Partial Public Class comDB
     Public Shared gBcpTableTmpKey As Integer
     Public Shared gBcpRow As DataRow
     Public Shared gBigEncode As Encoding
-    Public Shared gPreVal() As Byte
-    Public Shared gPostVal() As Byte
+    Public Shared gPreVal(9) As Byte
+    Public Shared gPostVal(62) As Byte
     Public Shared gCheckUnicode As Integer
     Public Shared gBcpInsert As Integer 'bcp 改為 insert sql
-    Public Shared gBcpPreSql2 As StringBuilder
+    Public Shared gBcpPreSql2 As New StringBuilder
     '---------------------------------------------------------
     '--------------------------------------------------------------------------------
     Public Shared Function bcpGenFile(ByVal lTable As DataTable, ByVal lTableId As String,

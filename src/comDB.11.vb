@@ -12,13 +12,13 @@ Partial Public Class comDB
     ''' 0 selects DBErrMsg; 1 to 299 select a slot in DBErrMsg2, rotated by setDBMsgIdx.
     ''' </summary>
     Public Shared DBErrIdx As Integer
-    Public Shared gDBWAFparm() As String
+    Public Shared gDBWAFparm(30) As String
     Public Shared gDBWAFCnt As Integer
     Public Shared gDBWAFFrom(,) As String
     Public Shared gDBWAFTo(,) As String
-    Public Shared tickBaseM As Long
+    Public Shared tickBaseM As Long = 600000000
     Public Shared SClearProcMk As Integer
-    Public Shared DBErrMsg2() As String
+    Public Shared DBErrMsg2(300) As String
     ''' <summary>
     ''' Kind 0 or 1 puts "@" after the first letter of listed keywords; any other kind removes every
     ''' "@", including ones that were already in the input.
@@ -62,8 +62,8 @@ Partial Public Class comDB
                 gDBWAFparm(gDBWAFCnt) = "set " : gDBWAFCnt += 1
                 ReDim gDBWAFFrom(gDBWAFCnt, 5)
                 ReDim gDBWAFTo(gDBWAFCnt, 5)
-                ' Replace compares case-sensitively, so all four case mixes are stored. For
-                ' "select", se, sE, Se and SE map to s@e, s@E, S@e and S@E.
+                ' Replace compares case-sensitively (CompareMethod.Binary), so all four case mixes
+                ' are stored. For "select", se, sE, Se and SE map to s@e, s@E, S@e and S@E.
                 For I = 0 To gDBWAFCnt - 1
                     K1 = Mid(gDBWAFparm(I), 1, 1)
                     K2 = Mid(gDBWAFparm(I), 2, 1)
@@ -94,7 +94,7 @@ Partial Public Class comDB
                 ' inside that word: "Select base" becomes "S@elect bas@e".
                 If InStr(1, rtn, gDBWAFparm(I), CompareMethod.Text) > 0 Then
                     For J = 0 To 3
-                        rtn = Replace(rtn, gDBWAFFrom(I, J), gDBWAFTo(I, J))
+                        rtn = Replace(rtn, gDBWAFFrom(I, J), gDBWAFTo(I, J), 1, -1, CompareMethod.Binary)
                     Next
                 End If
             Next
@@ -231,7 +231,7 @@ Partial Public Class comDB
             wPath = Mid(wPath, 1, InStrRev(wPath, "/", -1, CompareMethod.Text))
         End If
         wPath = wPath & lParm
-        apShell(wPath)
+        apShell(wPath, False)
     End Sub
     ''' <summary>
     ''' Returns -1 when the copy completes and 0 on failure, with the message in DBErrMsg.

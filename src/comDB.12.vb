@@ -102,7 +102,7 @@ Partial Public Class comDB
             Case 2
                 getDateToInt = lDate2
             Case 3
-                getDateToInt = lDate1 + 191100
+                getDateToInt = lDate1 + 19110000
             Case Else
                 getDateToInt = lDate1 * 10 ^ 6 + lDate2
         End Select
@@ -140,7 +140,7 @@ Partial Public Class comDB
         Dim lTable As DataTable
         Dim lRow As DataRow
         If tableOpenNoErr(lDB, 100, "select  * from sys.dm_os_process_memory", "") Then
-            lTable = tableGetSource(20)
+            lTable = tableGetSource(100)
             getMemory = "記憶體:"
             For Each lRow In lTable.Rows
                 For T = 0 To lTable.Columns.Count - 1

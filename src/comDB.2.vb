@@ -10,7 +10,7 @@ Imports System.Data.OleDb
 Partial Public Class comDB
     Public Shared DBErrMsg As String
     Public Shared DBIdxCount As Integer
-    Public Shared DBKeyHash As Microsoft.VisualBasic.Collection
+    Public Shared DBKeyHash As New Microsoft.VisualBasic.Collection
     Public Shared DBReadCnt As Integer
 
     Public Shared Function webQueryAppend _

@@ -181,7 +181,7 @@ Partial Public Class comDB
 		getFldValue = preChar & tmpStr & "' "
 	End Function
 
-	Public Shared preChar As String
+	Public Shared preChar As String = "N'"
 
 	Public Shared Sub rowInit(lTable As DataTable, lRow As DataRow)
 		Dim lFld As Integer

@@ -6,8 +6,8 @@ Imports System.IO
 
 Partial Public Class comDB
     Public Shared gLockCnt As Integer
-    Public Shared sXmlBuf As Integer
-    Public Shared gWebTemp As String
+    Public Shared sXmlBuf As Integer = 30000
+    Public Shared gWebTemp As String = "temp"
     '-----------------------------
     '----- table.set ------------------------------------------
     Public Shared Function tableDelete(ByVal lDsIdx As Integer, ByVal lKey As String) As Integer

@@ -382,10 +382,10 @@ Partial Public Class comDB
 
 #Region "native database exec batch sql command"
 
-    Public Shared gSqlBatMark As String
+    Public Shared gSqlBatMark As String = ";"
     Public Shared DBSqlBatchLen As Integer
 
-    Public Shared gSqlBat() As StringBuilder
+    Public Shared gSqlBat(5) As StringBuilder
     ''' <summary>
     ''' Queued statements are flushed before batching is switched on or off.
     ''' </summary>
@@ -443,7 +443,7 @@ Partial Public Class comDB
         Next
     End Sub
 
-    Public Shared gBatSqlCnt() As Integer
+    Public Shared gBatSqlCnt(5) As Integer
     ''' <summary>
     ''' The batch is cleared before it runs, so a failing batch is dropped, not retried; the error
     ''' and its SQL are kept in ErrStr.

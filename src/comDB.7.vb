@@ -521,7 +521,7 @@ Partial Public Class comDB
 
         If lLen = 0 Then lLen = Len(lRptId)
 
-        lStr = Format(Val(lRptId), Mid("000000000000", lLen))
+        lStr = Format(Val(lRptId), Mid("000000000000", 1, lLen))
         Dim lLen2, i, r As Integer
         lLen2 = Len(lStr)
         If lLen = 0 Then

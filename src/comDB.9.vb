@@ -40,7 +40,7 @@ Partial Public Class comDB
     Public Shared gQTotCount As Long, gQMaxCount As Long, gQMaxLen As Long, gQMaxTime As Double, gQBigTime As Double, gQBigNow As Double
     Public Shared gQBigLen As Double, gQBigSql As String
 
-    Public Shared sPassParm() As String
+    Public Shared sPassParm(20) As String
     Public Shared gDBPCon1, gDBPCon2 As String
 
     Public Shared gBcpFileType As Integer

@@ -1,11 +1,11 @@
 Option Compare Text
 Partial Public Class comDB
     Public Shared gTblDupMax As Integer
-    Public Shared gTblDupSql(,) As String
-    Public Shared gTblRtnTable(,) As rtnTableCls
+    Public Shared gTblDupSql(3, 20) As String
+    Public Shared gTblRtnTable(3, 20) As rtnTableCls
     Public Shared gTabReadList As Collection
-    Public Shared DBSet() As DBCls
-    Public Shared TblSet() As TableCls
+    Public Shared DBSet(5) As DBCls
+    Public Shared TblSet(700) As TableCls
     Public Shared DBshowMsg As Integer '是否顯示資料庫錯誤 對提升資料庫錯誤隱藏用
     Public Shared gClearDBMk As Integer
 
@@ -37,11 +37,11 @@ Partial Public Class comDB
             End If
         End If
     End Function
-    Public Shared gTblDupCnt() As Integer
-    Public Shared gTblDupPos() As Integer
-    Public Shared gTblAllSql() As String
-    Public Shared gTblAllNewSql() As String
-    Public Shared gTblDupBig As Integer
+    Public Shared gTblDupCnt(3) As Integer
+    Public Shared gTblDupPos(3) As Integer
+    Public Shared gTblAllSql(3) As String
+    Public Shared gTblAllNewSql(3) As String
+    Public Shared gTblDupBig As Integer = 50
     Public Shared Function tableOpenReopen(lKind As Integer, ByVal lDb As Integer, ByVal lSql As String, ByVal lTable As String) As Integer
 
         Dim k As Integer
@@ -390,7 +390,7 @@ errTrap:
         Return tableGetSource(lDsIdx)
 
     End Function
-    Public Shared tickBase As Long
+    Public Shared tickBase As Long = 10000000
     Public Shared Function tableOpenItem(ByVal lDB As Integer, ByRef lDs As DataSet, ByRef lTableCls As TableCls, ByRef lDsIdx As Integer, ByVal lSql As String, ByVal lTable As String) As Integer
         Dim cntk As Integer
         Dim startTicks As Long
@@ -445,7 +445,7 @@ errTrap:
                         Case 3
                             Dim tmpFile As String
                             Dim sSql() As String
-                            Dim bData() As Byte()
+                            Dim bData()() As Byte
                             Dim flag As Integer
                             '新增資料回傳表格
                             '------------------------------------------

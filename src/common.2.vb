@@ -518,8 +518,8 @@ L0:
     Public Shared sUserid As String
     Public Shared sUniqeCode As String
     Public Shared sDate As Integer
-    Public Shared gDBMapFrom() As String
-    Public Shared gDBMapTo() As String
+    Public Shared gDBMapFrom(30) As String
+    Public Shared gDBMapTo(30) As String
     Public Shared gDBMapCnt As Integer
     Public Shared sServerDate As Integer
 

@@ -19,11 +19,11 @@ Partial Public Class common
     Public Shared sDefEngFont As String
     Public Shared sDefNumFont As String
     Public Shared sshowMsg As Integer
-    Public Shared sASTExe() As Integer
-    Public Shared sASTDsp() As Integer
-    Public Shared sASTIns() As Integer
-    Public Shared sASTUpd() As Integer
-    Public Shared sASTDel() As Integer
+    Public Shared sASTExe(10) As Integer
+    Public Shared sASTDsp(10) As Integer
+    Public Shared sASTIns(10) As Integer
+    Public Shared sASTUpd(10) As Integer
+    Public Shared sASTDel(10) As Integer
     Public Shared gIType As String
     Public Shared gIRptId As String
     Public Shared sPgmLvl As Integer
@@ -33,8 +33,8 @@ Partial Public Class common
     Public Shared sUserOrg As String
     Public Shared sDefUserid As String
     Public Shared sDefPassWord As String
-    Public Shared sPgmValueMark() As Integer
-    Public Shared sPgmData() As String
+    Public Shared sPgmValueMark(10) As Integer
+    Public Shared sPgmData(10) As String
     Public Shared sPgmMark As Integer
 
     Shared Sub getPgmValueStart(lIdx As Integer, lFile As String)
@@ -201,18 +201,18 @@ Partial Public Class common
         ' for %dtxx
         lDT = getNowDate()
 
-        lYear = lDT / 10000
-        lMonth = lDT / 100 - lYear * 100
+        lYear = lDT \ 10000
+        lMonth = lDT \ 100 - lYear * 100
         lDay = lDT Mod 100
-        lYM = CStr(lYear * 12) & CStr(lMonth)
-        lDT = CStr((CStr(lYear * 12) & CStr(lMonth)) * 31 & lDay)
+        lYM = lYear * 12 + lMonth
+        lDT = lYM * 31 + lDay
 
         For lIdx = 0 To 30
             lOrg = "%yy" & Format(lIdx, "#") & "%"
             lTo = Format(lYear - lIdx)
             lCmd = getReplace(lCmd, lOrg, lTo)
 
-            lYear2 = (CInt(lYM) - lIdx) / 12
+            lYear2 = (CInt(lYM) - lIdx) \ 12
             lMonth2 = (CInt(lYM) - lIdx) Mod 12
             If lMonth2 <= 0 Then
                 lYear2 = lYear2 - 1
@@ -232,8 +232,8 @@ Partial Public Class common
             lCmd = getReplace(lCmd, lOrg, lTo)
 
             ' dt
-            lYear2 = (CInt(lDT) - lIdx) / 372
-            lMonth2 = ((CInt(lDT) - lIdx) / 31) Mod 12
+            lYear2 = (CInt(lDT) - lIdx) \ 372
+            lMonth2 = ((CInt(lDT) - lIdx) \ 31) Mod 12
             lDay2 = (CInt(lDT) - lIdx) Mod 31
             If lDay2 = 0 Then
                 lDay2 = 31
@@ -241,7 +241,7 @@ Partial Public Class common
             End If
             If lMonth2 <= 0 Then
                 lYear2 = lYear2 - 1
-                lMonth2 = 12 - lMonth2
+                lMonth2 = 12 + lMonth2
             End If
 
             lOrg = "%dt" & Format(lIdx, "#") & "%"

@@ -5,7 +5,7 @@ Partial Public Class common
 #Region " Public Function Declaration "
 
     Public Shared sFldVld, sFldVldPrv, sCommandMark, sDateYY As Integer
-    Public Shared sCommand, sCommandPlus, sFontName() As String
+    Public Shared sCommand, sCommandPlus, sFontName(6) As String
 
     Shared Sub getDecodeCmd()
         ' Runs only once; sCommandMark is set to 1 on the first call.

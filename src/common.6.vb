@@ -15,7 +15,7 @@ Partial Public Class common
     Public Shared firstForm As Object
     Public Shared sLogFirst As Integer
     Public Shared glogMsg As String
-    Public Shared sIs32B As Boolean
+    Public Shared sIs32B As Boolean = True
     Public Shared sLogCounter As Integer
     Public Shared gLogProcMk As Integer
     Public Shared snoLog As Integer

@@ -168,7 +168,7 @@ Partial Public Class common
         ws1End = Mid(lSouParm, Len(lSouParm))
         Do While InStr(lSour, ws1) > 0
             ws1Strt = InStr(lSour, ws1)
-            ws2Strt = InStr(ws1Strt + Len(ws1), lSour, ws1End)
+            ws2Strt = InStr(CInt(ws1Strt) + Len(ws1), lSour, ws1End)
             If ws2Strt <= 0 Then
                 Exit Do
             End If

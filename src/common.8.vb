@@ -8,13 +8,13 @@ Partial Public Class common
     Public Shared sD10Grpid As Integer
     Public Shared curForm As Object
 
-    Public Shared cmdList() As cmdBoxListCls
+    Public Shared cmdList(20) As cmdBoxListCls
 
     Public Shared sTimeTrace As String
     Public Shared sTimeCount As Long
     Public Shared sTimeFrom As Long
 
-    Public Shared gV01File As String
+    Public Shared gV01File As String = "stv01"
     Public Shared gMailMark As Integer
 
     Public Shared gMessageMk As Integer

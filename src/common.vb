@@ -312,7 +312,7 @@ exitpoint:
             Case 5
                 '資料顯示時所做的密碼顯示,基本法
                 Dim sb As New StringBuilder()
-                For i = 1 To j
+                For i = 1 To Len(lCenter)
                     Select Case i
                         Case 2, 4, 6
                             sb.Append("*")
@@ -513,7 +513,7 @@ exitpoint:
     Public Shared gDefAESKey1 As Byte()
     Public Shared gDefAESKey2 As Byte()
     Public Shared sQxeDef As String
-    Public Shared sRtnMark As String
+    Public Shared sRtnMark As String = vbCrLf
     Public Shared sDesDefKey As String
 
     Public Shared gDefPwdMark As Integer

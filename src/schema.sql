@@ -1,0 +1,1 @@
+-- tables of the jobs (SQL Server DDL)
