@@ -469,7 +469,7 @@ Partial Public Class comDB
 	End Function
 
 	Public Shared Function tableUpdate(lDsIdx As Integer, lData As DataRow, gOldData As DataRow) As Integer
-		tableUpdate = tableUpdate(lDsIdx, tblset(lDsIdx).tableid, lData, gOldData)
+		tableUpdate = tableUpdate(lDsIdx, tblset(lDsIdx).orgtbl, lData, gOldData)
 
 	End Function
 
@@ -503,7 +503,7 @@ Partial Public Class comDB
 		lTable = DBSet(tblset(lDsIdx).dbidx).DS.Tables(tblset(lDsIdx).tableid)
 		updateSql = "update " & tblset(lDsIdx).orgtbl
 		For colcount = 0 To lTable.Columns.Count - 1
-			If lData(colcount) <> gOldData(colcount) Then
+			If getDataType(lTable.Columns(colcount).DataType) = 20 OrElse lData(colcount) <> gOldData(colcount) Then
 				fieldCount = fieldCount + 1
 				keyStr.Append(",").Append(lTable.Columns(colcount).ColumnName).Append("=")
 				Select Case getDataType(lTable.Columns(colcount).DataType)

@@ -248,7 +248,7 @@ L00:    '*[錯誤處理]********************************************************
                                 End If
                             Next
                             '--------------------------------
-                            lbData(1) = System.Text.Encoding.Default.GetBytes("")
+                            lbData(0) = System.Text.Encoding.Default.GetBytes("")
                             lsRx(1) = lsSqlx
                             lsRx(3) = gWebTemp
                             lsReturn = webQuery(1, 11, lsRx, lbData)

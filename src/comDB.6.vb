@@ -403,13 +403,13 @@ Partial Public Class comDB
     Public Shared Sub executeSqlBatch(lDB As Integer, lSql As String)
         On Error Resume Next
 
-        ' Mode 2 flushes anything queued before running directly, which keeps the order; modes
-        ' other than 1 and 2 do nothing here.
+        ' Mode 2 flushes anything queued before running directly, which keeps the order; the
+        ' other modes queue the statement.
         Select Case DBSet(lDB).mode
             Case 2
                 Call executeSqlCommit(lDB)
                 Call executeSql(lDB, lSql)
-            Case 1
+            Case 0, 1, 3
 
                 If IsNothing(gSqlBat(lDB)) Then
                     gSqlBat(lDB) = New System.Text.StringBuilder

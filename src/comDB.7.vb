@@ -421,7 +421,13 @@ Partial Public Class comDB
                     '設置查詢記數
                     setAiSearchCnt(90, wdText(i), "")
 
-                    lStr = StrConv(wdText(i), VbStrConv.TraditionalChinese, 1033)
+                    ' Mono has no Chinese conversion; the typed word is then kept, as when the
+                    ' conversion gives '?'.
+                    Try
+                        lStr = StrConv(wdText(i), VbStrConv.TraditionalChinese, 1033)
+                    Catch ex As PlatformNotSupportedException
+                        lStr = wdText(i)
+                    End Try
                     ' The converted form is used only when it contains no '?'.
                     If InStr(lStr, "?") = 0 Then wdText(i) = lStr
                     If i > 0 Then
