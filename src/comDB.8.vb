@@ -376,6 +376,7 @@ WeberrHand:
         oResponse = New StreamReader(oRequest.GetResponse().GetResponseStream())
         aEncoding = New UnicodeEncoding()
         dataByte = aEncoding.GetBytes(oResponse.ReadToEnd())
+        oResponse.Close()
 
         My.Computer.FileSystem.WriteAllBytes(lOutFile, dataByte, False)
         Return -1
@@ -444,6 +445,7 @@ WeberrHand:
         sErr += "C"
         If bufCnt > 0 Then
             ReDim Preserve dataByte(bufCnt - 1)
+            oResponse.Close()
 
             My.Computer.FileSystem.WriteAllBytes(lOutFile, dataByte, False)
             Return -1
@@ -487,6 +489,7 @@ WeberrHand1:
 
         oResponse = New StreamReader(oRequest.GetResponse().GetResponseStream(), System.Text.Encoding.UTF8)
         sBuff = oResponse.ReadToEnd()
+        oResponse.Close()
         Return sBuff
 
 WeberrHand:

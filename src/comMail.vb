@@ -406,8 +406,11 @@ Public Class comMail
                                 End If
 
                                 nSmtp.Host = sSmtpId
-                                Dim str As String = nSmtp.ServicePoint.ConnectionName
-                                nSmtp.UseDefaultCredentials = True
+                                ' Mono's SmtpClient has no default credentials; it then sends without them.
+                                Try
+                                    nSmtp.UseDefaultCredentials = True
+                                Catch ex As NotImplementedException
+                                End Try
                                 nSmtp.Send(myMail1)
                                 nSmtp = Nothing
                             Catch ex As Exception

@@ -149,8 +149,7 @@ Module XmlSvr
             Case 96
                 Return bulkCopy(p1)
             Case 120
-                'TODO: 寄出 stn11 佇列郵件 (sendkind=1, retdt=0), 另由他人補上
-                Return errText("sys 120 not yet")
+                Return sendQueue()
             Case Else
                 Return errText("unknown sys " & Format(xSys, "0"))
         End Select
@@ -274,8 +273,8 @@ Module XmlSvr
     End Function
 
     '查詢 (sys 1/2/3): 前面的敘述照執行, 最後一句讀出結果
-    Function query(lSql As String, lText As Boolean) As QRes
-        Dim xParm As New Dictionary(Of String, Object)
+    Function query(lSql As String, lText As Boolean, Optional lParm As Dictionary(Of String, Object) = Nothing) As QRes
+        Dim xParm As New Dictionary(Of String, Object)(If(lParm, New Dictionary(Of String, Object)))
         Dim xList As List(Of String) = prepSql(lSql, lText, xParm)
         Dim xRes As New QRes
         If xList.Count = 0 Then Return xRes
@@ -442,6 +441,43 @@ Module XmlSvr
             End Using
         End Using
         Return xList
+    End Function
+
+    ' sys 120: 寄出 stn11 佇列 (sendkind=1, retdt=0) 與 stn12 附件, SMTP 主機取自 std10 sys0 (addr|host[:port])
+    Function sendQueue() As String
+        Dim xSys0 As String = String.Join("", colList("select email from std10 where userid='sys0'", Nothing))
+        Dim xHost As String = Trim(Mid(xSys0, InStr(xSys0, "|") + 1))
+        Dim xSmtp As New Net.Mail.SmtpClient(Split(xHost, ":")(0), If(InStr(xHost, ":") > 0, Val(Split(xHost, ":")(1)), 25))
+        Dim xCnt As Integer = 0
+        For Each r As String() In query("select senddt,sendtime,sendseq,sendmail,sendnm,recmail,recnm,subject,msgtext from stn11 where sendkind=1 and retdt=0", True).rows
+            Dim xKey As New Dictionary(Of String, Object) From {{"@dt", r(0)}, {"@tm", r(1)}, {"@sq", r(2)}}
+            Dim xRet As String = "OK"
+            Try
+                Dim xMsg As New Net.Mail.MailMessage With {.Subject = r(7), .Body = Replace(r(8), vbCrLf, "<br>"), .IsBodyHtml = True,
+                    .From = New Net.Mail.MailAddress(If(InStr(r(3), "@") > 0, Trim(r(3)), Trim(Split(xSys0, "|")(0))), Trim(r(4)))}
+                For Each xTo As String In Split(r(5), ";")
+                    If InStr(xTo, "#bcc#") > 0 Then
+                        xMsg.Bcc.Add(Trim(Replace(xTo, "#bcc#", "")))
+                    ElseIf InStr(xTo, "#cc#") > 0 Then
+                        xMsg.CC.Add(Trim(Replace(xTo, "#cc#", "")))
+                    ElseIf InStr(xTo, "@") > 0 Then
+                        xMsg.To.Add(Trim(xTo))
+                    End If
+                Next
+                For Each f As String() In query("select filname,content from stn12 where senddt=@dt and sendtime=@tm and sendseq=@sq order by attachseq", True, xKey).rows
+                    xMsg.Attachments.Add(New Net.Mail.Attachment(New MemoryStream(Convert.FromBase64String(f(1))), Trim(f(0))))
+                Next
+                xSmtp.Send(xMsg)
+                xCnt += 1
+            Catch ex As Exception
+                xRet = ex.Message
+            End Try
+            xKey("@rd") = Format(Now, "yyyyMMdd") - 19110000
+            xKey("@rt") = Format(Now, "HHmmss")
+            xKey("@rx") = Left(xRet, 2000)
+            runNon("update stn11 set retdt=@rd, rettime=@rt, rettext=@rx where senddt=@dt and sendtime=@tm and sendseq=@sq", xKey)
+        Next
+        Return Format(xCnt, "0")
     End Function
 
     ' sys 96: kind=K table=[T] sql=[S]; S 的結果依欄位位置加入 T
