@@ -171,50 +171,113 @@ Public Class comCode
     End Sub
 
     Public Shared Sub genCodeAry(ByVal lMode As Integer, ByVal lSql As String, ByVal lFmt As String)
-
+        ' The rows' columns are code, name, then up to 9 parms; the list of lMode is read anew.
+        ' A query with no rows, or that fails, leaves an empty list.
+        Dim i As Integer
+        codeAry(lMode) = New codeCls
+        With codeAry(lMode)
+            .fmt = lFmt
+            .reNew(0)
+            If comDB.tableOpen(gCodeDBIdx, 197, lSql, "") <> 0 Then
+                .reNew(comDB.tableGetSource(197).Rows.Count)
+                For Each r As DataRow In comDB.tableGetSource(197).Rows
+                    Dim w(10) As String
+                    For i = 0 To Math.Min(10, r.Table.Columns.Count - 1)
+                        w(i) = r(i) & ""
+                    Next
+                    .addItem(0, w(0), w(1), w(2), w(3), w(4), w(5), w(6), w(7), w(8), w(9), w(10))
+                Next
+            End If
+            .readmk = 1
+        End With
     End Sub
 
     Public Shared Function genCodeAry(ByVal lMode As Integer) As Object()
-        Return New Object(1) {}
+        ' The display items of lMode; a mode never read gives none.
+        Dim i As Integer
+        If codeAry(lMode) Is Nothing Then Return New Object() {}
+        With codeAry(lMode)
+            Dim wAry(.count2 - 1) As Object
+            For i = 1 To .count2
+                wAry(i - 1) = .codelist(i)
+            Next
+            Return wAry
+        End With
     End Function
 
+    ' The copy forms add the source's items after the ones the destination holds.
     Public Shared Sub setCombo(ByVal lSouObj As DataGridViewComboBoxColumn, ByVal lDestObj As DataGridViewComboBoxColumn)
-
+        Dim wAry(lSouObj.Items.Count - 1) As Object
+        lSouObj.Items.CopyTo(wAry, 0)
+        lDestObj.Items.AddRange(wAry)
     End Sub
 
     Public Shared Sub setCombo(ByVal lSouObj As ComboBox, ByVal lDestObj As DataGridViewComboBoxColumn)
-
+        Dim wAry(lSouObj.Items.Count - 1) As Object
+        lSouObj.Items.CopyTo(wAry, 0)
+        lDestObj.Items.AddRange(wAry)
     End Sub
 
     Public Shared Sub setCombo(ByVal lSouObj As ComboBox, ByVal lDestObj As ComboBox)
-
+        Dim wAry(lSouObj.Items.Count - 1) As Object
+        lSouObj.Items.CopyTo(wAry, 0)
+        lDestObj.Items.AddRange(wAry)
     End Sub
 
+    ''' <summary>
+    ''' The column's list is replaced by the items of lMode whose code, as a number, lies from
+    ''' lValF to lValT; the range is kept in prvValF / prvValT. An open edit in the grid is ended
+    ''' first, so its box does not keep the old list.
+    ''' </summary>
     Public Shared Sub setCombo(ByVal lMode As Integer, ByVal lGrid As DataGridView, ByVal lDestObj As DataGridViewComboBoxColumn, ByVal lValF As Double, ByVal lValT As Double)
-
+        Dim i As Integer
+        lGrid.EndEdit()
+        lDestObj.Items.Clear()
+        If codeAry(lMode) Is Nothing Then Exit Sub
+        With codeAry(lMode)
+            .prvValF = lValF
+            .prvValT = lValT
+            For i = 1 To .count
+                If Val(.value(0, i)) >= lValF AndAlso Val(.value(0, i)) <= lValT Then lDestObj.Items.Add(.codelist(i))
+            Next
+        End With
     End Sub
 
+    ''' <summary>
+    ''' As the grid form: the list becomes the items of lMode with codes from lValF to lValT.
+    ''' </summary>
     Public Shared Sub setCombo(ByVal lMode As Integer, ByVal lDestObj As ComboBox, ByVal lValF As Double, ByVal lValT As Double)
-
+        Dim i As Integer
+        lDestObj.Items.Clear()
+        If codeAry(lMode) Is Nothing Then Exit Sub
+        With codeAry(lMode)
+            .prvValF = lValF
+            .prvValT = lValT
+            For i = 1 To .count
+                If Val(.value(0, i)) >= lValF AndAlso Val(.value(0, i)) <= lValT Then lDestObj.Items.Add(.codelist(i))
+            Next
+        End With
     End Sub
 
     ''' <summary>
     ''' Unlike the other overloads, this one is an instance method and needs a comCode object.
     ''' </summary>
     Public Sub setCombo(ByVal lCombo As ComboBox, ByVal lComboStr As String)
-
+        ' lComboStr holds items joined by tabs, as getComboStringList gives them.
+        If Len(lComboStr) > 0 Then lCombo.Items.AddRange(Split(lComboStr, vbTab))
     End Sub
 
     Public Shared Sub setCombo(ByVal lMode As Integer, ByRef lObj As ComboBox)
-
+        lObj.Items.AddRange(genCodeAry(lMode))
     End Sub
 
     Public Shared Sub setComboClear(ByVal lMode As Integer, ByRef lObj As ComboBox)
-
+        lObj.Items.Clear()
+        lObj.Items.AddRange(genCodeAry(lMode))
     End Sub
 
     Public Shared Sub setCombo(ByVal lMode As Integer, ByRef lObj As DataGridViewComboBoxColumn)
-
+        lObj.Items.AddRange(genCodeAry(lMode))
     End Sub
 
     ''' <summary>
@@ -247,18 +310,64 @@ Public Class comCode
         Public itemcol As Collection
 
         Public Sub reNew(ByVal lcount As Integer)
-
+            ' Empties the list and sizes it for lcount items (1 to lcount).
+            count = 0
+            count2 = 0
+            curpos = 0
+            ReDim value(10, lcount)
+            ReDim codelist(lcount)
+            itemcol = New Collection
         End Sub
 
         Public Sub addItem(ByVal lKind As Integer, ByVal lCodeVal As String, ByVal lName As String, ByVal lParm1 As String, ByVal lParm2 As String, ByVal lParm3 As String)
             addItem(lKind, lCodeVal, lName, lParm1, lParm2, lParm3, "", "", "", "", "", "")
         End Sub
+        ''' <summary>
+        ''' Stores the item at count + 1 (value(0..10) = code, name, parm1..parm9), keys it by code
+        ''' in itemcol and adds its display text (fmt over the fields, "{0}-{1}" when empty) to
+        ''' codelist. A code already listed is dropped through the Collection key, which ignores
+        ''' case; curpos is the position of the code's item either way.
+        ''' </summary>
         Public Sub addItem(ByVal lKind As Integer, ByVal lCodeVal As String, ByVal lName As String, ByVal lParm1 As String, ByVal lParm2 As String, ByVal lParm3 As String, ByVal lParm4 As String, ByVal lParm5 As String, ByVal lParm6 As String, ByVal lParm7 As String, ByVal lParm8 As String, ByVal lParm9 As String)
-
+            Dim i As Integer
+            Dim w() As Object = {lCodeVal, lName, lParm1, lParm2, lParm3, lParm4, lParm5, lParm6, lParm7, lParm8, lParm9}
+            If itemcol Is Nothing Then reNew(50)
+            If itemcol.Contains(lCodeVal) Then
+                curpos = itemcol(lCodeVal)
+                Exit Sub
+            End If
+            count += 1
+            If count > UBound(value, 2) Then ReDim Preserve value(10, count + 50)
+            For i = 0 To 10
+                value(i, count) = w(i)
+            Next
+            itemcol.Add(count, lCodeVal)
+            curpos = count
+            addItemName(String.Format(IIf(Len(fmt) = 0, "{0}-{1}", fmt), w))
         End Sub
 
+        ''' <summary>
+        ''' As addItem, then the item moves up before every item whose field lKind (0 code, 1 name)
+        ''' sorts after its own; curpos is where it lands.
+        ''' </summary>
         Public Sub addItemSort(ByVal lKind As Integer, ByVal lCodeVal As String, ByVal lName As String, ByVal lParm1 As String, ByVal lParm2 As String, ByVal lParm3 As String)
-
+            Dim i, j As Integer
+            Dim w As String
+            Dim wCnt As Integer = count
+            addItem(lKind, lCodeVal, lName, lParm1, lParm2, lParm3)
+            If count = wCnt Then Exit Sub
+            For i = count To 2 Step -1
+                If value(lKind, i - 1) <= value(lKind, i) Then Exit For
+                For j = 0 To 10
+                    w = value(j, i) : value(j, i) = value(j, i - 1) : value(j, i - 1) = w
+                Next
+                w = codelist(i) : codelist(i) = codelist(i - 1) : codelist(i - 1) = w
+            Next
+            curpos = i
+            For j = i To count
+                itemcol.Remove(value(0, j))
+                itemcol.Add(j, value(0, j))
+            Next
         End Sub
 
         Public Sub addItemName(ByVal lName As String)
@@ -274,8 +383,20 @@ Public Class comCode
 
     End Class
 
+    ''' <summary>
+    ''' Lists the year-months (ROC year, yyyMM) from lKind years (at least 1) before lDefYm to as
+    ''' many after it, and selects lDefYm; 0 or less for lDefYm is this month.
+    ''' </summary>
     Public Shared Sub setYMCombo(ByVal lKind As Integer, ByVal lCombo As ComboBox, ByVal lDefYm As Integer)
-
+        Dim i, wMon As Integer
+        If lKind < 1 Then lKind = 1
+        If lDefYm <= 0 Then lDefYm = getNowDate() \ 100
+        wMon = (lDefYm \ 100) * 12 + lDefYm Mod 100 - 1
+        lCombo.Items.Clear()
+        For i = wMon - lKind * 12 To wMon + lKind * 12
+            lCombo.Items.Add(Format((i \ 12) * 100 + i Mod 12 + 1, "0"))
+        Next
+        lCombo.SelectedIndex = lKind * 12
     End Sub
 
     Public Shared Function checkCombo(ByVal lType As Integer, ByRef lCombo As ComboBox) As Integer
@@ -283,24 +404,61 @@ Public Class comCode
         Return checkCombo(lType, lCombo, lCombo.Text)
     End Function
 
+    ''' <summary>
+    ''' The position (from 1) of the first item whose name (lType 1) or code (any other lType)
+    ''' is that of lVal, split at "-" as getTextName / getCodeText do; 0 when none is.
+    ''' </summary>
     Public Shared Function checkCombo(ByVal lType As Integer, ByRef lCombo As ComboBox, ByVal lVal As String) As Integer
+        Dim i As Integer
+        For i = 0 To lCombo.Items.Count - 1
+            If lType = 1 AndAlso getTextName(lCombo.Items(i) & "") = getTextName(lVal) Then Return i + 1
+            If lType <> 1 AndAlso getCodeText(lCombo.Items(i) & "") = getCodeText(lVal) Then Return i + 1
+        Next
         Return 0
     End Function
 
+    ''' <summary>
+    ''' The cell's item that lVal names, matched as checkCombo does; "" when none is.
+    ''' </summary>
     Public Shared Function getCombo(ByVal lType As Integer, ByRef lCombo As DataGridViewComboBoxCell, ByVal lVal As String) As String
+        For Each wItem As Object In lCombo.Items
+            If lType = 1 AndAlso getTextName(wItem & "") = getTextName(lVal) Then Return wItem & ""
+            If lType <> 1 AndAlso getCodeText(wItem & "") = getCodeText(lVal) Then Return wItem & ""
+        Next
         Return ""
     End Function
 
     Public Shared Function getCombo(ByVal lType As Integer, ByRef lCombo As ComboBox, ByVal lVal As String) As String
-        Return ""
+        Dim i As Integer = checkCombo(lType, lCombo, lVal)
+        If i = 0 Then Return ""
+        Return lCombo.Items(i - 1) & ""
     End Function
 
+    ''' <summary>
+    ''' Field lType (0 code, 1 name, 2 to 10 parm1 to parm9) of each item of lMode, or the display
+    ''' items for another lType, joined by lTag; "" for a mode never read.
+    ''' </summary>
     Public Shared Function getComboList(ByVal lType As Integer, ByVal lMode As Integer, ByVal lTag As String) As String
-        Return New StringBuilder().ToString()
+        Dim wStr As New StringBuilder
+        Dim i As Integer
+        If codeAry(lMode) Is Nothing Then Return ""
+        With codeAry(lMode)
+            For i = 1 To .count
+                If i > 1 Then wStr.Append(lTag)
+                If lType >= 0 AndAlso lType <= 10 Then wStr.Append(.value(lType, i)) Else wStr.Append(.codelist(i))
+            Next
+        End With
+        Return wStr.ToString()
     End Function
 
     Public Shared Function getComboStringList(ByVal lCombo As ComboBox, ByVal lTag As String) As String
-        Return New StringBuilder().ToString()
+        Dim wStr As New StringBuilder
+        Dim i As Integer
+        For i = 0 To lCombo.Items.Count - 1
+            If i > 0 Then wStr.Append(lTag)
+            wStr.Append(lCombo.Items(i))
+        Next
+        Return wStr.ToString()
     End Function
 
     Public Shared Function getComboStringList(ByVal lCombo As ComboBox) As String
@@ -309,7 +467,8 @@ Public Class comCode
     End Function
 
     Public Shared Sub setCombo(ByVal lType As Integer, ByRef lCombo As ComboBox, ByVal lVal As String)
-
+        ' Selects the item checkCombo finds; a value not in the list leaves nothing selected.
+        lCombo.SelectedIndex = checkCombo(lType, lCombo, lVal) - 1
     End Sub
 
     Public Enum codeMode
