@@ -230,31 +230,26 @@ Public Class comCode
     ''' first, so its box does not keep the old list.
     ''' </summary>
     Public Shared Sub setCombo(ByVal lMode As Integer, ByVal lGrid As DataGridView, ByVal lDestObj As DataGridViewComboBoxColumn, ByVal lValF As Double, ByVal lValT As Double)
-        Dim i As Integer
         lGrid.EndEdit()
-        lDestObj.Items.Clear()
-        If codeAry(lMode) Is Nothing Then Exit Sub
-        With codeAry(lMode)
-            .prvValF = lValF
-            .prvValT = lValT
-            For i = 1 To .count
-                If Val(.value(0, i)) >= lValF AndAlso Val(.value(0, i)) <= lValT Then lDestObj.Items.Add(.codelist(i))
-            Next
-        End With
+        setComboRange(lMode, lDestObj.Items, lValF, lValT)
     End Sub
 
     ''' <summary>
     ''' As the grid form: the list becomes the items of lMode with codes from lValF to lValT.
     ''' </summary>
     Public Shared Sub setCombo(ByVal lMode As Integer, ByVal lDestObj As ComboBox, ByVal lValF As Double, ByVal lValT As Double)
+        setComboRange(lMode, lDestObj.Items, lValF, lValT)
+    End Sub
+
+    Private Shared Sub setComboRange(ByVal lMode As Integer, ByVal lItems As IList, ByVal lValF As Double, ByVal lValT As Double)
         Dim i As Integer
-        lDestObj.Items.Clear()
+        lItems.Clear()
         If codeAry(lMode) Is Nothing Then Exit Sub
         With codeAry(lMode)
             .prvValF = lValF
             .prvValT = lValT
             For i = 1 To .count
-                If Val(.value(0, i)) >= lValF AndAlso Val(.value(0, i)) <= lValT Then lDestObj.Items.Add(.codelist(i))
+                If Val(.value(0, i)) >= lValF AndAlso Val(.value(0, i)) <= lValT Then lItems.Add(.codelist(i))
             Next
         End With
     End Sub
