@@ -79,7 +79,7 @@ Partial Public Class comDB
                 gBcpUpdateSql &= "," & gBCPTable & "." & lColName & "=b." & lColName
             End If
             Select Case gBcpType(I)
-                Case 0 To 9
+                Case 0 To 9, 30 '日期也寫成文字 (bcpWriteRow), 不用前置長度
                     lTmpVal &= "0" & vbTab & "30" : gBCPLen += 5
                 Case 10 To 19
                     If gBcpDs.Columns(I).MaxLength > 0 Then
@@ -108,7 +108,7 @@ Partial Public Class comDB
             End Select
 
             If I = gBcpDs.Columns.Count - 1 Then
-                lTmpVal &= vbTab & """" & gBcpEndMk & """"
+                lTmpVal &= vbTab & """" & Replace(Replace(gBcpEndMk, vbCr, "\r"), vbLf, "\n") & """" '格式檔中的換行寫成 \r\n
             Else
                 lTmpVal &= vbTab & """" & gBcpFldMk & """"
             End If
@@ -320,7 +320,7 @@ L0:
     '判斷unicode
     Public Shared Function checkUnicode(ByVal lText As String) As Integer
         Dim lBig5 As String
-        If Not gCheckUnicode Then Return 0
+        If gCheckUnicode = 0 Then Return 0 'Not 1 為 -2 (真), 只看是否為 0
         If InStr(lText, "‧", vbTextCompare) > 0 Then Return -1 '與unicode不同
         lBig5 = gBigEncode.GetString(Encoding.Convert(Encoding.Unicode,
             gBigEncode, Encoding.Unicode.GetBytes(lText)))
@@ -367,7 +367,34 @@ L0:
         gBCPLen = lLen : gBcpTotCnt = FileLen(lBcpFile & ".txt") / (lLen + 1) : gBCPTable = lTable : gBcpFile = lBcpFile
         bcpShell()
     End Sub
+    'bcp 將 gBcpFile.txt 依 gBcpFile.fmt 載入 gBcpTableTmp, 由 .out 讀出筆數; BCPDUP 時再由暫存表換入 gBCPTable
     Public Shared Sub bcpShell()
+        On Error Resume Next
+        Dim xCmd As String, xLine As String, xCnt As Long = -1
+        If gBcpBuf.Length > 0 Then comIO.writeFileText(gBcpFileType, gBcpFile & ".txt", gBcpBuf.ToString, -1) : gBcpBuf.Clear()
+        gBcpBlockCnt = 0
+        If comIO.getFileLen(gBcpFile & ".txt") > IIf(gBcpFileType = 8, 3, 0) Then  'UTF-8 檔頭不算資料
+            xCmd = gBcpPath & "bcp.exe " & gBcpTableTmp & " in " & gBcpFile & ".txt -f " & gBcpFile & ".fmt -T -o " & gBcpFile & ".out -e " & gBcpFile & ".err"
+            If Len(gBcpSvrName) > 0 Then xCmd &= " -S " & gBcpSvrName
+            If Len(gBcpDBName) > 0 Then xCmd &= " -d " & gBcpDBName
+            If gBcpBatchSize > 0 Then xCmd &= " -b " & Format(gBcpBatchSize, "0")
+            If gBcpFileType = 8 Then xCmd &= " -C 65001"
+            comIO.killFile(gBcpFile & ".out")
+            If common.apShell(xCmd, True) = 0 Then writeLog("無法執行BCP指令 " & xCmd)
+            xLine = comIO.readFileText(gBcpFile & ".out")   '"N rows copied."
+            If InStr(xLine, " rows copied") > 0 Then xCnt = Val(Mid(xLine, InStrRev(xLine, vbLf, InStr(xLine, " rows copied")) + 1))
+            If xCnt < 0 OrElse InStr(xLine, "Error") > 0 Then gBcpErrCnt += 1 : writeLog("BCP沒有正常完成 " & xCmd & " " & xLine)
+            writeLog("bcp: " & Format(xCnt, "0") & " > " & gBcpTableTmp)
+        End If
+        If gBCPDup > 0 Then
+            '沒有載入時改以留下的 insert 寫入暫存表
+            If xCnt < 0 AndAlso gBcpSqlBuf.Length > 0 Then executeSql(gBcpDb, gBcpSqlBuf.ToString)
+            gBcpSqlBuf.Clear() : executeSqlCommit(gBcpDb)
+            xLine = getKeyWhere(10, gBCPTable)
+            gBcpDelCnt += executeSql(gBcpDb, "update " & gBCPTable & " set " & Mid(gBcpUpdateSql, 2) & " from " & gBcpTableTmp & " b where " & xLine)
+            executeSql(gBcpDb, "insert into " & gBCPTable & " select * from " & gBcpTableTmp & " b where not exists (select * from " & gBCPTable & " where " & xLine & ")")
+            executeSql(gBcpDb, "delete " & gBcpTableTmp)
+        End If
     End Sub
     '------------------------------------------------------------------------------
     Public Shared Sub bcpFinish()

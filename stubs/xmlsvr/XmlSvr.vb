@@ -234,6 +234,8 @@ Module XmlSvr
             xStmt = Regex.Replace(xStmt, "^\s*insert\s+(?!into\b)", "insert into ", cRE)
             xStmt = Regex.Replace(xStmt, "^\s*truncate\s+table\s+", "delete from ", cRE)
             xStmt = Regex.Replace(xStmt, "^\s*select\s+(.*?)\s+into\s+(\S+)\s+from\s", "create table $2 as select $1 from ", cRE)
+            'update T set T.a=b.a, ... from X b where ...: SQLite 的 set 欄名不帶表名
+            xStmt = Regex.Replace(xStmt, "^(\s*update\s+(\w+)\s+set\s)(.*?)(\sfrom\s)", Function(m) m.Groups(1).Value & Regex.Replace(m.Groups(3).Value, "\b" & m.Groups(2).Value & "\.", "", cRE) & m.Groups(4).Value, cRE)
             '放回字串常數
             xStmt = Regex.Replace(xStmt, ChrW(1) & "(\d+)" & ChrW(1), Function(m) xLit(CInt(m.Groups(1).Value)))
             xList.Add(xStmt)
