@@ -320,7 +320,7 @@ L0:
     '判斷unicode
     Public Shared Function checkUnicode(ByVal lText As String) As Integer
         Dim lBig5 As String
-        If gCheckUnicode = 0 Then Return 0 'Not 1 為 -2 (真), 只看是否為 0
+        If Not gCheckUnicode Then Return 0
         If InStr(lText, "‧", vbTextCompare) > 0 Then Return -1 '與unicode不同
         lBig5 = gBigEncode.GetString(Encoding.Convert(Encoding.Unicode,
             gBigEncode, Encoding.Unicode.GetBytes(lText)))

@@ -76,7 +76,7 @@ Public Class BulkTests
         '字在 Big5 之外的列 (呼叫端開啟 gCheckUnicode) 不進資料檔, 直接 insert
         WithBcp("BCPSVR=" & Setup.DbCon,
             Sub()
-                comDB.gCheckUnicode = 1
+                comDB.gCheckUnicode = True
                 Dim f As String = comDB.bcpGenFile("stl29", "", "").Replace("\", "/")
                 Write(82, "甲", "big5", 1)
                 Write(82, "한국", "uni", 2)
