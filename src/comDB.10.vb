@@ -364,7 +364,7 @@ L0:
     End Sub
     Public Shared Sub bcpShell(ByVal lTable As String, ByVal lBcpFile As String, ByVal lLen As Integer)
         On Error Resume Next
-        gBCPLen = lLen : gBcpTotCnt = FileLen(lBcpFile & ".txt") / (lLen + 1) : gBCPTable = lTable : gBcpFile = lBcpFile
+        gBCPLen = lLen : gBcpTotCnt = FileLen(lBcpFile & ".txt") / (lLen + 1) : gBCPTable = lTable : gBcpFile = lBcpFile : gBcpTableTmp = lTable
         bcpShell()
     End Sub
     'bcp 將 gBcpFile.txt 依 gBcpFile.fmt 載入 gBcpTableTmp, 由 .out 讀出筆數; BCPDUP 時再由暫存表換入 gBCPTable
@@ -386,7 +386,7 @@ L0:
             If xCnt < 0 OrElse InStr(xLine, "Error") > 0 Then gBcpErrCnt += 1 : writeLog("BCP沒有正常完成 " & xCmd & " " & xLine)
             writeLog("bcp: " & Format(xCnt, "0") & " > " & gBcpTableTmp)
         End If
-        If gBCPDup > 0 Then
+        If gBCPDup > 0 AndAlso gBcpTableTmp <> gBCPTable Then
             '沒有載入時改以留下的 insert 寫入暫存表
             If xCnt < 0 AndAlso gBcpSqlBuf.Length > 0 Then executeSql(gBcpDb, gBcpSqlBuf.ToString)
             gBcpSqlBuf.Clear() : executeSqlCommit(gBcpDb)

@@ -252,7 +252,9 @@ Partial Public Class comDB
             params(1) = " kind=" & Format(lKind, "") & " souconn=[" & lSouConn & "] destdb=" & Format(lDestDb, "") & " destconn=[" & lDestConn & "]  table=[" & lDestTable & "] sql=[" & lSql & "] "
             params(2) = ""
             params(3) = ""
-            rtn = Val(webQuery(lDestDb, 96, params, wbt))
+            Dim xRtn As String = webQuery(lDestDb, 96, params, wbt)
+            If InStr(xRtn, "#err#", CompareMethod.Text) > 0 Then setDBMsg(getCmdItem("#err#", xRtn))
+            rtn = Val(xRtn)
         Else
 
             Dim CN As New SqlClient.SqlConnection, CN2 As New SqlClient.SqlConnection
@@ -541,7 +543,7 @@ ErrHandler:
     End Sub
     Public Shared Function setDBMsg(lIdx As Integer, lErr As String) As String
         ' An index past the array stores nothing and returns lErr unchanged.
-        If lIdx > DBErrMsg2.Length Then Return lErr
+        If lIdx >= DBErrMsg2.Length Then Return lErr
         Dim K1 As String = lErr
         ' Keeps the text after the first ":", cuts before "System.Data." and two more characters,
         ' cuts at "於" and drops CR/LF. "SqlException: Invalid column name 'x'." becomes "Invalid

@@ -490,7 +490,7 @@ Partial Public Class comDB
                 lStr1 = lStr1 & "," & Format(mRow(0), "0")
             Next
             If Len(lStr1) > 0 Then
-                lStr2 = lPre & " " & lFldid & " in (" & Mid(lStr1, 2) & ") Then "
+                lStr2 = lPre & " " & lFldid & " in (" & Mid(lStr1, 2) & ") "
             Else
                 ' When no id matches, this condition replaces an empty "in ()", which SQL Server
                 ' does not accept.

@@ -238,7 +238,7 @@ Partial Public Class comDB
                     lTo = lFromV
                 End If
                 If Len(lTo) > 0 Then
-                    lRetS = lPre & " between N'" & lFromV & "' and N'" & lTo & "' " & lPos
+                    lRetS = lPre & " between N'" & lFromV & "' and N'" & lTo & "' "
                 ElseIf lType >= 10 Then
                     If lType = 22 AndAlso Len(lTo) = 0 Then
                         lFromV = lFromV & "-" & lFromV & "zzz"

@@ -564,6 +564,9 @@ L2:
     End Sub
     Public Shared Sub bcpInit()
         Dim xConn As String
+        If gBcpDb = 0 Then
+            gBcpDb = 1
+        End If
         xConn = DBSet(gBcpDb).connect
         xConn = getReplace(xConn, ";", " ")
 
@@ -581,9 +584,6 @@ L2:
                 gBcpBatchSize = 1000
         End Select
 
-        If gBcpDb = 0 Then
-            gBcpDb = 1
-        End If
         gBcpSvrName = Trim(getCmdAssign("BCPSVR"))
         gBcpDBName = Trim(getCmdAssign("BCPDB"))
         gBcpPath = Trim(getCmdAssign("BCPPATH"))
@@ -648,7 +648,7 @@ L2:
         ' first.
         gBcpPreSql = lSql
         If Len(gBcpPreSql) > 0 Then
-            executeSqlSelf(gBcpPreSql)
+            executeSql(gBcpPreSql)
         End If
         If gBcpDb = 0 Then
             gBcpDb = 1

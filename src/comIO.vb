@@ -583,7 +583,7 @@ L_END:
             common.writeLog("無法下載檔案(" & lFtpUrl & ":" & lPath & ":" & lFile & ")" & ex.ToString)
         End Try
         ' This path is returned even when the download failed. A failure shows only in the log.
-        Return lPath & lFptFile
+        Return lPath & lFile
     End Function
     Public Shared Function ftpDownLoad(ByVal lFtpUrl As String, ByVal lDir As String, ByVal lFptPath As String, ByVal lFtpUid As String, ByVal lFtpPwd As String) As String()
         Dim ldown() As String

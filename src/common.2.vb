@@ -101,6 +101,7 @@ Partial Public Class common
                 nCode = CInt(Val(Mid(sCode, 3, Len(sCode) - 3)))
                 sChar = ChrW(nCode)
                 lText = getReplace(lText, sCode, sChar)
+                nStart = nStart - 1
             End If
             nStart = nStart + 2
         Loop
@@ -116,6 +117,7 @@ Partial Public Class common
                 nCode = CInt(Val(Mid(sCode, 1, Len(sCode) - 1)))
                 sChar = ChrW(nCode)
                 lText = getReplace(lText, sCode, sChar)
+                nStart = nStart - 1
             End If
             nStart = nStart + 2
         Loop

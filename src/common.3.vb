@@ -95,7 +95,7 @@ Partial Public Class common
         If Len(Trim(lData)) = 0 Then Exit Sub
         sPgmValueMark(lIdx) = -1
         sPgmData(lIdx) = lData
-        If sPgmMark = 0 And lIdx < 5 Then
+        If sPgmMark = 0 And lIdx <= 5 Then
             lSql = "select top(1) * from stl25 where userid='" & Replace(sUserid, "'", "''") & "' and funid='" & Replace(lFile, "'", "''") & "' order by trsdate desc,trstime desc"
             If comDB.tableOpen(1, 51, lSql, "stl25") <> 0 Then
                 lStatus = 1

@@ -129,6 +129,7 @@ Partial Public Class common
 
             End Select
         Next
+        If Len(s) > 0 Then sysDecodeAssign(m, s)
 
         ' Defaults are filled only while slot 0 is empty, so values set earlier are kept.
         If Len(comDB.sPassParm(0)) = 0 Then

@@ -92,7 +92,7 @@ Partial Public Class common
                     Else
                         lRtn = Format(ffTmp, lFormat)
                     End If
-                    If PlusSign Then
+                    If PlusSign And Mid(lFormat, 1, 1) <> "s" Then
                         If ffTmp < 0 Then
                             If Not InStr(lRtn, "-") > 0 Then
                                 If Not InStr(lRtn, "(") > 0 Then

@@ -420,7 +420,7 @@ L0:
             tStr = tStr & ",indates=" & Format(lIndates, "0") & _
             ",intimes=" & Format(lInTimes, "0")
         End If
-        tStr = tStr & " where  userid='" & Replace(sorgUserid, "'", "''") & "' "
+        tStr = tStr & " where  userid='" & Replace(sUserid, "'", "''") & "' "
         tStr = tStr & " and pgmid='" & Replace(lPgmid, "'", "''") & "' "
         If lKind <> 2 Then
             tStr = tStr & " and indates = " & Format(lIndates, "0")

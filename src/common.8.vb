@@ -347,7 +347,7 @@ Partial Public Class common
                 sQuerys = sQuerys & " or ( sendkind in (8) ))"
                 sQuerys = sQuerys & " and ((senddt =" & Format(gMessageReadDate, "0") & " and sendtime>=" & Format(gMessageReadTime, "0") & ")"
                 sQuerys = sQuerys & " or (senddt >" & Format(gMessageReadDate, "0") & "))"
-                sQuerys = sQuerys & " union select count(*)  from stl12 where msgkind in (1) and grpid in (" & gGrpList & ")"
+                sQuerys = sQuerys & " union all select count(*)  from stl12 where msgkind in (1) and grpid in (" & gGrpList & ")"
                 sQuerys = sQuerys & " and msgdt*10000.0+msgtime>=" & Format(gMessageReadDate * 10000.0 + gMessageReadTime, "0")
                 sQuerys = sQuerys & " and vlddt*10000.0+vldtime>" & Format(sDate * 10000.0 + Format(Now(), "HHmm"), "0")
                 sQuerys = sQuerys & " order by 1 desc "

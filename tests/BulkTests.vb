@@ -46,12 +46,17 @@ Public Class BulkTests
         Assert.Equal(-1, comDB.bulkCopy(1, 1, 1, "d7copy", sql & " and word2<>'b'"))
         Assert.Equal({"77|甲|a|1", "77|甲|c|1"}, Rows("select * from d7copy order by word2"))
         Assert.Equal(0, comDB.bulkCopy(0, 1, 1, "d7copy", "select * from nosuchtable"))
+        Assert.Contains("nosuchtable", comDB.getDBMsg())
     End Sub
 
     <Fact>
     Public Sub D8_BcpRoute()
         WithBcp("BCPSVR=" & Setup.DbCon & " BCPBAT=2",
             Sub()
+                '第一次的 bcp 呼叫 (gBcpDb 還是 0) 也讀到設定
+                comDB.gBcpDb = 0
+                comDB.bcpInit()
+                Assert.Equal(Setup.DbCon, comDB.gBcpSvrName)
                 Dim f As String = comDB.bcpGenFile("stl29", Setup.WorkFile("d8"), "")
                 Assert.Equal(Setup.WorkFile("d8"), f)
                 '格式檔: 版本, 欄數, 每欄一行 (順序 型態 前置長度 長度 "結束字元" 伺服器欄序 欄名 定序)
@@ -68,6 +73,16 @@ Public Class BulkTests
                 comDB.bcpFinish()
                 Assert.Equal(Enumerable.Range(1, 7).Select(Function(i) "81|甲|w" & i & "|" & i).ToArray, Rows("select * from stl29 where kinds=81 order by cnt"))
                 Assert.Equal(0, comDB.gBcpErrCnt)
+                '指定表格的 bcpShell 載入該表格
+                f = comDB.bcpGenFile("stl29", Setup.WorkFile("d8c"), "")
+                Write(81, "乙", "t2", 8)
+                comDB.executeSql("create table d8copy (kinds int, word1 nvarchar(100), word2 nvarchar(100), cnt int)")
+                comDB.bcpShell("d8copy", f, 0)
+                Assert.Equal({"81|乙|t2|8"}, Rows("select * from d8copy"))
+                Assert.Empty(Rows("select * from stl29 where kinds=81 and cnt=8"))
+                '前置 SQL 建的表格, 格式檔就有它的欄位
+                f = comDB.bcpGenFile("d8new", Setup.WorkFile("d8n"), "create table d8new (id int, nm nvarchar(10))")
+                Assert.Equal("2", IO.File.ReadAllLines(f & ".fmt")(1))
             End Sub)
     End Sub
 

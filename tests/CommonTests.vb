@@ -36,6 +36,16 @@ Public Class CommonTests
         common.sysDecodeAssign("uorg", "A01")
         common.sysDecodeAssign("UORG", "")
         Assert.Equal("A01", common.sUserOrg)
+        '命令列最後一項 (sCommandPlus 結尾沒有空白) 也要指定
+        Dim keep As String = common.sCommand
+        Try
+            common.sCommandMark = 0
+            common.sCommandPlus = " uid=plususer"
+            common.getDecodeCmd()
+            Assert.Equal("plususer", common.sUserid)
+        Finally
+            common.sCommandPlus = "" : common.sCommand = keep : common.sUserid = "tester"
+        End Try
     End Sub
 
     <Fact>
@@ -52,6 +62,7 @@ Public Class CommonTests
         Assert.Equal(" k=1", common.hideParm2(" uid=x dbmode=3 dbcon='http://h/x' pgmnm='abc' sql='select 1' k=1"))
         Assert.Equal("a<b > A", common.getHtmlText("a&amp;lt;b $$gt; &#65;"))
         Assert.Equal("x中y", common.setChangeUnicode("x&#20013;y"))
+        Assert.Equal("A中文B中文", common.setChangeUnicode("A&#20013;&#25991;B&h4E2D;&h6587;"))
         Assert.Equal("plain", common.setChangeUnicode("plain"))
     End Sub
 
@@ -141,6 +152,7 @@ Public Class CommonTests
         Assert.Equal("1,234.50", common.setFormat("1234.5", "#,##0.00"))
         Assert.Equal("1,234", common.setFormat(1234, "#,##0"))
         Assert.Equal("-3.5", common.setFormat(-3.5, "#0.0"))
+        Assert.Equal("(-)   1,234", common.setFormat("-1234", "s##,###,##0"))
         Assert.Equal("  7", common.setFormat(CObj(7), "##0"))
         Assert.Equal("12%", common.setFormat("12", "", "%", "##0"))
         Assert.Equal("abc", common.setFormat("abc", "@@@@@@"))

@@ -183,7 +183,17 @@ Public Class DatabaseTests
         Assert.Equal(-1, comDB.alterTable(9, t, "", 0, 0))
         comDB.clearTempTable(1)
         Assert.Equal(0, comDB.alterTable(9, t, "", 0, 0))
-        comDB.clearTempM02Proc()
+        'stm02 只清掉 fldid>1000000000 的列
+        comDB.executeSql("create table stm02 (fldid bigint)")
+        comDB.executeSql("insert into stm02 values (5),(1000000001),(2000000000)")
+        Dim pgm As String = common.gPgmId
+        common.gPgmId = "d9t"
+        Try
+            comDB.clearTempM02Proc()
+        Finally
+            common.gPgmId = pgm
+        End Try
+        Assert.Equal({5L}, Setup.Query("select fldid from stm02").Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
     End Sub
 
     <Fact>

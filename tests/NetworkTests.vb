@@ -170,7 +170,7 @@ Public Class NetworkTests
         Assert.Equal(-1, comIO.ftpUpload(ftpUrl, f, "fu", "fp"))
         Assert.Equal("ftp text 中文", IO.File.ReadAllText(IO.Path.Combine(ftpDir, "f4.txt")))
         Dim dl As String = Setup.WorkFile("f4dl")
-        Assert.Equal(dl & "\f4.txt", comIO.ftpDownLoadFile(ftpUrl, "f4.txt", dl, "got.txt", "fu", "fp", 0))
+        Assert.Equal(dl & "\got.txt", comIO.ftpDownLoadFile(ftpUrl, "f4.txt", dl, "got.txt", "fu", "fp", 0))
         Assert.Equal("ftp text 中文", comIO.readFileTextBig(IO.Path.Combine(dl, "got.txt"), ""))
         Dim all() As String = comIO.ftpDownLoad(ftpUrl, "", Setup.WorkFile("f4all"), "fu", "fp")
         Assert.Contains("f4.txt", all)

@@ -58,6 +58,9 @@ Public Class ProgramTests
         Assert.Equal(" k=v", IO.File.ReadAllText(Setup.WorkFile("c12_file.wrk")))
         common.sPgmValueMark(7) = 0
         Assert.Equal("v", common.getPgmValue(7, "c12", "file", "k"))
+        common.setPgmValue(5, "c12five", " s=5")
+        common.sPgmValueMark(5) = 0
+        Assert.Equal("5", common.getPgmValue(5, "c12five", "s"))
     End Sub
 
     <Fact>
@@ -102,7 +105,12 @@ Public Class ProgramTests
     Public Sub C16_LoginAndLogoutRecords()
         Dim inRow As String = "select * from stl06 where userid='tester' and pgmid='' and intimes=" & common.sLoginTime
         Assert.Equal(0L, Setup.Query(inRow).Rows(0)("outtimes"))
-        common.setLogout()
+        common.sorgUserid = "boss"
+        Try
+            common.setLogout()
+        Finally
+            common.sorgUserid = "tester"
+        End Try
         Assert.True(Setup.Query(inRow).Rows(0)("outtimes") > 0)
         common.insertLog("c16pgm", 1130307, 90000, 0, "v1")
         common.updateLog(2, "c16pgm", 1130308, 100000, 110000)
@@ -134,12 +142,14 @@ Public Class ProgramTests
                 comDB.executeSql("insert into stn11 (sendkind,senddt,sendtime,sendseq,recmail,subject) values (2," & common.sDate & ",1000" & i & "," & i & ",'tester',N'hello " & i & "')")
             Next
             comDB.executeSql("insert into stl12 (msgkind,grpid,content1) values (99,5,'')")
-            comDB.executeSql("insert into stl12 (msgkind,grpid,msgdt,msgtime,senduser,rmk1,vlddt,vldtime) values (1,5," & common.sDate & ",900,'adm',N'notice',1991231,2359)")
-            Assert.Equal("訊息(3)", common.readMessageCnt())
+            For i As Integer = 1 To 2
+                comDB.executeSql("insert into stl12 (msgkind,grpid,msgdt,msgtime,senduser,rmk1,vlddt,vldtime) values (1,5," & common.sDate & ",90" & i & ",'adm',N'notice',1991231,2359)")
+            Next
+            Assert.Equal("訊息(4)", common.readMessageCnt())
             Assert.Equal("0,5", common.gGrpList)
             Assert.Equal(1, Setup.Query("select * from stl06 where pgmid='msglog'").Rows.Count)
             Dim msg As String = common.readMessage()
-            Assert.StartsWith("公告(1 件), 訊息(2 件)", msg)
+            Assert.StartsWith("公告(2 件), 訊息(2 件)", msg)
             Assert.Contains("hello 2", msg)
             Assert.Contains("notice", msg)
         Finally

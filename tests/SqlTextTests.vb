@@ -29,6 +29,7 @@ Public Class SqlTextTests
             Assert.Equal("slot text", comDB.getDBMsg(idx))
             Assert.Equal("Invalid column name 'x'.", comDB.getDBMsg(0))
             Assert.Equal("e: far", comDB.setDBMsg(400, "e: far"))
+            Assert.Equal("e: edge", comDB.setDBMsg(301, "e: edge"))
             comDB.DBErrIdx = 298
             comDB.setDBMsgIdx()
             comDB.setDBMsgIdx()
@@ -48,10 +49,15 @@ Public Class SqlTextTests
         Assert.Equal("  and (code=N'A' or code=N'B''C') ", comDB.getDefSqlParseItem(2, " and", "code", "A,B'C"))
         Assert.Equal("", comDB.getDefSqlParse(2, " and", "code", ""))
         Assert.Equal(" and code between N'A' and N'C' ", comDB.getSqlRange(2, " and code", "A", "C", ""))
+        Assert.Equal(" and (name between N'A' and N'C') ", comDB.getSqlRange(2, "and (name", "A", "C", ")"))
         Assert.Equal(" and amt between 5 And 5 ", comDB.getSqlRange(0, " and amt", "5", "", ""))
         Assert.Equal("", comDB.getSqlRange(0, " and amt", " ", "", ""))
         Assert.Equal("  and (amt=100) ", comDB.getSqlSpcRange(0, " and", "amt", "100-", "", ""))
         Assert.Equal("", comDB.getSqlSpcRange(0, " and", "amt", " ", "", ""))
+        '非數字: 由代碼表找出 id
+        comDB.executeSql("create table d13spc (id int, nm nvarchar(10))")
+        comDB.executeSql("insert into d13spc values (11,N'ab1'),(12,N'ab2'),(13,N'cd')")
+        Assert.Equal("and id in (11,12) ", comDB.getSqlSpcRange(0, "and", "id", "ab", "select id from d13spc", "nm"))
         Assert.Equal(" between 1200 And 1299 ", comDB.getDefSqlRange(1, "1200", 4))
         Assert.Equal(" between 123400 And 123499 ", comDB.getDefSqlRange(11, "123456", 2))
         Assert.Equal(" =1234", comDB.getDefSqlRange(21, "1234", 4))

@@ -230,7 +230,11 @@ Module XmlSvr
                 xStmt = Regex.Replace(xStmt, "\bselect(\s+distinct)?\s+top\s*(?:\(\s*(\d+)\s*\)|(\d+))", "select$1", cRE)
                 xStmt = RTrim(xStmt) & " limit " & xTop.Groups(2).Value & xTop.Groups(3).Value
             End If
+            'delete top (n) from T where ... -> rowid 取前 n 筆
+            xStmt = Regex.Replace(xStmt, "^\s*delete\s+top\s*\(\s*(\d+)\s*\)\s+from\s+(\S+)(.*)$", "delete from $2 where rowid in (select rowid from $2$3 limit $1)", cRE)
             xStmt = Regex.Replace(xStmt, "^\s*delete\s+(?!from\b)", "delete from ", cRE)
+            'like 'st[mw]02' 的字元集合: SQLite 的 like 沒有, 改用 glob
+            xStmt = Regex.Replace(xStmt, "\blike\s+" & ChrW(1) & "(\d+)" & ChrW(1), Function(m) If(xLit(CInt(m.Groups(1).Value)).Contains("["), "glob " & xLit(CInt(m.Groups(1).Value)).Replace("%", "*").Replace("_", "?"), m.Value), cRE)
             xStmt = Regex.Replace(xStmt, "^\s*insert\s+(?!into\b)", "insert into ", cRE)
             xStmt = Regex.Replace(xStmt, "^\s*truncate\s+table\s+", "delete from ", cRE)
             xStmt = Regex.Replace(xStmt, "^\s*select\s+(.*?)\s+into\s+(\S+)\s+from\s", "create table $2 as select $1 from ", cRE)
@@ -513,8 +517,7 @@ Module XmlSvr
             runNon("insert into " & xTable & " (" & String.Join(",", xCols.GetRange(0, xCnt)) & ") select * from (" & xSel & ")", xParm)
             Return "-1"
         Catch ex As Exception
-            Console.Error.WriteLine("bulkcopy: " & ex.Message)
-            Return "0"
+            Return errText(ex.Message)
         End Try
     End Function
 End Module
