@@ -233,7 +233,7 @@ Partial Public Class common
                     End If
                 End If
             End If
-            If nFree < 10000000 Then
+            If nFree <= 1000000000 Then
                 sWorkPath = Trim(Environ("TEMP"))
                 If Len(Trim(sWorkPath)) = 0 Then
                     sWorkPath = Trim(Environ("TMP"))

@@ -39,7 +39,7 @@ Partial Public Class common
                     End If
                 End If
                 If Len(s) > xlen + 5 Then
-                    s = Mid(s, xlen + 5)
+                    s = Mid(s, xlen + 6)
                     Clipboard.SetText(s, TextDataFormat.Text)
                 Else
                     Clipboard.Clear()

@@ -251,7 +251,7 @@ Partial Public Class common
             End If
             If timestamp > 0 Then
                 If timestamp < lDate Then
-                    If Len(Dir(getWorkPath() & tFile)) > 0 Then
+                    If System.IO.File.Exists(getWorkPath() & tFile) Then
                         Kill(getWorkPath() & tFile)
                     End If
                 End If
@@ -617,7 +617,7 @@ L0:
         Select Case lDataCnt
             Case 1000 To 10000
                 tText.Append(" 大量千筆 ")
-            Case Is >= 100000
+            Case Is > 10000
                 tText.Append(" 大量萬筆 ")
         End Select
         Select Case lTime

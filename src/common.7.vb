@@ -29,8 +29,8 @@ Partial Public Class common
         If lDBIdx = 0 Then
             lDBIdx = 1
         End If
-        ' The flag is set to 1 while this log is written, and the saved value is put back after
-        ' the commit.
+        ' The flag is set to 1 while this log is written, and the saved value is put back whenever
+        ' the Sub ends.
         wpgmmk = gSPLogMark
         gSPLogMark = 1
         If Len(gchgUserid) > 0 Then '分身功能
@@ -47,8 +47,10 @@ Partial Public Class common
                 OrElse InStr(lText, "死結") > 0 _
                 OrElse InStr(lText, "err:") > 0 Then  '若有處裡發生問題
                     ' The same curSql as the last alert sends no second mail, and this text is
-                    ' then not written to stl07 either, because the Sub exits here.
-                    If gPrvLogSql = curSql Then '避免重複內容的報表直接跳出
+                    ' then not written to stl07 either, because the Sub exits here. Before the
+                    ' first alert gPrvLogSql is unset and matches nothing.
+                    If gPrvLogSql IsNot Nothing AndAlso gPrvLogSql = curSql Then '避免重複內容的報表直接跳出
+                        gSPLogMark = wpgmmk
                         Exit Sub
                     End If
                     gPrvLogSql = curSql & ""
@@ -58,6 +60,7 @@ Partial Public Class common
             End If
         End If
         If gPrvLogText = lText Then '避免存入相同的log內容
+            gSPLogMark = wpgmmk
             Exit Sub
         End If
         gPrvLogText = lText
@@ -95,6 +98,7 @@ Partial Public Class common
         Exit Sub
 99999:
         ' Any error is written to a file with a random name instead of raising.
+        gSPLogMark = wpgmmk
         writeFileText(getRandom(7) & ".log", "writelogitem:" & Err.Description)
     End Sub
     Public Shared Sub writeScreenLog(ByVal lForm As Form)

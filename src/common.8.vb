@@ -306,7 +306,10 @@ Partial Public Class common
                         If sD10Grpid > 0 Then
                             sQuerys = "select userid from std10 where 1=1 " & getSqlRange(11, " and userid", Trim(MyRow("content1")), "", "")
                             If tableOpenNoErr(1, 93, sQuerys, "") Then
-                                gGrpList = gGrpList & "," & Format(MyRow("grpid"), "0")
+                                '限定使用者範圍的群組, 目前使用者須在範圍內
+                                If tableGetSource(93).Select("userid='" & Replace(sUserid, "'", "''") & "'").Length > 0 Then
+                                    gGrpList = gGrpList & "," & Format(MyRow("grpid"), "0")
+                                End If
                             End If
                         End If
                     Else

@@ -86,9 +86,9 @@ Partial Public Class common
     End Sub
 
     'format year
-    Public Shared Function getDateFormat(ByVal lDate As Integer) As Integer
+    Public Shared Function getDateFormat(ByVal lDate As Integer) As String
         Dim yy, mm As Integer
-        Dim retDate As Integer
+        Dim retDate As String
         Dim wtDate As Integer
 
         ' Subtracting 19110000 turns a Gregorian yyyymmdd into a yyymmdd whose year counts from
@@ -122,7 +122,7 @@ Partial Public Class common
         If IsDate(VB.Format(wtDate + 19110000, "0000/00/00")) Then
             retDate = VB.Format(wtDate + 19110000, "0000/00/00")
         Else
-            retDate = Format(Val(VB.Right(wtDate, 4)), "#00/00") & "/" & Format(Val(VB.Mid(wtDate, 1, Len(wtDate) - 4)) + 1911, "0000")
+            retDate = Format(Val(VB.Right(wtDate, 4)), "#00/00") & "/" & Format(Val(VB.Mid(wtDate, 1, Len(CStr(wtDate)) - 4)) + 1911, "0000")
         End If
         getDateFormat = retDate
     End Function
@@ -177,10 +177,11 @@ Partial Public Class common
         Dim lRet As String
 
         lRet = lParm
-        ' Quotes become "|" and both password and user id spellings are rewritten to space-led
-        ' forms first, so the removals below find " key=value" for every spelling.
+        ' Quotes become "|" and the ";password=", ";pwd=" and "user id=" spellings are rewritten to
+        ' space-led forms first, so the removals below find " key=value" for every spelling.
         lRet = getReplace(lRet, """", "|")
         lRet = getReplace(lRet, ";password=", " password=")
+        lRet = getReplace(lRet, ";pwd=", " pwd=")
         lRet = getReplace(lRet, "user id=", " userid=")
         ' Each removal drops the key together with the value getCmdItem reads for it.
         lRet = getReplace(lRet, " DUID=" & getCmdItem("DUID", lRet), "")

@@ -206,7 +206,9 @@ exitpoint:
                 If Len(Trim(lOrgQxe)) = 0 Then
                     Return ""
                 End If
-                If gDefPwdMark = 10 Or lKind = 10 Then
+                '指定的加密法優先, kind 1 才用預設加密法 gDefPwdMark
+                If lKind = 1 Then lKind = gDefPwdMark
+                If lKind = 10 Then
                     'do shift key encrypt
                     lx = Rnd() * 99 Mod 6 + 1
                     lrec = "@" & Format(lx, 0)
@@ -221,27 +223,27 @@ exitpoint:
                         End Select
                     Next
                     ls = lrec
-                ElseIf gDefPwdMark = 21 Or lKind = 21 Then
+                ElseIf lKind = 21 Then
                     ls = getEncryptAes(lCenter, "")
                     If Len(ls) > 0 Then
                         ls = "~" & ls
                     End If
-                ElseIf gDefPwdMark = 25 Or lKind = 25 Then
+                ElseIf lKind = 25 Then
                     ls = getEncrypt(lCenter, "")
                     If Len(ls) > 0 Then
                         ls = "$" & ls
                     End If
-                ElseIf gDefPwdMark = 26 Or lKind = 26 Then
+                ElseIf lKind = 26 Then
                     ls = getEncryptSha(lCenter)
                     If Len(ls) > 0 Then
                         ls = "|" & ls
                     End If
-                ElseIf gDefPwdMark = 27 Or lKind = 27 Then
+                ElseIf lKind = 27 Then
                     ls = getEncryptSha2(lCenter)
                     If Len(ls) > 0 Then
                         ls = "*" & ls
                     End If
-                ElseIf gDefPwdMark = 20 Or lKind = 20 Then
+                ElseIf lKind = 20 Then
                     Dim lChar As String
                     lChar = "calrimexCALRIMEX8168firstOnepeople521012sucessfuAbccdeGHIJKLMNopQrRStUV"
                     lrec = "#"

@@ -43,6 +43,12 @@ Public Class CommonTests
             common.sCommandPlus = " uid=plususer"
             common.getDecodeCmd()
             Assert.Equal("plususer", common.sUserid)
+            '剪貼簿: 五位長度 + 內容, 其餘留在剪貼簿
+            System.Windows.Forms.Clipboard.SetText("00010 uid=clipuREST")
+            common.sCommandMark = 0 : common.sCommandPlus = " CLP=1"
+            common.getDecodeCmd()
+            Assert.Equal("clipu", common.sUserid)
+            Assert.Equal("REST", System.Windows.Forms.Clipboard.GetText())
         Finally
             common.sCommandPlus = "" : common.sCommand = keep : common.sUserid = "tester"
         End Try
@@ -59,6 +65,7 @@ Public Class CommonTests
                      " d=" & (today.Year - 1912) & " e=" & Roc(today) & " f=" & dt1 & " g=[x]", rtn)
         Assert.Equal(" a=1 b=2", common.setHideUserid(" a=1 duid=u1 dpwd=p1 pwd=x clp=1 b=2"))
         Assert.Equal(" id=x mode=3 con='h'", common.hideParm(" uid=x dbmode=3 dbcon='h' DPWD=secret"))
+        Assert.DoesNotContain("secret", common.hideParm(" dbcon='server=h;uid=sa;pwd=secret;database=d' k=1"))
         Assert.Equal(" k=1", common.hideParm2(" uid=x dbmode=3 dbcon='http://h/x' pgmnm='abc' sql='select 1' k=1"))
         Assert.Equal("a<b > A", common.getHtmlText("a&amp;lt;b $$gt; &#65;"))
         Assert.Equal("x中y", common.setChangeUnicode("x&#20013;y"))
@@ -86,6 +93,12 @@ Public Class CommonTests
         Assert.Equal(stored, common.getQxeEncode(20, "pw"))
         Assert.Equal(-1, common.getCheckQxe(0, "u", stored, "pw"))
         Assert.Equal(0, common.getCheckQxe(0, "u", stored, "px"))
+        common.gDefPwdMark = 25
+        Try
+            Assert.Equal(-1, common.getCheckQxe(0, "u", stored, "pw"))
+        Finally
+            common.gDefPwdMark = 0
+        End Try
         Assert.Equal(-1, common.getCheckQxe(0, "u", common.getQxeEncode(25, "pw"), "pw"))
         Assert.Equal(-1, common.getCheckQxe(0, "u", common.getQxeEncode(10, "pw"), "pw"))
         Assert.Equal("pw", common.getPwdEncode(2, common.getPwdEncode(10, "pw")))
@@ -157,6 +170,7 @@ Public Class CommonTests
         Assert.Equal("12%", common.setFormat("12", "", "%", "##0"))
         Assert.Equal("abc", common.setFormat("abc", "@@@@@@"))
         Assert.Equal("113/03/07", common.setFormat("1130307", "#00/00/00"))
+        Assert.Equal("2024/02/29", common.getDateFormat(20240200))
         Assert.Equal("一百二十三", common.setFormat("123", "#NC1"))
         Assert.Equal("x", common.setFormat("x", ""))
         Assert.Equal("12", common.setFormatTrim("12", "#####"))
@@ -274,9 +288,11 @@ Public Class CommonTests
         Assert.Matches("^[A-Za-z1-9]{6}$", common.getRandom(80))
         Assert.InRange(common.getRandomInt(), 0, 79999)
         comIO.writeFileText(Setup.WorkFile("kfp1.tmp"), "x")
+        comIO.writeFileText(Setup.WorkFile("kfp2.tmp"), "x")
         common.killFileProc("kfp*.tmp", common.sDate - 1)
         Assert.True(IO.File.Exists(Setup.WorkFile("kfp1.tmp")))
         common.killFileProc("kfp*.tmp", common.sDate + 1)
         Assert.False(IO.File.Exists(Setup.WorkFile("kfp1.tmp")))
+        Assert.False(IO.File.Exists(Setup.WorkFile("kfp2.tmp")))
     End Sub
 End Class

@@ -87,6 +87,7 @@ Public Class ProgramTests
     Public Sub C15_Logging()
         common.writeLog("c15 text")
         common.writeLog("c15 text")
+        Assert.Equal(0, common.gSPLogMark)
         Assert.Equal(1, Setup.Query("select * from stl07 where userid='tester' and content1 like '%c15 text%'").Rows.Count)
         common.writeLogItem(1, "c15 item", "u15", "p15")
         Assert.Equal(1, Setup.Query("select * from stl07 where userid='u15' and pgmid='p15' and content1='c15 item'").Rows.Count)
@@ -95,6 +96,14 @@ Public Class ProgramTests
         common.writeSqlLog("p15", "u15", "f1", 1500, 70, "select   1")
         Assert.Equal(" 功能=f1 筆數=1500 時間=70.0 大量千筆  超時分  指令=[select 1] ",
                      Setup.Query("select content1 from stl07 where pgmid='p15#f1'").Rows(0)(0))
+        Dim unit As Integer = common.sUnitMode
+        common.sUnitMode = 1 : common.curSql = "" : common.gPrvLogSql = Nothing
+        Try
+            common.writeLogItem("err: c15 alert")
+        Finally
+            common.sUnitMode = unit
+        End Try
+        Assert.Equal(1, Setup.Query("select * from stl07 where content1 like '%c15 alert%'").Rows.Count)
         common.sysStdMsg("E000", "c15 message")
         Assert.Equal(1, Setup.Query("select * from stl07 where content1='c15 message'").Rows.Count)
         Assert.Matches("^a>[0-9:]{8} [0-9]{3}$", common.timeCounter(0, "a"))
@@ -142,6 +151,10 @@ Public Class ProgramTests
                 comDB.executeSql("insert into stn11 (sendkind,senddt,sendtime,sendseq,recmail,subject) values (2," & common.sDate & ",1000" & i & "," & i & ",'tester',N'hello " & i & "')")
             Next
             comDB.executeSql("insert into stl12 (msgkind,grpid,content1) values (99,5,'')")
+            '只限 1001-1009 的群組, tester 不在其中
+            comDB.executeSql("insert into std10 (userid,username) values ('1002',N'c18')")
+            comDB.executeSql("insert into stl12 (msgkind,grpid,content1) values (99,6,'1001-1009')")
+            common.sD10Grpid = 1
             For i As Integer = 1 To 2
                 comDB.executeSql("insert into stl12 (msgkind,grpid,msgdt,msgtime,senduser,rmk1,vlddt,vldtime) values (1,5," & common.sDate & ",90" & i & ",'adm',N'notice',1991231,2359)")
             Next
@@ -153,7 +166,7 @@ Public Class ProgramTests
             Assert.Contains("hello 2", msg)
             Assert.Contains("notice", msg)
         Finally
-            common.gMessageMk = 0
+            common.gMessageMk = 0 : common.sD10Grpid = 0
         End Try
     End Sub
 End Class
