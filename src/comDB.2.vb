@@ -143,7 +143,7 @@ Partial Public Class comDB
                                             Case FieldCls.wkCls.adNumeric, FieldCls.wkCls.adInteger
                                                 zrow(f) = 0
                                             Case FieldCls.wkCls.adDate
-                                                zrow(f) = New Date(19110101)
+                                                zrow(f) = New Date(1911, 1, 1)
                                             Case FieldCls.wkCls.adBinary
                                             Case Else
                                                 zrow(f) = ""
@@ -182,7 +182,7 @@ Partial Public Class comDB
                                                 zrow(f) = xrow(f)
                                             Case FieldCls.wkCls.adDate
                                                 If Len(xrow(f)) = 0 Then
-                                                    zrow(f) = New Date(19110101)
+                                                    zrow(f) = New Date(1911, 1, 1)
                                                 Else
                                                     zrow(f) = xrow(f)
                                                 End If
@@ -229,7 +229,10 @@ Partial Public Class comDB
                 Return False
             End With
         Catch ex As Exception
-
+            Try
+                Kill(xfile)
+            Catch xerr As Exception
+            End Try
             showDBMessage("資料庫無法處理:" & lSql & ":" & ex.Message & ":" & xfile)
         End Try
         Return False
@@ -238,6 +241,7 @@ Partial Public Class comDB
         On Error Resume Next
         lReader.conn.Close()
         lReader.Reader1.Close()
+        lReader.Reader2.Close()
         lReader.Reader1 = Nothing
         lReader.conn = Nothing
         lReader = Nothing
@@ -249,8 +253,8 @@ Partial Public Class comDB
         Dim comm2 As OleDbCommand
         setDBMsg("")
         lSql = getSqlInjection(lSql)
+        Dim lReader As New RowReader
         Try
-            Dim lReader As New RowReader
             Select Case DBSet(lDb).mode
                 Case 0, 1
                     lReader.conn = New SqlConnection
@@ -281,7 +285,7 @@ Partial Public Class comDB
                     Else
                         comm2.CommandTimeout = lTimeOut
                     End If
-                    lReader.Reader2 = comm2.ExecuteReader()
+                    lReader.Reader2 = comm2.ExecuteReader(CommandBehavior.CloseConnection)
                     lReader.Table1 = lReader.Reader2.GetSchemaTable
                     Return lReader
                 Case 3
@@ -289,6 +293,7 @@ Partial Public Class comDB
 
         Catch ex As Exception
             showDBMessage("tableReaderOpen Err 3" & setDBMsg(ex.ToString) & "> " & Format(lDb) & " > " & DBSet(lDb).connect & "   >   " & lSql)
+            tableReaderClose(lReader)
         End Try
         Return New RowReader
     End Function

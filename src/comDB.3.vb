@@ -66,7 +66,7 @@ Partial Public Class comDB
                 End If
 
             End If
-            If LCase(Mid(lStr(i), 1, 4)) <> "declare " Then
+            If LCase(Mid(lStr(i), 1, 8)) <> "declare " OrElse (InStr(lStr(i), "#") = 0 AndAlso InStr(lStr(i), "%") = 0 AndAlso InStr(lStr(i), "&") = 0) Then
                 lStrNew.AppendLine(lStr(i))
             End If
 
@@ -168,7 +168,7 @@ Partial Public Class comDB
                     End If
 
                 End If
-                lID = lID + 2
+                If lTest <> 0 Then lID = lID + 2
 
             Loop
         End If
@@ -464,9 +464,9 @@ L4:
                     db1.Close()
                     db1 = Nothing
                     For i = 1 To p
-                        ' A new "name:" line starts whenever the text before the first underscore
-                        ' changes. Each column is appended as "+column", as in "name:+col1+col2".
-                        lName = Mid(lKeys(i), 1, InStr(lKeys(i), "_") - 1)
+                        ' A new "name:" line starts whenever the constraint name (the text before "_"
+                        ' and the ordinal) changes. Each column is appended as "+column", as in "name:+col1+col2".
+                        lName = Mid(lKeys(i), 1, InStrRev(lKeys(i), "_", InStr(lKeys(i), "#")) - 1)
                         If lName <> lName1 Then
                             If Len(lName1) > 0 Then
                                 lSb.AppendLine()
@@ -558,7 +558,7 @@ L4:
                                 ' A null key value is written back into the caller's row as 0 or
                                 ' "", so the row is changed, not only read.
                                 If IsDBNull(lDataRow(.keyfld(i))) Then
-                                    If getDataKeyType(lDataRow(.keyfld(i))) < 10 Then
+                                    If getDataType(lDataRow.Table.Columns(.keyfld(i)).DataType) < 10 Then
                                         lDataRow(.keyfld(i)) = 0
                                     Else
                                         lDataRow(.keyfld(i)) = ""

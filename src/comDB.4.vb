@@ -26,7 +26,7 @@ Partial Public Class comDB
 
 		keywhere = ""
 		sqlwhere = New StringBuilder
-		On Error Resume Next
+		On Error GoTo L5
 		lTableid = LCase(lTableid)
 		Select Case Len(lAlias)
 			Case 0
@@ -47,7 +47,7 @@ Partial Public Class comDB
 						For lFld = 0 To .count - 1
 							If lDataRow.Table.Columns.Contains(.keyfld(lFld)) = True Then
 
-								.attr(lFld) = getDataKeyType(lDataRow(.keyfld(lFld)))
+								.attr(lFld) = getDataType(lDataRow.Table.Columns(.keyfld(lFld)).DataType)
 
 								If IsDBNull(lDataRow(.keyfld(lFld))) = True Then
 									If .attr(lFld) < 10 Then
@@ -109,6 +109,9 @@ Partial Public Class comDB
 				Return tmpStr
 		End Select
 		Return ""
+		'轉換錯誤時不回傳不完整的條件
+L5:
+		Return ""
 	End Function
 
 	Public Shared Function getDataType(lVal As Type) As Integer
@@ -120,7 +123,7 @@ Partial Public Class comDB
 			Select Case lVal
 				Case GetType(String)
 					iResult = 10
-				Case GetType(Integer), GetType(Byte), GetType(SByte), GetType(Short), GetType(UShort), GetType(Long), GetType(Int32), GetType(Int64)
+				Case GetType(Integer), GetType(Byte), GetType(SByte), GetType(Short), GetType(UShort), GetType(UInteger), GetType(ULong), GetType(Long), GetType(Int32), GetType(Int64)
 					iResult = 1
 				Case GetType(Single), GetType(Double), GetType(Decimal), GetType(SqlTypes.SqlMoney)
 					iResult = 2
@@ -250,18 +253,19 @@ Partial Public Class comDB
 					ElseIf Len(Trim(lData(colcount))) = 0 Then
 						valueStr.Append(",").Append("' '")
 					Else
-						lData(colcount) = Replace(lData(colcount), "'", "''")
+						pvalue = Replace(lData(colcount), "'", "''")
 
-						If Len(lData(colcount)) < 256 Then
-							valueStr.Append(",").Append(pchar).Append(Trim(lData(colcount))).Append("'")
+						If Len(pvalue) < 256 Then
+							valueStr.Append(",").Append(pchar).Append(Trim(pvalue)).Append("'")
 						Else
-							valueStr.Append(",").Append(pchar).Append(Trim(lData(colcount))).Append("'")
+							valueStr.Append(",").Append(pchar).Append(Trim(pvalue)).Append("'")
 						End If
 					End If
 				Case 20 To 29
 					Select Case DBSet(dbIdx).mode
 						Case 2
 							valueStr.Append(",?")
+							blobFldCount = blobFldCount + 1
 						Case Else
 							valueStr.Append(",@").Append(lTable.Columns(colcount).ColumnName).Append("@")
 							blobFldCount = blobFldCount + 1
@@ -379,15 +383,15 @@ Partial Public Class comDB
 						keyValue.Append("' '")
 					Else
 						lData(colcount) = Trim(lData(colcount))
-						lData(colcount) = getReplace(lData(colcount), "'", "''")
-						If Len(lData(colcount)) = 0 Then
+						pvalue = getReplace(lData(colcount), "'", "''")
+						If Len(pvalue) = 0 Then
 							keyValue.Append("' '")
 						Else
 
-							If Len(lData(colcount)) < 256 Then
-								keyValue.Append(pchar).Append(lData(colcount)).Append("'")
+							If Len(pvalue) < 256 Then
+								keyValue.Append(pchar).Append(pvalue).Append("'")
 							Else
-								keyValue.Append(pchar).Append(lData(colcount)).Append("'")
+								keyValue.Append(pchar).Append(pvalue).Append("'")
 							End If
 						End If
 					End If
@@ -395,6 +399,7 @@ Partial Public Class comDB
 					Select Case DBSet(dbIdx).mode
 						Case 2
 							keyValue.Append("?")
+							blobFldCount = blobFldCount + 1
 						Case Else
 							keyValue.Append("@").Append(lTable.Columns(colcount).ColumnName).Append("@")
 							blobFldCount = blobFldCount + 1
@@ -521,14 +526,14 @@ Partial Public Class comDB
 
 						Else
 							lData(colcount) = Trim(lData(colcount))
-							lData(colcount) = getReplace(lData(colcount), "'", "''")
-							If Len(lData(colcount)) = 0 Then
+							pvalue = getReplace(lData(colcount), "'", "''")
+							If Len(pvalue) = 0 Then
 								keyStr.Append("' '")
 							Else
-								If Len(lData(colcount)) < 256 Then
-									keyStr.Append(pchar).Append(lData(colcount)).Append("'")
+								If Len(pvalue) < 256 Then
+									keyStr.Append(pchar).Append(pvalue).Append("'")
 								Else
-									keyStr.Append(pchar).Append(lData(colcount)).Append("'")
+									keyStr.Append(pchar).Append(pvalue).Append("'")
 								End If
 							End If
 						End If
@@ -536,6 +541,7 @@ Partial Public Class comDB
 						Select Case DBSet(dbIdx).mode
 							Case 2
 								keyStr.Append("?")
+								blobFldCount = blobFldCount + 1
 							Case Else
 								keyStr.Append("@").Append(lTable.Columns(colcount).ColumnName).Append("@")
 								blobFldCount = blobFldCount + 1

@@ -462,7 +462,7 @@ L00:
                 Dim dd As Byte()
                 bb = ascEnc.GetBytes("#@" & Format(fs.Length, "0000000000"))
                 cc = r.ReadBytes(fs.Length * 4)
-                dd = New Byte(fs.Length + 12) {}
+                dd = New Byte(fs.Length + 11) {}
                 Array.Copy(bb, 0, dd, 0, 12)
                 Array.Copy(cc, 0, dd, 12, cc.Length)
                 lDataRow.Item(lFldid) = dd
@@ -472,7 +472,7 @@ L00:
                 Dim dd As Byte()
                 bb = ascEnc.GetBytes("#$" & Format(fs.Length, "0000000000"))
                 cc = r.ReadBytes(fs.Length * 4)
-                dd = New Byte(fs.Length + 12) {}
+                dd = New Byte(fs.Length + 11) {}
                 Dim ix As Integer
                 For ix = 0 To cc.Length - 1
                     Select Case cc(ix)

@@ -29,7 +29,7 @@ Partial Public Class comDB
             If tableOpen(lDb, 199, lSql, lTable) Then
                 ' Only the first column of the first row is kept, trimmed, using shared slot 199.
                 ' That slot is overwritten on every cache miss.
-                rtnData = Trim(tableGetSource(199).Rows(0).Item(0))
+                rtnData = Trim(tableGetSource(199).Rows(0).Item(0) & "")
                 gTabReadList.Add(rtnData, keyVal)
                 Return rtnData
             Else
@@ -460,12 +460,12 @@ errTrap:
                             Dim xmlAllDoc As String = ""
                             ' For tables flagged by checkDupTable, the stored data file is used
                             ' first. A web query runs only when the file is empty, and its reply
-                            ' is saved.
+                            ' is saved unless it is an #err# reply.
                             If flag Then
                                 xmlAllDoc = comIO.getDataFile(1, lSql, lTable)
                                 If Len(xmlAllDoc) = 0 Then
                                     xmlAllDoc = webQuery(lDB, 1, sSql, bData)
-                                    comIO.setDataFile(1, lSql, lTable, xmlAllDoc)
+                                    If InStr(xmlAllDoc, "#err#", CompareMethod.Text) = 0 Then comIO.setDataFile(1, lSql, lTable, xmlAllDoc)
                                 End If
                             Else
                                 ' Services other than xmlsvr.jsp receive a trailing SQL comment

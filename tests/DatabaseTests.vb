@@ -35,6 +35,10 @@ Public Class DatabaseTests
         Assert.Equal(4, comDB.tableGetSource(6).Columns.Count)
         Assert.Equal(0, comDB.tableOpenNoErr(1, 7, "select * from nosuchtable", ""))
         Assert.Contains("nosuchtable", comDB.getDBMsg())
+        '空的日期欄為 1911/1/1
+        comDB.executeSql("create table tmpd1 (d datetime)")
+        comDB.executeSql("insert into tmpd1 (d) values (null)")
+        Assert.Equal(New Date(1911, 1, 1), Setup.Query("select d from tmpd1").Rows(0)(0))
         '轉置: 每欄一列
         comDB.tableOpen(1, 8, "select word2, cnt, 0 sysrev from stl29 where kinds=71 order by word2", "")
         Dim rev As DataTable = comDB.tableGetSource(8)
@@ -111,6 +115,30 @@ Public Class DatabaseTests
         Assert.Equal(-1, comDB.tableDelete(11, ""))
         Assert.Equal(1, comDB.tableDelete(11, comDB.getKeyWhere(0, "stv01", row)))
         Assert.Equal(0, Setup.Query("select * from stv01 where pgmid='d3.exe'").Rows.Count)
+        '含引號的文字: 呼叫者的資料列不變
+        comDB.tableOpen(1, 12, "select * from stc01 where 0=1", "stc01")
+        Dim q As DataRow = comDB.tableGetSource(12).NewRow
+        q("orgid") = "D3" : q("chiname") = "O'Neil" : q("ipmail") = " "
+        Assert.Equal(-1, comDB.tableInsert(12, q))
+        Assert.Equal(-1, comDB.tableUpdate(12, q, "orgid=N'D3'"))
+        Assert.Equal("O'Neil", q("chiname"))
+        old = comDB.tableGetSource(12).NewRow
+        old.ItemArray = q.ItemArray
+        q("chiname") = "Mc'Coy"
+        Assert.Equal(-1, comDB.tableUpdate(12, q, old))
+        Assert.Equal("Mc'Coy", q("chiname"))
+        Assert.Equal("Mc'Coy", Setup.Query("select chiname from stc01 where orgid='D3'").Rows(0)(0))
+        '數值主鍵為 null: 依欄位型態當 0; 無主鍵又有 null 欄: 不給不完整的條件
+        comDB.tableOpen(1, 13, "select * from stl29 where 0=1", "stl29")
+        Dim k As DataRow = comDB.tableGetSource(13).NewRow
+        k("word1") = "a" : k("word2") = "b"
+        Assert.Equal(" kinds=0  and word1=N'a'  and word2=N'b' ", comDB.getKeyWhere(0, "stl29", k))
+        k("kinds") = DBNull.Value
+        Assert.Equal(" kinds=0  and word1=N'a'  and word2=N'b' ", comDB.getKeyWhere(0, "stl29", k, ""))
+        comDB.tableOpen(1, 14, "select * from stl07 where 0=1", "stl07")
+        k = comDB.tableGetSource(14).NewRow
+        k("userid") = "u1"
+        Assert.Equal("", comDB.getKeyWhere(0, "stl07", k, ""))
     End Sub
 
     <Fact>
@@ -276,6 +304,11 @@ Public Class DatabaseTests
         comDB.executeSql("update stc01 set chiname=N'新名' where orgid='F3'")
         comDB.tableOpen(1, 12, sql, "stc01")
         Assert.Equal("舊名", comDB.tableGetSource(12).Rows(0)("chiname"))
+        '錯誤回覆不存入快取
+        Assert.Equal(0, comDB.tableOpenNoErr(1, 12, "select * from stc02", "stc02"))
+        comDB.executeSql("create table stc02 (orgid nvarchar(20))")
+        comDB.executeSql("insert into stc02 (orgid) values ('A')")
+        Assert.NotEqual(0, comDB.tableOpen(1, 12, "select * from stc02", "stc02"))
         comIO.gNoCheckTable = ",stc01"
         Try
             Assert.Equal(0, comIO.checkDupTable("stc01"))

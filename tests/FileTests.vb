@@ -87,7 +87,7 @@ Public Class FileTests
         tb.Columns.Add("blob", GetType(Byte()))
         Dim r As DataRow = tb.NewRow
         comDB.imageFileSave(r, "blob", f)
-        Assert.Equal("#@0000000011hello world" & vbNullChar, Encoding.ASCII.GetString(r("blob")))
+        Assert.Equal("#@0000000011hello world", Encoding.ASCII.GetString(r("blob")))
         comDB.imageFileGen(r, "blob", Setup.WorkFile("d12d.bin"))
         Assert.Equal("hello world", IO.File.ReadAllText(Setup.WorkFile("d12d.bin")))
         comDB.imageFileSave(2, r, "blob", f)

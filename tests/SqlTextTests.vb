@@ -87,6 +87,7 @@ Public Class SqlTextTests
         Assert.Equal(2, cnt)
         Assert.Equal({"#m", "&n"}, {names(0), names(1)})
         Assert.Equal({"202301", "5"}, {values(0), values(1)})
+        Assert.Equal("select 202301" & nl, comDB.getSqlselfVar("declare #m int" & vbLf & "set #m = '202301'" & vbLf & "select #m"))
         Assert.Equal("x=202402 and y=202212 and z=dbo.gtMonAdd(a,1)", comDB.getFunConvert("x=dbo.gtMonAdd(202311, 3) and y=dbo.gtMonAdd(202301,-1) and z=dbo.gtMonAdd(a,1)"))
         Assert.Equal("select * from t where  x=1", comDB.getPreChangeSql("select * from t where  and x=1,index=pkey"))
         Assert.Equal("select  top(5) a from t", comDB.getTop("select a from t", 5))
