@@ -561,17 +561,16 @@ L_END:
             ' 用 FtpWebResponse 來取得 FTP 回應
             Dim lFtpResp As System.Net.FtpWebResponse = lResFtp.GetResponse
 
-            ' 用 StreamReader 來接收 FTP 伺服器傳過來的檔案資料內容
-            Dim lResStream As New System.IO.StreamReader(lFtpResp.GetResponseStream(), Encoding.UTF8)
+            ' 用 Stream 來接收 FTP 伺服器傳過來的檔案資料內容
+            Dim lResStream As System.IO.Stream = lFtpResp.GetResponseStream()
 
-            ' 將  StreamReader 的內容全部讀出來放到字串CONTENT裡面
-            Dim lContent As String = lResStream.ReadToEnd()
+            ' 將 Stream 的內容全部讀出來放到 lContent 裡面 (位元組原樣, 不轉碼)
+            Dim lContent As New System.IO.MemoryStream
+            lResStream.CopyTo(lContent)
 
             ' killFile clears a read-only attribute first, so the overwrite is not blocked.
             killFile(lPath & lFile)
-            ' The bytes were decoded as UTF-8 and are written back as Big5, so only text files
-            ' keep their content.
-            writeFileText(lPath & lFile, lContent)
+            My.Computer.FileSystem.WriteAllBytes(lPath & lFile, lContent.ToArray, False)
 
             '關閉檔案資料流
             lResStream.Close()
@@ -612,6 +611,7 @@ L_END:
             Dim lResFtpResp As FtpWebResponse = lFtp.GetResponse()
 
             Dim lResStreamReader$ = New System.IO.StreamReader(lResFtpResp.GetResponseStream()).ReadToEnd()
+            lResFtpResp.Close()
 
             ' Line ends are folded to CR before the split. For example, "a" CRLF "b" CRLF becomes
             ' "a","b","".
@@ -634,7 +634,8 @@ L_END:
                 common.writeLog("無法下載檔案(" & lFtpUrl & ":" & lDir & ":" & lFptPath & ":" & ldown(kk) & ")")
             ElseIf Len(ldown(kk)) > 0 Then
                 Try
-                    Dim lResFtp As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & ldown(kk))
+                    ' A bare name from the listing is fetched from the listed directory lDir.
+                    Dim lResFtp As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & If(Len(lDir) > 0 AndAlso InStr(ldown(kk), "/") = 0, lDir.TrimEnd("/"c) & "/", "") & ldown(kk))
 
                     ' 認證使用者帳號密碼
                     lResFtp.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
@@ -645,13 +646,14 @@ L_END:
                     ' 用 FtpWebResponse 來取得 FTP 回應
                     Dim lFtpResp As System.Net.FtpWebResponse = lResFtp.GetResponse
 
-                    ' 用 StreamReader 來接收 FTP 伺服器傳過來的檔案資料內容
-                    Dim lResStream As New System.IO.StreamReader(lFtpResp.GetResponseStream(), Encoding.UTF8)
+                    ' 用 Stream 來接收 FTP 伺服器傳過來的檔案資料內容
+                    Dim lResStream As System.IO.Stream = lFtpResp.GetResponseStream()
 
-                    ' 將  StreamReader 的內容全部讀出來放到字串CONTENT裡面
-                    Dim lContent As String = lResStream.ReadToEnd()
+                    ' 將 Stream 的內容全部讀出來放到 lContent 裡面 (位元組原樣, 不轉碼)
+                    Dim lContent As New System.IO.MemoryStream
+                    lResStream.CopyTo(lContent)
 
-                    writeFileText(lFptPath & ldown(kk), lContent)
+                    My.Computer.FileSystem.WriteAllBytes(lFptPath & ldown(kk), lContent.ToArray, False)
 
                     '關閉檔案資料流
                     lResStream.Close()

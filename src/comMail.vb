@@ -412,11 +412,15 @@ Public Class comMail
                                 Catch ex As NotImplementedException
                                 End Try
                                 nSmtp.Send(myMail1)
+                                ' 釋放附件檔案與連線
+                                .Attachments.Dispose()
+                                nSmtp.Dispose()
                                 nSmtp = Nothing
                             Catch ex As Exception
                                 ' Error 1 is a send or attachment failure. Error 2 is a failure
                                 ' while building the addresses.
                                 writeLog("電子郵件傳送錯誤1 (" + ex.Message + ")" + logMsg + ":" + sSmtpName + ":" + lRecMail + ":" + sSmtpId)
+                                .Attachments.Dispose()
                                 Return False
                             End Try
                         Catch ex As Exception
@@ -538,8 +542,7 @@ Public Class comMail
         End If
         Email = ""
         checkStr = "A"
-        ' Any later error is logged and execution resumes at the next statement. A failure midway
-        ' can still end with the function returning -1.
+        ' Any later error is logged and the function returns 0 (False).
         On Error GoTo SQLError
         ' In this mode, recipients without one of the listed markers are redirected to the support
         ' address.
@@ -715,7 +718,7 @@ Public Class comMail
         Exit Function
 SQLError:
         Call writeLog("新增郵件錯誤!!" + logMsg + ":" + Err.Description)
-        Resume Next
+        Return False
 
     End Function
 
