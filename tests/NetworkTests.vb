@@ -159,8 +159,8 @@ Public Class NetworkTests
         comDB.executeSql("insert into stn11 (sendkind,sendmark,senddt,sendtime,sendseq,sendmail,recmail,subject,msgtext) values (1,0," & common.sDate & ",2,43,'q@test.example','nomail','M4 no at','q')")
         Assert.Equal(-1, comMail.sendMail(1))
         Assert.Contains("To: v@test.example", Mail("M4 local"))
-        Assert.Equal(1L, Setup.Query("select sendmark from stn11 where sendseq=42").Rows(0)(0))
-        Assert.Equal(0L, Setup.Query("select sendmark from stn11 where sendseq=43").Rows(0)(0))
+        Assert.Equal(1L, Setup.Query("select sendmark from stn11 where sendtime=2 and sendseq=42").Rows(0)(0))
+        Assert.Equal(0L, Setup.Query("select sendmark from stn11 where sendtime=2 and sendseq=43").Rows(0)(0))
     End Sub
 
     <Fact>
