@@ -308,12 +308,14 @@ Partial Public Class comDB
                     writeLog("bulkcopy error:" & ex.Message & "  > " & lDestTable & " SQL:" & lSql)
                     Return 0
                 Finally
-                    rs.Close()
+                    rs.Close() : bulkSql.Close()
                 End Try
             Catch ex As Exception
                 DBErrMsg = ex.Message
                 writeLog(ex.Message)
                 Return 0
+            Finally
+                CN.Close() : CN2.Close()
             End Try
             rtn = -1
         End If
@@ -488,6 +490,8 @@ Partial Public Class comDB
         clearTempTable(lDB, gTmpPreP)
     End Sub
     Public Shared Sub clearTempTable(lDB As Integer, lPre As String)
+        ' A tempdb prefix (sGenTempDB) starts with "tempdb..", which no stored name holds.
+        lPre = getReplace(lPre, "tempdb..", "")
         ' Prefixes under 8 characters are refused so a short prefix cannot match many tables.
         If Len(lPre) < 8 Then Exit Sub
         If DBSet(lDB).mode = 2 Then Exit Sub
@@ -545,14 +549,14 @@ ErrHandler:
         ' An index past the array stores nothing and returns lErr unchanged.
         If lIdx >= DBErrMsg2.Length Then Return lErr
         Dim K1 As String = lErr
-        ' Keeps the text after the first ":", cuts before "System.Data." and two more characters,
-        ' cuts at "於" and drops CR/LF. "SqlException: Invalid column name 'x'." becomes "Invalid
-        ' column name 'x'."
+        ' Keeps the text after the first ":", cuts before a later "System.Data." and two more
+        ' characters, cuts at "於" and drops CR/LF. "SqlException: Invalid column name 'x'."
+        ' becomes "Invalid column name 'x'."
         If Len(lErr) > 0 Then
             If InStr(K1, ":", CompareMethod.Text) > 0 Then
                 K1 = Mid(K1, InStr(K1, ":", CompareMethod.Text) + 1)
             End If
-            If InStr(K1, "System.Data.", CompareMethod.Text) > 0 Then
+            If InStr(K1, "System.Data.", CompareMethod.Text) > 2 Then
                 K1 = Mid(K1, 1, InStr(K1, "System.Data.", CompareMethod.Text) - 3)
             End If
             If InStr(K1, "於", CompareMethod.Text) > 0 Then

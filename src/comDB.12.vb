@@ -294,7 +294,7 @@ L0:
                             lSt = lRow(T)
                             Select Case sUnitMode
                                 Case 10
-                                    lSt = getReplace(lSt, Chr(34), "\\" & Chr(34))
+                                    lSt = getReplace(lSt, Chr(34), "\" & Chr(34))
                                 Case Else
                                     lSt = getReplace(lSt, """", "'")
                             End Select

@@ -126,6 +126,8 @@ Partial Public Class comDB
                     lHead4 = Mid(lSou, 25)
                 ElseIf Mid(lHead4, 1, 2) = "#@" Then
                     lHead4 = Mid(lSou, 13)
+                Else
+                    lHead4 = lSou
                 End If
                 My.Computer.FileSystem.WriteAllText(lFile, lHead4, False, System.Text.Encoding.ASCII)
                 Return lHead4
@@ -145,8 +147,9 @@ Partial Public Class comDB
                 My.Computer.FileSystem.WriteAllBytes(lFile, lbytes, False)
 
             End If
-            ' Kind 0 with sshowMsg 0 returns an empty string after a failure.
-            If lKind = 0 And sshowMsg = 0 Then
+            ' Kind 0 with sshowMsg 0, or a failure before anything was decoded, returns an empty
+            ' string.
+            If lKind = 0 And sshowMsg = 0 OrElse IsNothing(lbytes) Then
                 base64ToFile = ""
             Else
                 Return System.Text.Encoding.Default.GetString(lbytes)
@@ -424,7 +427,9 @@ Partial Public Class comDB
                 ' A DBSqlBatchLen of 100 or less turns buffering off and each statement runs at
                 ' once.
                 If DBSqlBatchLen > 100 Then
-                    gSqlBat(lDB).Append(lSql).Append(gSqlBatMark)
+                    SyncLock gSqlBat
+                        gSqlBat(lDB).Append(lSql).Append(gSqlBatMark)
+                    End SyncLock
                 Else
                     Call executeSql(lDB, lSql)
                 End If
@@ -459,9 +464,12 @@ Partial Public Class comDB
             Dim rowAffect As Integer = 0
             Dim lSql As String
             Try
-                lSql = getSqlInjection(gSqlBat(lDB).ToString())
+                ' executeSqlSelf's thread flushes too, so taking and clearing the batch is one step.
+                SyncLock gSqlBat
+                    lSql = getSqlInjection(gSqlBat(lDB).ToString())
 
-                gSqlBat(lDB).Clear()
+                    gSqlBat(lDB).Clear()
+                End SyncLock
                 curExecSql = lSql & ""
                 Select Case DBSet(lDB).mode
                     Case 3
@@ -498,13 +506,14 @@ Partial Public Class comDB
             .IsBackground = True,
             .Priority = Threading.ThreadPriority.Lowest
         }
-        t.Start()
+        t.Start(lSql)
     End Sub
     ''' <summary>
-    ''' Runs on database 1, then flushes any batch that run added.
+    ''' Runs lSql (handed to the thread, so a later call cannot change it) on database 1, then
+    ''' flushes any batch that run added.
     ''' </summary>
-    Public Shared Sub executeSqlSelfItem()
-        executeSql(gExecuteSelfSql)
+    Public Shared Sub executeSqlSelfItem(lSql As Object)
+        executeSql(CStr(lSql))
         executeSqlCommit()
 
     End Sub

@@ -90,18 +90,20 @@ Partial Public Class comDB
                             Select Case eCnt
                                 Case 0
                                     lWhStr = lWhStr & " or " & lFld & " in (" & lList & ") "
+                                ' As at a separator, ") " closes an earlier term only when there
+                                ' is one.
                                 Case 1
-                                    lTp3 = lTp3 + 1
-                                    lWhStr = lWhStr & ") and not ( " & lFld & " in (" & lList & ") "
+                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lTp3 = lTp3 + 1
+                                    lWhStr = lWhStr & "and not ( " & lFld & " in (" & lList & ") "
                                 Case 2
-                                    lTp3 = lTp3 + 1
-                                    lWhStr = lWhStr & ") and (" & lFld & " in (" & lList & ") "
+                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lTp3 = lTp3 + 1
+                                    lWhStr = lWhStr & "and (" & lFld & " in (" & lList & ") "
                                 Case 4
                                     lTp3 = lTp3 + 1
                                     lWhStr = lWhStr & ") and " & lFld & getDefWord(10, lStr)
                                 Case 5
-                                    lTp3 = lTp3 + 1
-                                    lWhStr = lWhStr & ") or (" & lFld & getDefWord(10, lStr)
+                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lTp3 = lTp3 + 1
+                                    lWhStr = lWhStr & "or (" & lFld & getDefWord(10, lStr)
                             End Select
                             If eCnt > 0 Then lWhStr = lWhStr & ") "
                             lWhStr = lWhStr + lStr1

@@ -166,11 +166,22 @@ Partial Public Class comDB
                     Next
 
                 Next
-                For i = 0 To keyTc - 1
-                    If Len(keyT1(i)) > 1 Then
-                        lRetS = common.getReplace(lRetS, keyT(i), "[" & keyT1(i) & "]")
-                    End If
+                ' Only the quoted patterns change, each character once, so keywords and the sets
+                ' already put in stay as they are.
+                Dim lPart() As String = Split(lRetS, "'")
+                For j = 1 To UBound(lPart) Step 2
+                    Dim lPat As String = ""
+                    For ix1 = 1 To Len(lPart(j))
+                        i = InStr(strx, Mid(lPart(j), ix1, 1), CompareMethod.Text) - 1
+                        If i >= 0 AndAlso Len(keyT1(i)) > 1 Then
+                            lPat &= "[" & keyT1(i) & "]"
+                        Else
+                            lPat &= Mid(lPart(j), ix1, 1)
+                        End If
+                    Next
+                    lPart(j) = lPat
                 Next
+                lRetS = Join(lPart, "'")
             End If
 
         End If
@@ -301,6 +312,8 @@ Partial Public Class comDB
         Dim p As Integer = 1
         Dim timeOutCnt As Integer
 
+        ' webQuery gives "" when the fetch fails.
+        If Len(lResultStr) = 0 Then Return 0
         On Error GoTo WeberrHand
 
         lResultStr = getReplace(lResultStr, "utf-16", "utf-8")
@@ -349,7 +362,7 @@ Partial Public Class comDB
 WeberrHand:
         If Len(sErrStr) = 0 Then sErrStr = Err.Description
         writeLog("getXmlDB2 錯誤:" & Err.Description & "  > " & lUrl)
-        Resume Next
+        Return 0
     End Function
     Public Shared Function webQuery(ByVal lUrl As String, ByVal lOutFile As String) As Integer
 
@@ -383,7 +396,7 @@ WeberrHand:
 WeberrHand:
         If Len(sErrStr) = 0 Then sErrStr = Err.Description
         writeLog("webQuery 錯誤:" & Err.Description & "  >" & Format(lUrl) & ":" & lOutFile)
-        Resume Next
+        Return 0
     End Function
     Public Shared Function webQueryData(ByVal lUrl As String, ByVal lOutFile As String) As Integer
         Return webQueryData(lUrl, lOutFile, "application/octet-stream")
@@ -435,7 +448,7 @@ WeberrHand:
                     bufCnt = bCnt + 100000
                 End If
             Loop
-            bufCnt = bCnt + 1
+            bufCnt = bCnt
         Else
             For bCnt = 0 To bufCnt - 1
                 oResponse.Read(buf, 0, 1)
@@ -462,7 +475,7 @@ WeberrHand:
 WeberrHand1:
         writeLog("webQueryData 錯誤(" & lOutFile & ") > " & sErr & ">" & lUrl & "> " & Err.Description)
         sErrStr = Err.Description
-        Resume Next
+        Return 0
 
 
     End Function

@@ -245,6 +245,8 @@ Partial Public Class comDB
         End If
         Dim xWebRequest As System.Net.WebRequest
         Dim xByte() As Byte
+' The L1 handler resumes here on error 500 and sends the request again.
+L0:
         xWebRequest = System.Net.WebRequest.Create(xUrl)
         xWebRequest.UseDefaultCredentials = True
         xWebRequest.Proxy.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials
@@ -275,8 +277,6 @@ Partial Public Class comDB
         Dim xI As Integer, xErr As String
 
 
-' The L1 handler jumps back here on error 500 and reads the response of the same request again.
-L0:
         Dim xReader As New IO.StreamReader(xWebRequest.GetResponse().GetResponseStream, System.Text.Encoding.UTF8)
         xBuf.Clear()
         Do While Not xReader.EndOfStream
@@ -379,7 +379,7 @@ L1:
                 GoTo L2
             Else
                 Err.Clear()
-                GoTo L0
+                Resume L0
             End If
         ElseIf InStr(xErr, "400", CompareMethod.Text) > 0 Or InStr(xErr, "404", CompareMethod.Text) > 0 _
             Or InStr(xErr, "403", CompareMethod.Text) > 0 Then
@@ -494,8 +494,7 @@ L2:
         xTo = "$big$"
         lOrg = getReplace(lOrg, xFr, xTo)
 
-        ' In a URL query a literal + is read as a space, and these values go into the URL without
-        ' further encoding.
+        ' In a URL query a literal + is read as a space; webQueryJsp URL-encodes the result.
         xFr = "+"
         xTo = "$p$"
         lOrg = getReplace(lOrg, xFr, xTo)
@@ -512,9 +511,9 @@ L2:
             xUrl = DBSet(lDb).connect & "?sys=" & Format(lSysid, "")
 
             '替代
-            xUrl = xUrl & "&parm1=" & getJspConvertSql(lSouParm(2))
-            xUrl = xUrl & "&parm2=" & getJspConvertSql(lSouParm(1))
-            xUrl = xUrl & "&parm3=" & Trim(lSouParm(3))
+            xUrl = xUrl & "&parm1=" & WebUtility.UrlEncode(getJspConvertSql(lSouParm(2)))
+            xUrl = xUrl & "&parm2=" & WebUtility.UrlEncode(getJspConvertSql(lSouParm(1)))
+            xUrl = xUrl & "&parm3=" & WebUtility.UrlEncode(Trim(lSouParm(3)))
             xUrl = xUrl & "&pgmid=" & gPgmId
             xUrl = xUrl & "&utf=1"
             xUrl = xUrl & "&dbuserid=" & sUserid
@@ -526,8 +525,8 @@ L2:
             ' xParmData is empty, so the body is zero-length and every value travels in the URL.
             xByte = System.Text.Encoding.Default.GetBytes(xParmData)
             ' This overwrites the user's clipboard. Windows Forms clipboard access needs an STA
-            ' thread; on any other thread it throws, and the error is returned as #err#.
-            Clipboard.SetText(xUrl)
+            ' thread, so other threads (executeSqlSelf) skip it.
+            If Thread.CurrentThread.GetApartmentState() = ApartmentState.STA Then Clipboard.SetText(xUrl)
             xWebRequest.Method = "POST"
             xWebRequest.ContentType = "application/x-www-form-urlencoded"
             xWebRequest.ContentLength = xByte.Length

@@ -174,6 +174,44 @@ Public Class DatabaseTests
             Threading.Thread.Sleep(100)
         Next
         Assert.Equal(1, Setup.Query("select * from stl29 where kinds=76").Rows.Count)
+        '相繼的背景指令各執行一次
+        For i As Integer = 1 To 10
+            comDB.executeSqlSelf("insert into stl29 (kinds,word1,word2,cnt) values (86,N'a" & i & "',N'',1)")
+            comDB.executeSqlSelf("insert into stl29 (kinds,word1,word2,cnt) values (86,N'b" & i & "',N'',1)")
+        Next
+        For i As Integer = 1 To 100
+            If Setup.Query("select * from stl29 where kinds=86").Rows.Count >= 20 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(20, Setup.Query("select * from stl29 where kinds=86").Rows.Count)
+        '伺服器回 500 時重送 (三次都 500 時回 #err#); .jsp 連線的參數經 URL 編碼
+        Dim web As New Net.HttpListener, hits As Integer, parm2 As String = ""
+        Dim site As String = "http://127.0.0.2:" & Setup.FreePort() & "/"
+        web.Prefixes.Add(site)
+        web.Start()
+        Dim srv As New Threading.Thread(Sub()
+                                            Do
+                                                Dim c As Net.HttpListenerContext = web.GetContext()
+                                                hits += 1 : parm2 = c.Request.QueryString("parm2")
+                                                If hits = 1 OrElse hits > 3 Then c.Response.StatusCode = 500
+                                                c.Response.Close(Encoding.UTF8.GetBytes("1"), False)
+                                            Loop
+                                        End Sub) With {.IsBackground = True}
+        srv.Start()
+        Dim db2 As comDB.DBCls = comDB.DBSet(2), db3 As comDB.DBCls = comDB.DBSet(3)
+        Try
+            comDB.DBSet(2) = New comDB.DBCls With {.connect = site & "XmlSvr.aspx", .mode = 3, .DS = New DataSet}
+            comDB.DBSet(3) = New comDB.DBCls With {.connect = site & "q.jsp", .mode = 3, .DS = New DataSet}
+            Assert.Equal(1, comDB.executeSql(2, "update t set a=1"))
+            Assert.Equal(2, hits)
+            Dim sql As String = "update t set a=N'x&y' where b like N'%25#'"
+            Assert.Equal(1, comDB.executeSql(3, sql))
+            Assert.Equal(comDB.getJspConvertSql(sql), parm2)
+            Assert.StartsWith("#err#", comDB.webQuery(2, 10, {"", "update t set a=1", "", ""}, New Byte(0)() {}))
+            Assert.Equal(6, hits)
+        Finally
+            comDB.DBSet(2) = db2 : comDB.DBSet(3) = db3
+        End Try
     End Sub
 
     <Fact>

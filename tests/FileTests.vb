@@ -83,6 +83,8 @@ Public Class FileTests
         Assert.Equal("hello world", comDB.base64ToFile(b64, Setup.WorkFile("d12b.bin")))
         Assert.Equal("hello world", IO.File.ReadAllText(Setup.WorkFile("d12b.bin")))
         Assert.Equal("plain", comDB.base64ToFile("#@0000000005plain", Setup.WorkFile("d12c.txt")))
+        Assert.Equal("#note text", comDB.base64ToFile("#note text", Setup.WorkFile("d12f.txt")))
+        Assert.Equal("", comDB.base64ToFile("not base64", Setup.WorkFile("d12g.bin")))
         Dim tb As New DataTable
         tb.Columns.Add("blob", GetType(Byte()))
         Dim r As DataRow = tb.NewRow

@@ -58,6 +58,7 @@ Public Class SqlTextTests
         comDB.executeSql("create table d13spc (id int, nm nvarchar(10))")
         comDB.executeSql("insert into d13spc values (11,N'ab1'),(12,N'ab2'),(13,N'cd')")
         Assert.Equal("and id in (11,12) ", comDB.getSqlSpcRange(0, "and", "id", "ab", "select id from d13spc", "nm"))
+        Assert.Equal("  and ( not ( id in (11,12) )) ", comDB.getDefSqlParse(0, " and", "id", "!(11,12)"))
         Assert.Equal(" between 1200 And 1299 ", comDB.getDefSqlRange(1, "1200", 4))
         Assert.Equal(" between 123400 And 123499 ", comDB.getDefSqlRange(11, "123456", 2))
         Assert.Equal(" =1234", comDB.getDefSqlRange(21, "1234", 4))
@@ -68,6 +69,9 @@ Public Class SqlTextTests
         Assert.Equal(" and ( ( name like N'%ab%')  or  ( name like N'%cd%')  and not  ( name like N'%ef%') ) ",
                      comDB.getDefWordSql(" and ", "name", "ab,cd not ef"))
         Assert.Equal("", comDB.getDefWordSqlAI(0, " and ", "name", ""))
+        '異體字組 (stl29 kinds=5) 只換進引號內, 每字一次
+        comDB.executeSql("insert into stl29 (kinds,word1,word2,cnt) values (5,N'台臺',N'',1)")
+        Assert.Equal(" and ( ( name like N'%[台臺][台臺]%') ) ", comDB.getDefWordSqlAI(1, " and ", "name", "台臺"))
         common.sUserOrgBlg = "A01,A02"
         Assert.Equal("select * from t where 1=1  and   (orgid=N'A01' or orgid=N'A02')  and x like '%y%'",
                      common.getSqlCheck("select * from t where 1=1 %orgid% and x like '%y%'"))
@@ -125,6 +129,13 @@ Public Class SqlTextTests
         Assert.Equal("[{""id"":1,""amt"":2.5,""name"":""a'bc""}" & nl & ",{""id"":2,""amt"":0,""name"":""""}" & nl & "]", comDB.getJson(2, tb))
         Assert.Contains("""name"":""<p>a'b</p><p>c</p>""", comDB.getJson(12, tb))
         Assert.Equal("", comDB.getJson(1, Nothing))
+        Dim unit As Integer = common.sUnitMode
+        common.sUnitMode = 10
+        Try
+            Assert.Contains("""name"":""a\""bc""", comDB.getJson(tb))
+        Finally
+            common.sUnitMode = unit
+        End Try
         Assert.Equal("{""id"":""1"",""amt"":""2.5"",""na me"":""a'bc""} |${""id"":""2"",""amt"":"""",""na me"":""""} |$", comDB.getJosin(tb))
         Assert.Equal("x2024年", comDB.changeJson(3, "2024年(ACCT)"))
         Assert.Equal("收入", comDB.changeJson(3, "收入(ACCT)"))
