@@ -60,6 +60,9 @@ Public Class NetworkTests
                     body = Encoding.UTF8.GetBytes(New IO.StreamReader(c.Request.InputStream, Encoding.UTF8).ReadToEnd())
                 Case "/bin"
                     body = Enumerable.Range(0, 256).Select(Function(x) CByte(x)).ToArray
+                Case "/chunk"
+                    c.Response.SendChunked = True
+                    body = Enumerable.Range(0, 256).Select(Function(x) CByte(x)).ToArray
                 Case "/data.xml"
                     body = Encoding.UTF8.GetBytes("<root><item><a>1</a><b>x</b></item><item><a>2</a><b>y</b></item></root>")
                 Case "/page.xml"
@@ -68,7 +71,7 @@ Public Class NetworkTests
                     c.Response.StatusCode = 404
                     body = New Byte() {}
             End Select
-            c.Response.ContentLength64 = body.Length
+            If Not c.Response.SendChunked Then c.Response.ContentLength64 = body.Length
             c.Response.OutputStream.Write(body, 0, body.Length)
             c.Response.Close()
         Loop
@@ -195,6 +198,11 @@ Public Class NetworkTests
         Assert.Equal("GET hello 中文", Encoding.Unicode.GetString(IO.File.ReadAllBytes(Setup.WorkFile("w1.txt"))))
         Assert.Equal(-1, comDB.webQueryData(site & "bin", Setup.WorkFile("w1.bin")))
         Assert.Equal(Enumerable.Range(0, 256).Select(Function(x) CByte(x)).ToArray, IO.File.ReadAllBytes(Setup.WorkFile("w1.bin")))
+        Assert.Equal(-1, comDB.webQueryData(site & "chunk", Setup.WorkFile("w1c.bin")))
+        Assert.Equal(Enumerable.Range(0, 256).Select(Function(x) CByte(x)).ToArray, IO.File.ReadAllBytes(Setup.WorkFile("w1c.bin")))
+        Assert.Equal(0, comDB.webQueryData(site & "missing", Setup.WorkFile("w1m.bin")))
+        Assert.Equal(0, comDB.webQuery(site & "missing", Setup.WorkFile("w1m.txt")))
+        Assert.Equal(0, comDB.webQueryXml(site & "missing", Setup.WorkFile("w1m.xml")))
         Assert.Equal(-1, comDB.webQueryXml(site & "page.xml", Setup.WorkFile("w1.xml")))
         Assert.Equal("<root>one$cr$two$cr$<p>a $$amp; b</p></root>", IO.File.ReadAllText(Setup.WorkFile("w1.xml")))
         Assert.Equal(2, comDB.getXmlDB(site & "data.xml", 1).Tables("item").Rows.Count)
