@@ -559,7 +559,7 @@ L5:
 
 			If Len(gKeyWhere) = 0 Then
 				showDBMessage("資料鍵值未定義 (" & tblset(lDsIdx).orgtbl & ")")
-				Return -1
+				Return 0
 			End If
 
 			curExecSql = updateSql & " set " & Mid(pvalue, 2) & " where " & gKeyWhere

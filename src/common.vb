@@ -518,7 +518,7 @@ exitpoint:
     Public Shared sRtnMark As String = vbCrLf
     Public Shared sDesDefKey As String
 
-    Public Shared gDefPwdMark As Integer
+    Public Shared gDefPwdMark As Integer = -1
     Public Shared gDefAESMark As Integer
 
 End Class
