@@ -20,16 +20,16 @@ Partial Public Class common
         End If
         If InStr(ls, " ") > 0 And InStr(Mid(ls, 1, 8), "my ") = 0 Then
             '排除 ls 中有 "Program Files" 時會轉換成 "Program~1" 造成載入執行錯誤
-            If InStr(1, Mid(ls, 1, 30), "Program Files", 1) = 0 Then
+            If InStr(1, Mid(ls, 1, 30), "Program Files", CompareMethod.Text) = 0 Then
                 ls = Trim(Mid(lfile, 1, InStr(ls, " ") - 1))
                 lrec = " " & Mid(lfile, InStr(lfile, " "))
                 lfile = Chr(34) & ls & Chr(34) & " " & lrec
             End If
         End If
         Try
-            If InStr(1, ls, "curl", 1) = 0 And InStr(1, ls, "cmd", 1) = 0 _
+            If InStr(1, ls, "curl", CompareMethod.Text) = 0 And InStr(1, ls, "cmd", CompareMethod.Text) = 0 _
             Then
-                If InStr(1, ls, "http", 1) > 0 _
+                If InStr(1, ls, "http", CompareMethod.Text) > 0 _
                     Or InStr(1, lOrgFile, ".xls") > 0 Or InStr(1, lOrgFile, ".csv") > 0 _
                     Or InStr(1, ls, ".pdf") > 0 Or InStr(1, ls, ".ppt") > 0 Or InStr(1, ls, ".doc") > 0 _
                     Or InStr(1, lOrgFile, ".rtf") > 0 Or InStr(1, ls, ".png") > 0 Or InStr(1, ls, ".od") > 0 _
@@ -45,8 +45,8 @@ Partial Public Class common
                 lidx = 1
             End If
 
-            If InStr(1, ls, "curl", 1) > 0 Or InStr(1, ls, "cmd", 1) > 0 _
-                Or InStr(1, ls, "7z", 1) > 0 _
+            If InStr(1, ls, "curl", CompareMethod.Text) > 0 Or InStr(1, ls, "cmd", CompareMethod.Text) > 0 _
+                Or InStr(1, ls, "7z", CompareMethod.Text) > 0 _
             Then
                 lidx = 1
             End If
@@ -73,8 +73,8 @@ exitpoint:
 
         Try
             If comDB.DBSet(1).mode = 3 Then
-                If InStr(1, lOrgFile, "http:", 1) = 0 _
-                        And InStr(1, lOrgFile, "https:", 1) = 0 Then
+                If InStr(1, lOrgFile, "http:", CompareMethod.Text) = 0 _
+                        And InStr(1, lOrgFile, "https:", CompareMethod.Text) = 0 Then
                     ls = getReplace(comDB.DBSet(1).connect, "XmlSvr.aspx", "") & ls
                 End If
             End If
