@@ -212,8 +212,8 @@ Partial Public Class common
             lTo = Format(lYear - lIdx)
             lCmd = getReplace(lCmd, lOrg, lTo)
 
-            lYear2 = (CInt(lYM) - lIdx) \ 12
-            lMonth2 = (CInt(lYM) - lIdx) Mod 12
+            lYear2 = (lYM - lIdx) \ 12
+            lMonth2 = (lYM - lIdx) Mod 12
             If lMonth2 <= 0 Then
                 lYear2 = lYear2 - 1
                 lMonth2 = 12 - lMonth2
@@ -232,9 +232,9 @@ Partial Public Class common
             lCmd = getReplace(lCmd, lOrg, lTo)
 
             ' dt
-            lYear2 = (CInt(lDT) - lIdx) \ 372
-            lMonth2 = ((CInt(lDT) - lIdx) \ 31) Mod 12
-            lDay2 = (CInt(lDT) - lIdx) Mod 31
+            lYear2 = (lDT - lIdx) \ 372
+            lMonth2 = ((lDT - lIdx) \ 31) Mod 12
+            lDay2 = (lDT - lIdx) Mod 31
             If lDay2 = 0 Then
                 lDay2 = 31
                 lMonth2 = lMonth2 - 1
