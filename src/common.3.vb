@@ -125,25 +125,15 @@ Partial Public Class common
     ' hide userid and password
     Public Shared Function setHideUserid(lCommand As String) As String
         Dim lWork As String = lCommand
-        Dim lOrg As String
-        Dim lTo As String
 
-        lOrg = " duid=" & getCmdItem("duid", lCommand)
-        lTo = ""
-        lWork = getReplace(lWork, lOrg, lTo)
+        lWork = getReplace(lWork, " duid=" & getCmdItem("duid", lCommand), "")
 
-        lTo = " dpwd=" & getCmdItem("dpwd", lCommand)
-        lOrg = ""
-        lWork = getReplace(lWork, lTo, lOrg)
+        lWork = getReplace(lWork, " dpwd=" & getCmdItem("dpwd", lCommand), "")
 
 
-        lOrg = " pwd=" & getCmdItem("pwd", lCommand)
-        lTo = ""
-        lWork = getReplace(lWork, lOrg, lTo)
+        lWork = getReplace(lWork, " pwd=" & getCmdItem("pwd", lCommand), "")
 
-        lTo = " clp=1"
-        lOrg = ""
-        lWork = getReplace(lWork, lTo, lOrg)
+        lWork = getReplace(lWork, " clp=1", "")
         setHideUserid = lWork
     End Function
 

@@ -294,10 +294,7 @@ L0:
         Dim tPrgmVer As String = ""
         Dim i As Integer
         Dim tStr As String
-        Dim tParm As String
-        Dim tRplc As String
 
-        tStr = ""
         tStr = sCommand
         '1050919
         On Error GoTo L0
@@ -310,41 +307,21 @@ L0:
         tPrgmVer = tPrgmVer & ":" & comIO.readFileText(Mid(Application.ExecutablePath, 1, InStrRev(Application.ExecutablePath, "\")) _
         & "garvavanCom.exe" & ".ver")
         '1060724
-        tParm = " dbcon='" & getCmdAssign("dbcon") & "'"
-        tRplc = ""
-        tStr = getReplace(tStr, tParm, tRplc)
-        tRplc = " dbmode=" & getCmdAssign("dbmode")
-        tParm = ""
-        tStr = getReplace(tStr, tRplc, tParm)
-        tParm = " uid=" & getCmdAssign("uid")
-        tRplc = ""
-        tStr = getReplace(tStr, tParm, tRplc)
+        tStr = getReplace(tStr, " dbcon='" & getCmdAssign("dbcon") & "'", "")
+        tStr = getReplace(tStr, " dbmode=" & getCmdAssign("dbmode"), "")
+        tStr = getReplace(tStr, " uid=" & getCmdAssign("uid"), "")
         '#2103312
-        tRplc = " pgmnm='" & getCmdAssign("pgmnm") & "'"
-        tParm = ""
-        tStr = getReplace(tStr, tRplc, tParm)
+        tStr = getReplace(tStr, " pgmnm='" & getCmdAssign("pgmnm") & "'", "")
 
         For i = 2 To 5
-            tParm = " dbcon" & Format(i, "") & "='" & getCmdAssign("dbcon" & Format(i, "")) & "'"
-            tRplc = ""
-            tStr = getReplace(tStr, tParm, tRplc)
+            tStr = getReplace(tStr, " dbcon" & Format(i, "") & "='" & getCmdAssign("dbcon" & Format(i, "")) & "'", "")
         Next i
-        tRplc = "de=1"
-        tParm = ""
-        tStr = getReplace(tStr, tRplc, tParm)
-        tParm = "   "
-        tRplc = " "
-        tStr = getReplace(tStr, tParm, tRplc)
+        tStr = getReplace(tStr, "de=1", "")
+        tStr = getReplace(tStr, "   ", " ")
 
-        tRplc = "  "
-        tParm = " "
-        tStr = getReplace(tStr, tRplc, tParm)
-        tParm = "  "
-        tRplc = " "
-        tStr = getReplace(tStr, tParm, tRplc)
-        tRplc = "'"
-        tParm = ""
-        tStr = Trim(getReplace(tStr, tRplc, tParm))
+        tStr = getReplace(tStr, "  ", " ")
+        tStr = getReplace(tStr, "  ", " ")
+        tStr = Trim(getReplace(tStr, "'", ""))
         With Len(tPrgmVer)
         End With
         If Val(getCmdAssign("optplus")) = 0 AndAlso

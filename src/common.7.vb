@@ -249,14 +249,11 @@ Partial Public Class common
 
     Public Shared Function getText2(ByVal lVal As String) As String
         Dim ss As String
-        Dim ww As String
         ss = Trim(lVal)
         If InStr(ss, "-") > 0 Then
             ss = Mid(ss, 1, InStr(ss, "-") - 1)
         End If
-        ww = "'"
-        Dim ws As String = ""
-        ss = getReplace(ss, ww, ws)
+        ss = getReplace(ss, "'", "")
 
         Return RTrim(ss)
     End Function
@@ -303,9 +300,7 @@ Partial Public Class common
                 End If
             End If
         End If
-        ww = "'"
-        ws = ""
-        ss = getReplace(ss, ww, ws)
+        ss = getReplace(ss, "'", "")
         Return RTrim(ss)
     End Function
     Public Shared Function getText(ByVal lVal As String) As String

@@ -366,23 +366,13 @@ exitpoint:
         Return Convert.ToBase64String(Lsha.ComputeHash(System.Text.Encoding.Unicode.GetBytes(lVal)))
     End Function
     Public Shared Function getEncryptShaPlus(ByRef lVal As String) As String
-        Dim ls, lrepl, lrev As String
+        Dim ls As String
         ls = getEncryptSha(lVal)
-        lrepl = "="
-        lrev = ""
-        ls = getReplace(ls, lrepl, lrev)
-        lrepl = "+"
-        lrev = ""
-        ls = getReplace(ls, lrepl, lrev)
-        lrepl = "-"
-        lrev = ""
-        ls = getReplace(ls, lrepl, lrev)
-        lrepl = "\"
-        lrev = ""
-        ls = getReplace(ls, lrepl, lrev)
-        lrepl = "/"
-        lrev = ""
-        ls = getReplace(ls, lrepl, lrev)
+        ls = getReplace(ls, "=", "")
+        ls = getReplace(ls, "+", "")
+        ls = getReplace(ls, "-", "")
+        ls = getReplace(ls, "\", "")
+        ls = getReplace(ls, "/", "")
         Return ls
     End Function
     '取出密碼加密
