@@ -322,8 +322,6 @@ L0:
         tStr = getReplace(tStr, "  ", " ")
         tStr = getReplace(tStr, "  ", " ")
         tStr = Trim(getReplace(tStr, "'", ""))
-        With Len(tPrgmVer)
-        End With
         If Val(getCmdAssign("optplus")) = 0 AndAlso
             Len(tStr) > 0 Then
             tPrgmVer = tPrgmVer & " (" & tStr & ")"
@@ -444,12 +442,10 @@ L0:
         Dim tRow As DataRow
         tTime = comDB.getServerDateTime()
         Dim tUpdSql As String = ""
-        Dim xQbigtime As Long
         Dim tSqlTran As String = ""
         Dim tSeq As Long
         tSqlTran = sCommand & " " & lParm
         tOk = ""
-        xQbigtime = (Now.Ticks - comDB.tickBaseS * 60 * 24)
 
         If sLogCounter = 0 Then
             sLogCounter = (Now.Ticks Mod 30)
@@ -575,7 +571,6 @@ L0:
         End If
         writeLogItem(lText)
         Exit Sub
-        Resume Next
     End Sub
     Public Shared Sub writeSqlLog(lPgmId As String,
                                   lUserid As String,

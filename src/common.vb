@@ -184,7 +184,7 @@ exitpoint:
     '以傳出的密碼加密後存入資料庫
     Public Shared Function getQxeEncode(ByVal lKind As Integer, ByVal lOrgQxe As String) As String
         Dim ls, lrec, lCenter As String
-        Dim i, j As Integer, lx, ly, lz As Long
+        Dim i As Integer, lx, ly, lz As Long
 
         lrec = ""
         lCenter = lOrgQxe
