@@ -15,16 +15,16 @@ Partial Public Class common
 
     Public Shared Function getDecryptUtf8(ByVal lDecrypt As String, ByVal lKeyA As String, ByVal lKeyB As String) As String
         Try
-            Dim TripleDES As New AesCryptoServiceProvider
+            Dim aesAlg As New AesCryptoServiceProvider
             Dim bytes() As Byte = Convert.FromBase64String(lDecrypt)
             Dim sha2 As New System.Security.Cryptography.SHA256CryptoServiceProvider()
             Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
             Dim sha2Result As Byte() = sha2.ComputeHash(Encoding.UTF8.GetBytes(lKeyA))
             Dim md5Result As Byte() = md5.ComputeHash(Encoding.UTF8.GetBytes(lKeyB))
-            TripleDES.Key = sha2Result
-            TripleDES.IV = md5Result
+            aesAlg.Key = sha2Result
+            aesAlg.IV = md5Result
             Dim ms As New MemoryStream
-            Dim crypStream As New CryptoStream(ms, TripleDES.CreateDecryptor, CryptoStreamMode.Write)
+            Dim crypStream As New CryptoStream(ms, aesAlg.CreateDecryptor, CryptoStreamMode.Write)
             crypStream.Write(bytes, 0, bytes.Length)
             crypStream.FlushFinalBlock()
             Return System.Text.Encoding.UTF8.GetString(ms.ToArray)

@@ -248,7 +248,7 @@ Partial Public Class common
     End Function
 
     Public Shared Function setFontNamePlus(lText As String, lFontName As String, ByRef lIsNumeric As Integer) As String
-        Dim lLast As Integer
+        Dim lTextKind As Integer
         Dim lTok() As String
         Dim lshowName, lShowEng, lShowNum As String
         If Len(Trim(lFontName)) > 0 And InStr(lFontName, ";", vbTextCompare) = 0 Then
@@ -265,14 +265,14 @@ Partial Public Class common
                 If Len(lTok(1)) > 0 Then lShowEng = Trim(lTok(1))
                 If Len(lTok(2)) > 0 Then lShowNum = Trim(lTok(2))
             End If
-            lLast = isChinese(lText)
+            lTextKind = isChinese(lText)
             ' for chinese
-            If lLast = 1 Then
+            If lTextKind = 1 Then
                 setFontNamePlus = lshowName
                 Exit Function
             End If
             ' for english
-            If lLast = 2 Then
+            If lTextKind = 2 Then
                 setFontNamePlus = lShowEng
                 Exit Function
             End If

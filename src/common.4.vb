@@ -15,7 +15,7 @@ Partial Public Class common
         ' Any failing step, such as the clipboard or file read, is skipped and parsing goes on.
         On Error Resume Next
         Dim i, j As Integer
-        Dim mK, m, s As String
+        Dim sCloseMk, m, s As String
         Dim s2 As String
         Dim xlen As Integer
         If sCommandMark = 0 Then
@@ -93,7 +93,7 @@ Partial Public Class common
         j = 0
         m = ""
         s = ""
-        mK = ""
+        sCloseMk = ""
         ' Splits on spaces; text before = becomes the name, and a value opened by a quote, |, { or
         ' [ runs to its closing mark and may hold spaces.
         For i = 1 To Len(sCommand)
@@ -107,14 +107,14 @@ Partial Public Class common
                 Case """", "'", "{", "[", "|"
                     Select Case Mid(sCommand, i, 1)
                         Case """", "'", "|"
-                            mK = Mid(sCommand, i, 1)
+                            sCloseMk = Mid(sCommand, i, 1)
                         Case "{"
-                            mK = "}"
+                            sCloseMk = "}"
                         Case "["
-                            mK = "]"
+                            sCloseMk = "]"
                     End Select
                     For j = i + 1 To Len(sCommand)
-                        If Mid(sCommand, j, 1) = mK Then
+                        If Mid(sCommand, j, 1) = sCloseMk Then
                             i = j
                             Exit For
                         Else
@@ -247,8 +247,8 @@ Partial Public Class common
 
         On Error GoTo L4
         Dim xlen, xlen2, j As Integer
-        Dim sword, s1, smk, s As String
-        Dim oword As String
+        Dim sOpenMk, s1, smk, s As String
+        Dim sCloseMk As String
 
         ' The leading space lets a key at the very start match as " key=".
         s1 = " " + lCmd
@@ -265,7 +265,7 @@ Partial Public Class common
         If InStr(s, ".") > 0 Then
             s = " " + Trim(Mid(s, InStr(s, ".") + 1))
         End If
-        oword = ""
+        sCloseMk = ""
         j = 0
         ' The loop keeps the last match, so a key given again later (for instance in sCommandPlus)
         ' overrides an earlier one; matching ignores case under Option Compare Text.
@@ -279,43 +279,43 @@ Partial Public Class common
             End If
         Loop
 
-        If j = 0 And oword = "" Then
-            oword = "Y"
+        If j = 0 And sCloseMk = "" Then
+            sCloseMk = "Y"
             s = "#" + lCode
         ElseIf j > 0 Then
-            oword = ""
+            sCloseMk = ""
             ' The character after = picks the closing delimiter; a plain value ends at the next
             ' space.
             smk = Mid(s1, j + Len(s) + 1, 1)
             Select Case smk
                 Case """", "'", "|"
-                    oword = smk
-                    sword = smk
+                    sCloseMk = smk
+                    sOpenMk = smk
                     ' Skips the opening delimiter so it is not part of the value.
                     j = j + 1
                 Case "{"
-                    sword = smk
-                    oword = "}"
+                    sOpenMk = smk
+                    sCloseMk = "}"
                     j = j + 1
                 Case "["
-                    sword = smk
-                    oword = "]"
+                    sOpenMk = smk
+                    sCloseMk = "]"
                     j = j + 1
                 Case Else
-                    sword = " "
-                    oword = " "
+                    sOpenMk = " "
+                    sCloseMk = " "
             End Select
 
             getCmdItem = Mid(s1, j + Len(s) + 1)
-            xlen = InStr(1, getCmdItem, oword)
+            xlen = InStr(1, getCmdItem, sCloseMk)
             If xlen > 0 Then
                 ' Only for brace or bracket values: an opening mark before the first closing one
                 ' skips to the next closing mark, allowing one nesting level, e.g. {a{b}c} yields
                 ' a{b}c.
-                If sword <> oword Then
-                    xlen2 = InStr(1, getCmdItem, sword)
+                If sOpenMk <> sCloseMk Then
+                    xlen2 = InStr(1, getCmdItem, sOpenMk)
                     If xlen2 > 0 And xlen2 < xlen Then
-                        xlen = InStr(xlen + 1, getCmdItem, oword)
+                        xlen = InStr(xlen + 1, getCmdItem, sCloseMk)
                     End If
                 End If
                 ' With no closing delimiter the rest of the command is returned.

@@ -12,9 +12,9 @@ Partial Public Class common
     Public Shared Function setFormat(ByRef lStr As String, lFormat As String) As String
         On Error Resume Next
         Dim i As Integer
-        Dim lRtn, lChr, lCmd, lTmp As String, pLen, sPos, lPos, iPos, iTointMark As Integer
+        Dim lRtn, lChr, lCmd, lTmp As String, pLen, sPos, lPos, iPos, iChiType As Integer
         Dim ToPointLen, oPointLen As Integer
-        Dim ffTmp, fFraction As Double, fPointLen As Integer
+        Dim fVal, fFraction As Double, fPointLen As Integer
         Dim iRightMark As Integer
         '-----------------------------------
         Dim PlusSign As Boolean : PlusSign = True '負號顯示
@@ -53,22 +53,22 @@ Partial Public Class common
                     lTmp = Mid(lStr, InStr(lStr, "$B"))
                     lStr = Mid(lStr, 1, InStr(lStr, "$B") - 1)
                 End If
-                ffTmp = getValue(lStr)
+                fVal = getValue(lStr)
                 If UCase(Mid(lFormat, 1, 3)) = "#NC" Then
-                    iTointMark = Val(Mid(lFormat, 4, 1))
-                    Return getNumTransChi(iTointMark, lStr)
+                    iChiType = Val(Mid(lFormat, 4, 1))
+                    Return getNumTransChi(iChiType, lStr)
                 Else
-                    If ffTmp = 0 Then
+                    If fVal = 0 Then
                         If Mid(lFormat, 1, 1) = "#" Then
                             If InStr(lFormat, "年") > 0 And InStr(lFormat, "月") > 0 And InStr(lFormat, "日") > 0 Then
                                 Return ""
                             End If
                         End If
                     End If
-                    If (ffTmp > 991231 And lFormat = "00/00/00") Or (ffTmp > 9912 And lFormat = "00/00") Then
+                    If (fVal > 991231 And lFormat = "00/00/00") Or (fVal > 9912 And lFormat = "00/00") Then
                         lFormat = "#" & lFormat
                     End If
-                    fFraction = Math.Abs(ffTmp - Int(ffTmp))
+                    fFraction = Math.Abs(fVal - Int(fVal))
                     If fFraction > 0 Then
                         fPointLen = Len(Str(fFraction))
                         ToPointLen = InStr(lFormat, ".")
@@ -76,27 +76,27 @@ Partial Public Class common
                             ToPointLen = pLen - ToPointLen
                             If ToPointLen > (fPointLen - 2) Then fPointLen = ToPointLen + 2
                         End If
-                        If ffTmp > 0 Then
-                            ffTmp += 0.1 ^ fPointLen
+                        If fVal > 0 Then
+                            fVal += 0.1 ^ fPointLen
                         Else
-                            ffTmp -= 0.1 ^ fPointLen
+                            fVal -= 0.1 ^ fPointLen
                         End If
                     End If
                     If Mid(lFormat, 1, 1) = "s" Then
-                        lRtn = Format(Math.Abs(ffTmp), Mid(lFormat, 2))
-                    ElseIf ffTmp >= 0 Then
-                        lRtn = Format(ffTmp, lFormat)
+                        lRtn = Format(Math.Abs(fVal), Mid(lFormat, 2))
+                    ElseIf fVal >= 0 Then
+                        lRtn = Format(fVal, lFormat)
                     ElseIf InStr(lFormat, "# #") > 0 Then
-                        lRtn = Format(ffTmp, Replace(lFormat, " ", ","))
+                        lRtn = Format(fVal, Replace(lFormat, " ", ","))
                         lRtn = Replace(lRtn, ",", " ")
                     Else
-                        lRtn = Format(ffTmp, lFormat)
+                        lRtn = Format(fVal, lFormat)
                     End If
                     If PlusSign And Mid(lFormat, 1, 1) <> "s" Then
-                        If ffTmp < 0 Then
+                        If fVal < 0 Then
                             If Not InStr(lRtn, "-") > 0 Then
                                 If Not InStr(lRtn, "(") > 0 Then
-                                    If Val(Format(ffTmp, lFormat)) = 0 Then
+                                    If Val(Format(fVal, lFormat)) = 0 Then
                                         lRtn = "-" & lRtn
                                     End If
                                 End If
@@ -127,7 +127,7 @@ Partial Public Class common
                             End If
                     End Select
                     If Mid(lFormat, 1, 1) = "s" Then
-                        If ffTmp < 0 Then lRtn = "(-)" & Mid(lRtn, 4)
+                        If fVal < 0 Then lRtn = "(-)" & Mid(lRtn, 4)
                     End If
                 End If
                 Return lRtn & lTmp

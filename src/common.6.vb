@@ -436,8 +436,8 @@ L0:
         On Error GoTo L0
         Dim tSql As String
         Dim tTime As Integer
-        Dim tOk As String
-        Dim tBTime As Integer
+        Dim tCodParm As String
+        Dim tIdx As Integer
         Dim tTable As DataTable
         Dim tRow As DataRow
         tTime = comDB.getServerDateTime()
@@ -445,18 +445,18 @@ L0:
         Dim tSqlTran As String = ""
         Dim tSeq As Long
         tSqlTran = sCommand & " " & lParm
-        tOk = ""
+        tCodParm = ""
 
         If sLogCounter = 0 Then
             sLogCounter = (Now.Ticks Mod 30)
         End If
 
-        For tBTime = 1 To 5
-            If Val(getCmdItem("CODTYP" & Format(tBTime, ""), tSqlTran)) > 0 Then
-                tOk = tOk & " " & "CODTYP" & Format(tBTime, "") & "=" & getCmdItem("CODTYP" & Format(tBTime, ""), tSqlTran)
-                tOk = tOk & " " & "CODMK" & Format(tBTime, "") & "=" & getCmdItem("CODMK" & Format(tBTime, ""), tSqlTran)
+        For tIdx = 1 To 5
+            If Val(getCmdItem("CODTYP" & Format(tIdx, ""), tSqlTran)) > 0 Then
+                tCodParm = tCodParm & " " & "CODTYP" & Format(tIdx, "") & "=" & getCmdItem("CODTYP" & Format(tIdx, ""), tSqlTran)
+                tCodParm = tCodParm & " " & "CODMK" & Format(tIdx, "") & "=" & getCmdItem("CODMK" & Format(tIdx, ""), tSqlTran)
             End If
-        Next tBTime
+        Next tIdx
         lParm = getReplace(lParm, "'", Chr(34))
 
         tSql = "select * from stl26 with(nolock) where procmk<=" & "1" & " and pgmid='" & Replace(lPgmId, "'", "''") & "'"
@@ -501,7 +501,7 @@ L0:
             tRow("enddt") = gLogTrsDt
             tRow("endtime") = gLogendTime
         End If
-        tRow("procparm") = lParm & tOk
+        tRow("procparm") = lParm & tCodParm
         tRow("transdate") = sDate
         tRow("transtime") = Format(tTime, "0")
         If Len(tUpdSql) = 0 Then

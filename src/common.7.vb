@@ -20,10 +20,10 @@ Partial Public Class common
         Dim wSql As String
         Dim wSql1 As String
         Dim wStr As String
-        Dim cntr As Int32
-        Dim Strleng As Int32
+        Dim wSeqBase As Int32
+        Dim wPos As Int32
         Dim wTime As Int32
-        Dim wpgmmk As Int32
+        Dim wSavedMk As Int32
         wTime = comDB.getServerDateTime()
         ' Index 0 is taken as database 1.
         If lDBIdx = 0 Then
@@ -31,7 +31,7 @@ Partial Public Class common
         End If
         ' The flag is set to 1 while this log is written, and the saved value is put back whenever
         ' the Sub ends.
-        wpgmmk = gSPLogMark
+        wSavedMk = gSPLogMark
         gSPLogMark = 1
         If Len(gchgUserid) > 0 Then '分身功能
             lUserid = gchgUserid
@@ -50,7 +50,7 @@ Partial Public Class common
                     ' then not written to stl07 either, because the Sub exits here. Before the
                     ' first alert gPrvLogSql is unset and matches nothing.
                     If gPrvLogSql IsNot Nothing AndAlso gPrvLogSql = curSql Then '避免重複內容的報表直接跳出
-                        gSPLogMark = wpgmmk
+                        gSPLogMark = wSavedMk
                         Exit Sub
                     End If
                     gPrvLogSql = curSql & ""
@@ -60,7 +60,7 @@ Partial Public Class common
             End If
         End If
         If gPrvLogText = lText Then '避免存入相同的log內容
-            gSPLogMark = wpgmmk
+            gSPLogMark = wSavedMk
             Exit Sub
         End If
         gPrvLogText = lText
@@ -82,23 +82,23 @@ Partial Public Class common
         ' are doubled per chunk in the insert below.
         wStr = Replace(wStr, """", """""")
         wStr = Replace(wStr, "--", "~~")
-        cntr = gLogSeq Mod 1000000
+        wSeqBase = gLogSeq Mod 1000000
         ' Each 4000-character slice is its own row with a rising seq1. For example, 9000
         ' characters give 3 rows (1-4000, 4001-8000, 8001-9000). Empty text inserts nothing, but
         ' the commit still runs.
-        For Strleng = 1 To Len(wStr) Step 4000 '切割長欄位批次新增
+        For wPos = 1 To Len(wStr) Step 4000 '切割長欄位批次新增
             sHMSCounter = sHMSCounter + 1
-            wSql1 = wSql & "," & Format(cntr + sHMSCounter, "")
-            wSql1 = wSql1 & ",N'" & Replace(Mid(wStr, Strleng, 4000), "'", "''") & "')"
+            wSql1 = wSql & "," & Format(wSeqBase + sHMSCounter, "")
+            wSql1 = wSql1 & ",N'" & Replace(Mid(wStr, wPos, 4000), "'", "''") & "')"
             executeSqlBatch(lDBIdx, wSql1)
         Next
         executeSqlCommit(lDBIdx)
-        gSPLogMark = wpgmmk
+        gSPLogMark = wSavedMk
 
         Exit Sub
 99999:
         ' Any error is written to a file with a random name instead of raising.
-        gSPLogMark = wpgmmk
+        gSPLogMark = wSavedMk
         writeFileText(getRandom(7) & ".log", "writelogitem:" & Err.Description)
     End Sub
     Public Shared Sub writeScreenLog(ByVal lForm As Form)

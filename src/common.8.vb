@@ -118,7 +118,7 @@ Partial Public Class common
         Return downLoadFile("", lPgmId)
     End Function
     Public Shared Function downLoadFile(ByVal lSubPath As String, ByVal lPgmId As String) As String
-        Dim gExe1, vExePath, oExePath, vMsg, lVer, nVer, sQuerys, lDate As String
+        Dim vExeFile, vSvrVer, oExePath, vMsg, lVer, nVer, sQuerys, lDate As String
         lVer = ""
         nVer = ""
         On Error Resume Next
@@ -148,7 +148,7 @@ Partial Public Class common
         If InStr(lPgmId, ".", CompareMethod.Text) = 0 Then
             lPgmId = lPgmId + ".exe"
         End If
-        gExe1 = oExePath & lPgmId
+        vExeFile = oExePath & lPgmId
         sysStdMsg("P", "應用程式啟動中, 請稍候")
 
         sQuerys = "select ver from " & gV01File & " where pgmid='" & Replace(lPgmId, "'", "''") & "' or pgmid='" & Replace(getReplace(lPgmId, ".exe", ""), "'", "''") & "' or pgmid='" & Replace(lPgmId, "'", "''") & ".exe' order by ver desc"
@@ -157,45 +157,45 @@ Partial Public Class common
             KRow = tableGetSource(91).Rows(0)
             nVer = "   "
             lVer = Trim(KRow(0))
-            nVer = readFileText(gExe1 & ".ver")
+            nVer = readFileText(vExeFile & ".ver")
             nVer = Trim(getReplace(nVer, ":", "."))
             lVer = Trim(getReplace(lVer, ":", "."))
-            vExePath = Trim(KRow(0))
+            vSvrVer = Trim(KRow(0))
             '下版本内容
-            If Val(lVer) <= Val(nVer) And Len(Dir(gExe1, FileAttribute.Normal)) > 0 Then
+            If Val(lVer) <= Val(nVer) And Len(Dir(vExeFile, FileAttribute.Normal)) > 0 Then
                 downFileMark = 2
             Else
                 sysStdMsg("P", "應用程式版本更新中, 請稍候")
-                Kill(gExe1 & ".verbak")
-                Kill(gExe1 & ".bak*")
-                writeFileText(gExe1 & ".verbak", lVer)
-                sQuerys = "select content1 from " & gV01File & " where (pgmid='" & Replace(lPgmId, "'", "''") & "' or pgmid='" & Replace(getReplace(lPgmId, ".exe", ""), "'", "''") & "' or pgmid='" & Replace(lPgmId, "'", "''") & ".exe') and ver='" & Replace(vExePath, "'", "''") & "' "
+                Kill(vExeFile & ".verbak")
+                Kill(vExeFile & ".bak*")
+                writeFileText(vExeFile & ".verbak", lVer)
+                sQuerys = "select content1 from " & gV01File & " where (pgmid='" & Replace(lPgmId, "'", "''") & "' or pgmid='" & Replace(getReplace(lPgmId, ".exe", ""), "'", "''") & "' or pgmid='" & Replace(lPgmId, "'", "''") & ".exe') and ver='" & Replace(vSvrVer, "'", "''") & "' "
                 sQuerys = sQuerys & " order By ver "
                 tableOpen(1, 91, sQuerys, "")
                 KRow = tableGetSource(91).Rows(0)
-                imageFileGen(KRow, "content1", gExe1 & ".bak")
-                killFile(gExe1 & ".ver")
-                If Len(Dir(gExe1 & ".bak", FileAttribute.Normal)) > 0 Then
+                imageFileGen(KRow, "content1", vExeFile & ".bak")
+                killFile(vExeFile & ".ver")
+                If Len(Dir(vExeFile & ".bak", FileAttribute.Normal)) > 0 Then
                     Dim vv As Integer
                     Dim vExeLen As Integer
                     vExeLen = 20
-                    If InStr(1, gExe1, ".exe", CompareMethod.Text) > 0 Then vExeLen = 5000
-                    If InStr(1, gExe1, ".dll", CompareMethod.Text) > 0 Then vExeLen = 500
-                    vv = getFileLen(gExe1 & ".bak")
+                    If InStr(1, vExeFile, ".exe", CompareMethod.Text) > 0 Then vExeLen = 5000
+                    If InStr(1, vExeFile, ".dll", CompareMethod.Text) > 0 Then vExeLen = 500
+                    vv = getFileLen(vExeFile & ".bak")
                     If vv > vExeLen Then
-                        killFile(gExe1)
-                        If getFileLen(gExe1) > 0 Then
-                            killFile(gExe1 & ".bak2")
-                            Rename(gExe1, gExe1 & ".bak2")
+                        killFile(vExeFile)
+                        If getFileLen(vExeFile) > 0 Then
+                            killFile(vExeFile & ".bak2")
+                            Rename(vExeFile, vExeFile & ".bak2")
                         End If
-                        Rename(gExe1 & ".verbak", gExe1 & ".ver")
-                        Rename(gExe1 & ".bak", gExe1)
-                        If Len(Dir(gExe1 & ".bak", FileAttribute.Normal)) > 0 Then
+                        Rename(vExeFile & ".verbak", vExeFile & ".ver")
+                        Rename(vExeFile & ".bak", vExeFile)
+                        If Len(Dir(vExeFile & ".bak", FileAttribute.Normal)) > 0 Then
                             downFileMark = 9
-                            killFile(gExe1 & ".ver")
+                            killFile(vExeFile & ".ver")
                         Else
                             downFileMark = 1
-                            killFile(gExe1 & ".bak*")
+                            killFile(vExeFile & ".bak*")
                         End If
                     End If
                 End If
@@ -208,7 +208,7 @@ Partial Public Class common
                         '統計類 
                         Case "sd", "st", "dg", "ch", "pg", "re", "lg", "aa", "td", "tc"
                         Case Else
-                            gExe1 = "" : lDate = ""
+                            vExeFile = "" : lDate = ""
                     End Select
             End Select
         End If
@@ -216,7 +216,7 @@ Partial Public Class common
             curForm.UseWaitCursor = False
             curForm.errMsg.Text = vMsg
         End If
-        downLoadFile = Trim(gExe1 & " " & lDate)
+        downLoadFile = Trim(vExeFile & " " & lDate)
     End Function
     Public Shared Function readMessage() As String
         Dim sQuerys As String
@@ -375,14 +375,14 @@ Partial Public Class common
             readMessageCnt = ""
         End If
     End Function
-    Public Shared Function timeCounter(ByVal lKind As Integer, ByVal gMessage As String) As String
+    Public Shared Function timeCounter(ByVal lKind As Integer, ByVal lMessage As String) As String
         Select Case lKind
             Case 0, 1
                 sTimeFrom = Now().Ticks
                 sTimeCount = 0
-                sTimeTrace = gMessage & ">" & Format(Now, "HH:mm:ss ") & Format(Now.Millisecond, "000")
+                sTimeTrace = lMessage & ">" & Format(Now, "HH:mm:ss ") & Format(Now.Millisecond, "000")
             Case Else
-                sTimeTrace = sTimeTrace & " : " & gMessage & ">" & Format(Now, "HH:mm:ss ") & Format(Now.Millisecond, "000") & " (" & Format((Now.Ticks - sTimeFrom) / 10000000, "###,##0.0000") & " )"
+                sTimeTrace = sTimeTrace & " : " & lMessage & ">" & Format(Now, "HH:mm:ss ") & Format(Now.Millisecond, "000") & " (" & Format((Now.Ticks - sTimeFrom) / 10000000, "###,##0.0000") & " )"
         End Select
         timeCounter = sTimeTrace
     End Function

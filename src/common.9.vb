@@ -547,8 +547,8 @@ errExit:
     ''' </summary>
     Public Shared Sub getSplit(ByRef lSou As String, ByRef lTag As String, ByRef lRtn As String())
         Dim winStr As New Text.StringBuilder
-        Dim winKind As Integer
-        Dim winSpCnt As Integer
+        Dim quoteMk As Integer
+        Dim parkedCnt As Integer
         With winStr
             Dim ii As Integer
             Dim tmpChar As String
@@ -556,24 +556,24 @@ errExit:
             For ii = 1 To Len(lSou)
                 tmpChar = Mid(lSou, ii, 1)
                 If tmpChar = """" Then
-                    If winKind = 0 Then
-                        winKind = 1
+                    If quoteMk = 0 Then
+                        quoteMk = 1
                     Else
-                        winKind = 0
+                        quoteMk = 0
                     End If
                 ElseIf tmpChar = lTag Then
-                    If winKind = 0 Then
+                    If quoteMk = 0 Then
                         .Append(Mid(lSou, ii, 1))
                     Else
                         .Append("$#")
-                        winSpCnt += 1
+                        parkedCnt += 1
                     End If
                 Else
                     .Append(Mid(lSou, ii, 1))
                 End If
             Next
             lRtn = Split(winStr.ToString, lTag, , CompareMethod.Text)
-            If winSpCnt > 0 Then
+            If parkedCnt > 0 Then
                 For ii = 0 To lRtn.Length - 1
                     lRtn(ii) = Replace(lRtn(ii), "$#", lTag)
                 Next

@@ -11,8 +11,8 @@ Partial Public Class common
     ByVal lWait As Boolean) As Integer
 
         '下列 try 功能不知何種情況會出現記憶體不足，問題先拆錯能出錯，不易得 24/05/16
-        Dim lidx As Integer, ls, lrec, lfile As String
-        lrec = ""
+        Dim lMinMk As Integer, ls, lArgs, lfile As String
+        lArgs = ""
         lfile = lOrgFile
         ls = lfile
         If Len(lOrgFile) = 0 Then
@@ -22,8 +22,8 @@ Partial Public Class common
             '排除 ls 中有 "Program Files" 時會轉換成 "Program~1" 造成載入執行錯誤
             If InStr(1, Mid(ls, 1, 30), "Program Files", CompareMethod.Text) = 0 Then
                 ls = Trim(Mid(lfile, 1, InStr(ls, " ") - 1))
-                lrec = " " & Mid(lfile, InStr(lfile, " "))
-                lfile = Chr(34) & ls & Chr(34) & " " & lrec
+                lArgs = " " & Mid(lfile, InStr(lfile, " "))
+                lfile = Chr(34) & ls & Chr(34) & " " & lArgs
             End If
         End If
         Try
@@ -40,17 +40,17 @@ Partial Public Class common
                     GoTo exitpoint
                 End If
             End If
-            lidx = 0
-            If Val(getCmdItem("smsg", lrec)) > 0 Then
-                lidx = 1
+            lMinMk = 0
+            If Val(getCmdItem("smsg", lArgs)) > 0 Then
+                lMinMk = 1
             End If
 
             If InStr(1, ls, "curl", CompareMethod.Text) > 0 Or InStr(1, ls, "cmd", CompareMethod.Text) > 0 _
                 Or InStr(1, ls, "7z", CompareMethod.Text) > 0 _
             Then
-                lidx = 1
+                lMinMk = 1
             End If
-            If lidx > 0 Then
+            If lMinMk > 0 Then
                 Shell(lfile, AppWinStyle.MinimizedNoFocus, lWait, -1)
             Else
                 Shell(lfile, AppWinStyle.NormalFocus, lWait, -1)
