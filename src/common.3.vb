@@ -139,54 +139,34 @@ Partial Public Class common
 
     Public Shared Function getChangeCommand(lCmd As String) As String
         Dim lIdx, lYear, lMonth, lDay, lYM, lDT, lYear2, lMonth2, lDay2 As Integer
-        Dim lOrg, lTo As String
 
         lCmd = getHtmlText(lCmd)
 
-        lOrg = "sys2="
-        lTo = "sys="
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "sys2=", "sys=")
 
         ' for $ var
-        lOrg = "$"
-        lTo = "%"
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "$", "%")
 
-        lOrg = "%25%"
-        lTo = "%"
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%25%", "%")
 
-        lOrg = "%91%"
-        lTo = "["
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%91%", "[")
 
-        lOrg = "%93%"
-        lTo = "]"
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%93%", "]")
 
         ' for %WPH%
-        lOrg = "%WPH%"
-        lTo = getWorkPath()
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%WPH%", getWorkPath())
 
         ' for %EPH% path
-        lOrg = "%EPH%"
-        lCmd = getReplace(lCmd, lOrg, sExePath)
+        lCmd = getReplace(lCmd, "%EPH%", sExePath)
 
         ' for %PH% path
-        lOrg = "%PH%"
-        lTo = CurDir() + "\"
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%PH%", CurDir() + "\")
 
         ' for %time%
-        lOrg = "%TIME%"
-        lTo = Format(Now, "HHmmss")
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%TIME%", Format(Now, "HHmmss"))
 
         ' for %date%
-        lOrg = "%DATE%"
-        lTo = Format(sDate)
-        lCmd = getReplace(lCmd, lOrg, lTo)
+        lCmd = getReplace(lCmd, "%DATE%", Format(sDate))
 
         ' for %dtxx
         lDT = getNowDate()
@@ -198,9 +178,7 @@ Partial Public Class common
         lDT = lYM * 31 + lDay
 
         For lIdx = 0 To 30
-            lOrg = "%yy" & Format(lIdx, "#") & "%"
-            lTo = Format(lYear - lIdx)
-            lCmd = getReplace(lCmd, lOrg, lTo)
+            lCmd = getReplace(lCmd, "%yy" & Format(lIdx, "#") & "%", Format(lYear - lIdx))
 
             lYear2 = (lYM - lIdx) \ 12
             lMonth2 = (lYM - lIdx) Mod 12
@@ -209,17 +187,11 @@ Partial Public Class common
                 lMonth2 = 12 - lMonth2
             End If
 
-            lOrg = "%mm" & Format(lIdx, "#") & "%"
-            lTo = Format(lMonth2)
-            lCmd = getReplace(lCmd, lOrg, lTo)
+            lCmd = getReplace(lCmd, "%mm" & Format(lIdx, "#") & "%", Format(lMonth2))
 
-            lOrg = "%y" & Format(lIdx, "#") & "%"
-            lTo = Format(lYear2)
-            lCmd = getReplace(lCmd, lOrg, lTo)
+            lCmd = getReplace(lCmd, "%y" & Format(lIdx, "#") & "%", Format(lYear2))
 
-            lOrg = "%ym" & Format(lIdx, "#") & "%"
-            lTo = Format((lYear2) * 100.0 + lMonth2)
-            lCmd = getReplace(lCmd, lOrg, lTo)
+            lCmd = getReplace(lCmd, "%ym" & Format(lIdx, "#") & "%", Format((lYear2) * 100.0 + lMonth2))
 
             ' dt
             lYear2 = (lDT - lIdx) \ 372
@@ -234,13 +206,9 @@ Partial Public Class common
                 lMonth2 = 12 + lMonth2
             End If
 
-            lOrg = "%dt" & Format(lIdx, "#") & "%"
-            lTo = Format(lYear2 * 10000.0 + lMonth2 * 100.0 + lDay2)
-            lCmd = getReplace(lCmd, lOrg, lTo)
+            lCmd = getReplace(lCmd, "%dt" & Format(lIdx, "#") & "%", Format(lYear2 * 10000.0 + lMonth2 * 100.0 + lDay2))
 
-            lOrg = "%trsdt" & Format(lIdx, "#") & "%"
-            lTo = Format((lYear2 Mod 4) * 10000.0 + lMonth2 * 100 + lDay2)
-            lCmd = getReplace(lCmd, lOrg, lTo)
+            lCmd = getReplace(lCmd, "%trsdt" & Format(lIdx, "#") & "%", Format((lYear2 Mod 4) * 10000.0 + lMonth2 * 100 + lDay2))
 
         Next
 
