@@ -12,7 +12,7 @@ Partial Public Class common
     Public Shared Function setFormat(ByRef lStr As String, lFormat As String) As String
         On Error Resume Next
         Dim i As Integer
-        Dim lRtn, lChr, lCmd, lTmp As String, pLen, sPos, lPos, iPos, iChiType As Integer
+        Dim lRtn, lCmd, lTmp As String, pLen, sPos, lPos, iPos, iChiType As Integer
         Dim ToPointLen, oPointLen As Integer
         Dim fVal, fFraction As Double, fPointLen As Integer
         Dim iRightMark As Integer
@@ -140,11 +140,9 @@ Partial Public Class common
                 End If
             Case "@"
                 If InStr(lFormat, "@#") > 0 Then
-                    lChr = "@#" : lCmd = "@@"
-                    lFormat = getReplace(lFormat, lChr, lCmd) : PlusSign = True
+                    lFormat = getReplace(lFormat, "@#", "@@") : PlusSign = True
                 End If
-                lChr = "@" : lCmd = ""
-                lFormat = getReplace(lFormat, lChr, lCmd)
+                lFormat = getReplace(lFormat, "@", "")
                 '----------------------
                 lRtn = lStr & lFormat : lPos = Len(lRtn)
                 Select Case pLen
@@ -167,8 +165,7 @@ Partial Public Class common
                         End Select
                         pLen = Len(lFormat) : fPointLen = 0 : lRtn = ""
                         If InStr(lFormat, "&") = 0 And InStr(lFormat, "@") = 0 Then
-                            lChr = "X" : lCmd = "@"
-                            lFormat = getReplace(lFormat, lChr, lCmd)
+                            lFormat = getReplace(lFormat, "X", "@")
                         End If
                         If InStr(lFormat, "&") > 0 Then fPointLen = InStr(lFormat, "&")
                         If fPointLen = 0 Then

@@ -200,25 +200,20 @@ Partial Public Class common
     End Function
 
     Public Shared Function hideParm2(ByVal lParm As String) As String
-        Dim lRet, lStr As String
+        Dim lRet As String
 
         lRet = lParm
         ' uid and dbmode go with their values; for dbcon, pgmnm and sql the value goes first and
         ' the bare " key=" marker after, because getCmdItem needs the key to find the value.
-        lStr = " uid=" & getCmdItem("uid", lRet)
-        lRet = getReplace(lRet, lStr, "")
+        lRet = getReplace(lRet, " uid=" & getCmdItem("uid", lRet), "")
 
-        lStr = " dbmode=" & getCmdItem("dbmode", lRet)
-        lRet = getReplace(lRet, lStr, "")
+        lRet = getReplace(lRet, " dbmode=" & getCmdItem("dbmode", lRet), "")
 
-        lStr = getCmdItem("dbcon", lRet)
-        lRet = getReplace(lRet, lStr, "")
+        lRet = getReplace(lRet, getCmdItem("dbcon", lRet), "")
 
-        lStr = getCmdItem("pgmnm", lRet)
-        lRet = getReplace(lRet, lStr, "")
+        lRet = getReplace(lRet, getCmdItem("pgmnm", lRet), "")
 
-        lStr = getCmdItem("sql", lRet)
-        lRet = getReplace(lRet, lStr, "")
+        lRet = getReplace(lRet, getCmdItem("sql", lRet), "")
 
         lRet = getReplace(lRet, " dbcon=", "")
         lRet = getReplace(lRet, " pgmnm=", "")
