@@ -1,17 +1,17 @@
 -- tables of the jobs (SQL Server DDL; the XmlSvr stand-in runs it in SQLite as is)
 
--- login / logout records (common.6 insertLog, updateLog, setLogout)
+-- login / logout records (common.Logging insertLog, updateLog, setLogout)
 create table stl06 (userid nvarchar(20) not null default '', pgmid nvarchar(50) not null default '',
   indates int not null default 0, intimes int not null default 0, outtimes int not null default 0,
   pgmver nvarchar(200) not null default '', locip nvarchar(100) not null default '',
   locname nvarchar(200) not null default '', user_agent nvarchar(100) not null default '');
 
--- log text (common.7 writeLogItem), no key: rows must not collide
+-- log text (common.TextValues writeLogItem), no key: rows must not collide
 create table stl07 (userid nvarchar(20) not null default '', pgmid nvarchar(50) not null default '',
   transdate int not null default 0, transtime int not null default 0, seq1 bigint not null default 0,
   content1 nvarchar(4000) not null default '');
 
--- messages (common.8 readMessage*)
+-- messages (common.Messages readMessage*)
 create table stl12 (msgkind int not null default 0, grpid int not null default 0,
   content1 nvarchar(4000) not null default '', msgdt int not null default 0, msgtime int not null default 0,
   senduser nvarchar(50) not null default '', rmk1 nvarchar(500) not null default '',
@@ -25,12 +25,12 @@ create table stl13 (kinds int not null default 0, types int not null default 0, 
   parm1 nvarchar(200) not null default '', outcontent image, outfile nvarchar(500) not null default '',
   locname nvarchar(100) not null default '', sip nvarchar(100) not null default '');
 
--- per-user program settings (common.3 getPgmValue / setPgmValue)
+-- per-user program settings (common.Settings getPgmValue / setPgmValue)
 create table stl25 (userid nvarchar(20) not null default '', funid nvarchar(100) not null default '',
   trsdate int not null default 0, trstime int not null default 0, content1 nvarchar(4000) not null default '',
   primary key (userid, funid, trsdate, trstime));
 
--- batch-job progress (common.6 insertProclog / updateProclog)
+-- batch-job progress (common.Logging insertProclog / updateProclog)
 create table stl26 (seq1 bigint not null default 0, procmk int not null default 0, sendmk int not null default 0,
   userid nvarchar(20) not null default '', pgmid nvarchar(50) not null default '',
   procmsg nvarchar(4000) not null default '', trsdt int not null default 0, trstime int not null default 0,
@@ -76,7 +76,7 @@ create table stc01 (orgid nvarchar(20) not null default '', chiname nvarchar(100
 create table stc07 (transdate int not null default 0);
 create table stc09 (trsdate bigint not null default 0);
 
--- program versions (gV01File, common.8 downLoadFile)
+-- program versions (gV01File, common.Messages downLoadFile)
 create table stv01 (pgmid nvarchar(100) not null default '', ver nvarchar(50) not null default '',
   content1 image,
   primary key (pgmid, ver));
