@@ -68,7 +68,7 @@ Partial Public Class comDB
     End Function
     Public Shared Function tableOpenTableDup(lKind As Integer, ByVal lDb As Integer, ByVal lSql As String, ByVal lTable As String) As rtnTableCls
         Dim k, idx As Integer
-        Dim tblDs As TableCls
+        Dim tblCls As TableCls
         idx = -1
         '------------------------------------------------------
         lSql = Trim(lSql)
@@ -114,7 +114,7 @@ Partial Public Class comDB
         ' without a table and is returned as-is until tableOpenReopen flags it.
         gTblDupSql(lKind, idx) = lSql
         gTblRtnTable(lKind, idx) = New rtnTableCls
-        tblDs = New TableCls
+        tblCls = New TableCls
 
         '不要動用真正的table
         Dim tIdx As Integer
@@ -124,10 +124,10 @@ Partial Public Class comDB
         tIdx = 500 + gTblDupBig * lKind + idx
         gTblRtnTable(lKind, idx).ds = New DataSet
         Try
-            If tableReaderOpen(lDb, tblDs, tIdx, lSql, lTable) Then
-                tableOpenItem(lDb, gTblRtnTable(lKind, idx).ds, tblDs, tIdx, lSql, lTable)
-                gTblRtnTable(lKind, idx).table = gTblRtnTable(lKind, idx).ds.Tables(tblDs.tableid)
-                gTblRtnTable(lKind, idx).tableId = tblDs.tableid
+            If tableReaderOpen(lDb, tblCls, tIdx, lSql, lTable) Then
+                tableOpenItem(lDb, gTblRtnTable(lKind, idx).ds, tblCls, tIdx, lSql, lTable)
+                gTblRtnTable(lKind, idx).table = gTblRtnTable(lKind, idx).ds.Tables(tblCls.tableid)
+                gTblRtnTable(lKind, idx).tableId = tblCls.tableid
             End If
             Return gTblRtnTable(lKind, idx)
         Catch ex As Exception
@@ -180,8 +180,8 @@ Partial Public Class comDB
 
                     If InStr(1, lSql, " sysrev", CompareMethod.Text) > 0 Then
 
-                        Dim t1 As DataTable
-                        Dim r1, rr As DataRow
+                        Dim srcTable As DataTable
+                        Dim srcRow, destRow As DataRow
                         Dim idx As Integer
                         Dim rList(,) As String
                         Dim rcnt As Integer
@@ -189,15 +189,15 @@ Partial Public Class comDB
                         Dim j1, rowm As Integer
                         Dim colArr() As String
                         Dim sCol As String
-                        t1 = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
+                        srcTable = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
 
                         destTable = New DataTable
                         '每一個資料列轉置
-                        ReDim rList(t1.Columns.Count + 3, t1.Rows.Count + 10)
+                        ReDim rList(srcTable.Columns.Count + 3, srcTable.Rows.Count + 10)
                         rowm = 0
-                        ReDim colArr(t1.Columns.Count + 1)
-                        For idx = 0 To t1.Columns.Count - 1
-                            sCol = LCase(t1.Columns(idx).ColumnName)
+                        ReDim colArr(srcTable.Columns.Count + 1)
+                        For idx = 0 To srcTable.Columns.Count - 1
+                            sCol = LCase(srcTable.Columns(idx).ColumnName)
                             '欄位轉置目的欄位第一欄為欄位名稱
                             Select Case sCol
                                 Case "sysrev"
@@ -209,11 +209,11 @@ Partial Public Class comDB
                         Next
                         rcnt = 0
                         destTable.Columns.Add("sysfldid", GetType(String))
-                        For Each r1 In t1.Rows
+                        For Each srcRow In srcTable.Rows
                             rcnt += 1
                             destTable.Columns.Add("fld" & Format(rcnt, "00"), GetType(String))
                             For j1 = 1 To rowm
-                                rList(j1, rcnt) = r1.Item(colArr(j1))
+                                rList(j1, rcnt) = srcRow.Item(colArr(j1))
                             Next
                         Next
                         ' The sysrev column is added but never filled; the loop below writes only
@@ -221,12 +221,12 @@ Partial Public Class comDB
                         destTable.Columns.Add("sysrev", GetType(Long))
 
                         For j1 = 1 To rowm
-                            rr = destTable.NewRow
+                            destRow = destTable.NewRow
 
                             For idx = 0 To rcnt
-                                rr.Item(idx) = rList(j1, idx)
+                                destRow.Item(idx) = rList(j1, idx)
                             Next
-                            destTable.Rows.Add(rr)
+                            destTable.Rows.Add(destRow)
                         Next
                         destTable.AcceptChanges()
                         '原來的表格換掉
@@ -237,37 +237,37 @@ Partial Public Class comDB
                         DBSet(lDb).DS.Tables.Add(destTable)
 
                     ElseIf InStr(1, lSql, " syscol", CompareMethod.Text) > 0 Then
-                        Dim r1, rr As DataRow
-                        Dim idx, idx1, cnt1, cnt2 As Integer
+                        Dim srcRow, destRow As DataRow
+                        Dim idx, blockRows, colSets, cnt2 As Integer
                         Dim rList(,) As String
-                        Dim t1 As DataTable
+                        Dim srcTable As DataTable
                         Dim destTable As DataTable
                         Dim rowm, rcnt As Integer
-                        Dim colcnt, collen As Integer '欄數拆開
+                        Dim colcnt, keyCols As Integer '欄數拆開
                         Dim sCol As String
 
-                        t1 = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
-                        If t1.Rows.Count > 0 Then
-                            cnt1 = CInt(t1.Rows(0).Item("syscol"))
+                        srcTable = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
+                        If srcTable.Rows.Count > 0 Then
+                            colSets = CInt(srcTable.Rows(0).Item("syscol"))
                         End If
                         ' A syscol value of 100 or more packs two numbers. For 203, the first 2
                         ' data columns form the grouping key and 3 column sets are laid side by
                         ' side.
-                        If cnt1 >= 100 Then
-                            collen = CInt(cnt1 / 100)
-                            cnt1 = (cnt1 Mod 100)
+                        If colSets >= 100 Then
+                            keyCols = CInt(colSets / 100)
+                            colSets = (colSets Mod 100)
                         End If
-                        If cnt1 <= 1 Then
-                            cnt1 = 1
+                        If colSets <= 1 Then
+                            colSets = 1
                         End If
 
                         destTable = New DataTable
                         '每一個資料列轉置
-                        rowm = t1.Columns.Count - 1
+                        rowm = srcTable.Columns.Count - 1
                         rcnt = 0
-                        For colcnt = 1 To cnt1
-                            For idx = 0 To t1.Columns.Count - 1
-                                sCol = LCase(t1.Columns(idx).ColumnName)
+                        For colcnt = 1 To colSets
+                            For idx = 0 To srcTable.Columns.Count - 1
+                                sCol = LCase(srcTable.Columns(idx).ColumnName)
                                 '欄位轉置目的欄位第一欄為欄位名稱
                                 Select Case sCol
                                     Case "syscol"
@@ -282,41 +282,41 @@ Partial Public Class comDB
                             Next
                         Next
 
-                        ReDim rList(t1.Rows.Count, rowm)
-                        Dim rx As String, rx1 As String
-                        For Each r1 In t1.Rows
-                            rx = ""
-                            For idx = 1 To collen
-                                rx &= Trim(r1.Item(idx))
+                        ReDim rList(srcTable.Rows.Count, rowm)
+                        Dim rowKey As String, lastKey As String
+                        For Each srcRow In srcTable.Rows
+                            rowKey = ""
+                            For idx = 1 To keyCols
+                                rowKey &= Trim(srcRow.Item(idx))
                             Next
                             For idx = 1 To cnt2
-                                rr = destTable.NewRow
+                                destRow = destTable.NewRow
                                 For colcnt = 1 To rcnt
-                                    rr.Item(colcnt - 1) = rList(idx, colcnt)
+                                    destRow.Item(colcnt - 1) = rList(idx, colcnt)
 
                                 Next
-                                destTable.Rows.Add(rr)
+                                destTable.Rows.Add(destRow)
                             Next
                             '處理顯示
-                            If collen > 0 Then
+                            If keyCols > 0 Then
                                 ' A change in the key columns flushes the rows collected so far as
-                                ' one block. The first row never flushes because idx1 is still 0.
-                                If rx <> rx1 AndAlso idx1 > 0 Then
-                                    tableOpenItemInsert(destTable, rList, rowm, cnt1, idx1)
-                                    ReDim rList(t1.Rows.Count, rowm)
-                                    idx1 = 0
+                                ' one block. The first row never flushes because blockRows is still 0.
+                                If rowKey <> lastKey AndAlso blockRows > 0 Then
+                                    tableOpenItemInsert(destTable, rList, rowm, colSets, blockRows)
+                                    ReDim rList(srcTable.Rows.Count, rowm)
+                                    blockRows = 0
                                 End If
 
-                                rx1 = rx
+                                lastKey = rowKey
                             End If
                             '資料進入
                             For idx = 1 To rowm
-                                rList(idx1, idx - 1) = r1.Item(idx)
+                                rList(blockRows, idx - 1) = srcRow.Item(idx)
                             Next
-                            idx1 += 1
+                            blockRows += 1
                         Next
-                        If idx1 > 0 Then
-                            tableOpenItemInsert(destTable, rList, rowm, cnt1, idx1)
+                        If blockRows > 0 Then
+                            tableOpenItemInsert(destTable, rList, rowm, colSets, blockRows)
                         End If
                         '原來的表格換掉
                         If DBSet(lDb).DS.Tables.Contains(TblSet(lDsIdx).tableid) Then
@@ -339,7 +339,7 @@ errTrap:
     Public Shared Sub tableOpenItemInsert(ByRef lDestTable As DataTable, lVal(,) As String, lFldCnt As Integer, lColNum As Integer, lCurRow As Integer)
         Dim k, j As Integer
         On Error GoTo errTrap ' 如果發生錯誤則處理錯誤
-        Dim r2 As DataRow
+        Dim newRow As DataRow
         Dim nFldCnt, nColCnt, nExpCnt, nExpPos As Integer
         Dim rVal(,) As String
 
@@ -364,11 +364,11 @@ errTrap:
             End If
         Next
         For j = 0 To nExpCnt - 1
-            r2 = lDestTable.NewRow
+            newRow = lDestTable.NewRow
             For k = 0 To nFldCnt - 1
-                r2.Item(k) = rVal(j, k)
+                newRow.Item(k) = rVal(j, k)
             Next
-            lDestTable.Rows.Add(r2)
+            lDestTable.Rows.Add(newRow)
         Next
         lDestTable.AcceptChanges()
 
@@ -392,9 +392,9 @@ errTrap:
     End Function
     Public Shared tickBase As Long = 10000000
     Public Shared Function tableOpenItem(ByVal lDB As Integer, ByRef lDs As DataSet, ByRef lTableCls As TableCls, ByRef lDsIdx As Integer, ByVal lSql As String, ByVal lTable As String) As Integer
-        Dim cntk As Integer
+        Dim retryCnt As Integer
         Dim startTicks As Long
-        cntk = 0
+        retryCnt = 0
         startTicks = Now.Ticks
         While True
             setDBMsg("")
@@ -446,14 +446,14 @@ errTrap:
                             Dim tmpFile As String
                             Dim sSql() As String
                             Dim bData()() As Byte
-                            Dim flag As Integer
+                            Dim useDataFile As Integer
                             '新增資料回傳表格
                             '------------------------------------------
                             ReDim sSql(3)
                             ReDim bData(0)
                             tmpFile = common.getRandom(6) & ".xml"
 
-                            flag = comIO.checkDupTable(lTable)
+                            useDataFile = comIO.checkDupTable(lTable)
                             sSql(1) = lSql
                             sSql(2) = lTable
                             sSql(3) = "1"
@@ -461,7 +461,7 @@ errTrap:
                             ' For tables flagged by checkDupTable, the stored data file is used
                             ' first. A web query runs only when the file is empty, and its reply
                             ' is saved unless it is an #err# reply.
-                            If flag Then
+                            If useDataFile Then
                                 xmlAllDoc = comIO.getDataFile(1, lSql, lTable)
                                 If Len(xmlAllDoc) = 0 Then
                                     xmlAllDoc = webQuery(lDB, 1, sSql, bData)
@@ -502,16 +502,16 @@ errTrap:
                 If InStr(sErr, "死結", CompareMethod.Text) > 0 OrElse
                     InStr(1, sErr, "deadlock", CompareMethod.Text) > 0 Then
                     ' A deadlock is detected only from the exception text. Up to six retries run
-                    ' (cntk 0 through 5); after that the error falls through to the message below.
-                    If cntk <= 5 Then
-                        cntk += 1
-                        Dim w1 As Long
+                    ' (retryCnt 0 through 5); after that the error falls through to the message below.
+                    If retryCnt <= 5 Then
+                        retryCnt += 1
+                        Dim waitUnits As Long
                         ' The wait grows with the time already spent, counted in tickBase units
                         ' and capped at 60, so each retry sleeps between 5 and 65 units as
                         ' setSleep counts them.
-                        w1 = (Now.Ticks - startTicks) / tickBase
-                        If w1 > 60 Then w1 = 60
-                        setSleep(w1 + 5)
+                        waitUnits = (Now.Ticks - startTicks) / tickBase
+                        If waitUnits > 60 Then waitUnits = 60
+                        setSleep(waitUnits + 5)
                         TblSet(lDsIdx) = New TableCls
                         tableReaderOpen(lDB, TblSet(lDsIdx), lDsIdx, lSql, lTable)
                         ' lDs and lTableCls are ByRef, so after a deadlock retry the caller's
@@ -523,18 +523,18 @@ errTrap:
                         '進行換TableCls
                         Continue While
                     End If
-                ElseIf cntk > 0 Then
+                ElseIf retryCnt > 0 Then
                     comMail.insertMail(0, common.sSmtpMail,
                                common.sSmtpName,
                                "support@vendor.example",
-                               "", "deadlock (open End)", common.sUserid & ":" & common.gPgmId & ":" & Format(cntk) & " (" & Format((Now.Ticks - startTicks) / tickBase) & ") " & ex.ToString & common.sRtnMark & lSql & common.sRtnMark & ":" & common.gPgmId & ":" & common.hideParm(common.sCommand) & common.sRtnMark & getVer, "")
+                               "", "deadlock (open End)", common.sUserid & ":" & common.gPgmId & ":" & Format(retryCnt) & " (" & Format((Now.Ticks - startTicks) / tickBase) & ") " & ex.ToString & common.sRtnMark & lSql & common.sRtnMark & ":" & common.gPgmId & ":" & common.hideParm(common.sCommand) & common.sRtnMark & getVer, "")
                     If common.sUnitMode = 1 Then
                         If InStr(1, DBSet(1).connect, "mojst1") > 0 Then
                             comMail.insertMail(0,
                                        common.sUserMail,
                                        common.sUserName,
                                        "dba@client.example",
-                                       "", "deadlock (open End)", common.sUserid & ":" & common.gPgmId & ":" & Format(cntk) & " (" & Format((Now.Ticks - startTicks) / tickBase) & ") " & ex.ToString & common.sRtnMark & lSql & common.sRtnMark & ":" & common.gPgmId & ":" & common.hideParm(common.sCommand) & common.sRtnMark & getVer, "")
+                                       "", "deadlock (open End)", common.sUserid & ":" & common.gPgmId & ":" & Format(retryCnt) & " (" & Format((Now.Ticks - startTicks) / tickBase) & ") " & ex.ToString & common.sRtnMark & lSql & common.sRtnMark & ":" & common.gPgmId & ":" & common.hideParm(common.sCommand) & common.sRtnMark & getVer, "")
                         End If
                     End If
                 End If
