@@ -21,86 +21,86 @@ Partial Public Class comDB
     ByRef lTableCls As TableCls, _
     ByVal lSql As String, ByVal lTable As String _
     ) As Integer
-        Dim xstr As String
+        Dim cellText As String
         Dim i As Integer
         Dim s As String
-        Dim xds As New DataSet
+        Dim xmlDs As New DataSet
         Dim f As Integer
-        Dim xtable As DataTable
-        Dim imax As Integer
-        Dim itype() As Integer
+        Dim newTable As DataTable
+        Dim fldCnt As Integer
+        Dim fldType() As Integer
 
-        Dim xrow As DataRow, zrow As DataRow
+        Dim srcRow As DataRow, newRow As DataRow
         Dim rowcnt As Integer = 0
-        Dim rowappend As Integer = 300
+        Dim acceptEvery As Integer = 300
         Dim seqFld As Integer = -1
         Dim lColumnCnt As Integer
         Dim lString(2) As String
         Dim lBb(0)() As Byte
-        Dim xfile As String = common.getRandom(6) & ".xml"
+        Dim xmlFile As String = common.getRandom(6) & ".xml"
         If InStr(DBSet(lDB).connect, ".jsp") > 0 Then
-            My.Computer.FileSystem.WriteAllText(xfile, lRecData, False, System.Text.Encoding.GetEncoding("Big5"))
+            My.Computer.FileSystem.WriteAllText(xmlFile, lRecData, False, System.Text.Encoding.GetEncoding("Big5"))
         Else
-            My.Computer.FileSystem.WriteAllText(xfile, lRecData, False)
+            My.Computer.FileSystem.WriteAllText(xmlFile, lRecData, False)
         End If
 
         Try
-            With xds
-                .ReadXml(xfile) 'opendb machine defind
-                xtable = New DataTable
-                Dim hashfld As New Microsoft.VisualBasic.Collection
+            With xmlDs
+                .ReadXml(xmlFile) 'opendb machine defind
+                newTable = New DataTable
+                Dim fldTypeByName As New Microsoft.VisualBasic.Collection
 
                 'read data view and filter
-                Dim xdata As DataTable = xds.Tables("data")
+                Dim xdata As DataTable = xmlDs.Tables("data")
 
-                imax = xds.Tables("fld").Rows.Count
-                ReDim itype(imax)
-                imax = 0
-                For Each xrow In xds.Tables("fld").Rows
-                    itype(imax) = xrow("type")
+                fldCnt = xmlDs.Tables("fld").Rows.Count
+                ReDim fldType(fldCnt)
+                fldCnt = 0
+                For Each srcRow In xmlDs.Tables("fld").Rows
+                    fldType(fldCnt) = srcRow("type")
                     Select Case DBSet(lDB).jspMk
                         Case 1
-                            Select Case itype(imax)
+                            Select Case fldType(fldCnt)
                                 Case 6, 7
-                                    itype(imax) = FieldCls.wkCls.adNumeric
+                                    fldType(fldCnt) = FieldCls.wkCls.adNumeric
                                 Case 2, 3, 4
-                                    itype(imax) = FieldCls.wkCls.adInteger
+                                    fldType(fldCnt) = FieldCls.wkCls.adInteger
                                 Case 11
-                                    itype(imax) = FieldCls.wkCls.adBinary
+                                    fldType(fldCnt) = FieldCls.wkCls.adBinary
                                 Case Else
-                                    itype(imax) = FieldCls.wkCls.adText
+                                    fldType(fldCnt) = FieldCls.wkCls.adText
                             End Select
                         Case 2
                         Case 3
                     End Select
-                    If hashfld.Contains(xrow("name")) = False Then
-                        hashfld.Add(Key:=xrow("name"), Item:=itype(imax))
+                    If fldTypeByName.Contains(srcRow("name")) = False Then
+                        fldTypeByName.Add(Key:=srcRow("name"), Item:=fldType(fldCnt))
                     End If
 
                     Try
-                        Select Case LCase(xrow("name"))
+                        Select Case LCase(srcRow("name"))
                             Case "sysseq"
-                                seqFld = imax
-                                xtable.Columns.Add(xrow("name"), GetType(System.Int64)) '行號(self)
+                                seqFld = fldCnt
+                                newTable.Columns.Add(srcRow("name"), GetType(System.Int64)) '行號(self)
                             Case Else
-                                Select Case itype(imax)
+                                Select Case fldType(fldCnt)
                                     Case FieldCls.wkCls.adInteger
-                                        xtable.Columns.Add(xrow("name"), GetType(System.Int64))
+                                        newTable.Columns.Add(srcRow("name"), GetType(System.Int64))
                                     Case FieldCls.wkCls.adNumeric
-                                        xtable.Columns.Add(xrow("name"), GetType(System.Double))
+                                        newTable.Columns.Add(srcRow("name"), GetType(System.Double))
                                     Case FieldCls.wkCls.adDate
-                                        xtable.Columns.Add(xrow("name"), GetType(System.DateTime))
+                                        newTable.Columns.Add(srcRow("name"), GetType(System.DateTime))
                                     Case FieldCls.wkCls.adText
-                                        xtable.Columns.Add(xrow("name"), GetType(System.String))
+                                        newTable.Columns.Add(srcRow("name"), GetType(System.String))
                                     Case Else
-                                        xtable.Columns.Add(xrow("name"), GetType(System.Byte()))
-                                        rowappend = 20
+                                        newTable.Columns.Add(srcRow("name"), GetType(System.Byte()))
+                                        acceptEvery = 20
                                 End Select
                         End Select
                     Catch ex As Exception
-                        xtable.Columns.Add(xrow("name") & Format(imax), GetType(System.Byte()))
+                        newTable.Columns.Add(srcRow("name") & Format(fldCnt), GetType(System.Byte()))
                     End Try
-                    imax += 1
+                    fldCnt += 1
                 Next
 
                 'read data view and filter
@@ -112,11 +112,11 @@ Partial Public Class comDB
                         keyData.count = 0
                         With keyData
                             Try
-                                If xds.Tables.Contains("key") Then
-                                    For Each xrow In xds.Tables("key").Rows
-                                        .keyfld(.count) = xrow("f")
-                                        If hashfld.Contains(xrow("f")) Then
-                                            .attr(.count) = Val(hashfld(xrow("f")))
+                                If xmlDs.Tables.Contains("key") Then
+                                    For Each srcRow In xmlDs.Tables("key").Rows
+                                        .keyfld(.count) = srcRow("f")
+                                        If fldTypeByName.Contains(srcRow("f")) Then
+                                            .attr(.count) = Val(fldTypeByName(srcRow("f")))
                                         End If
                                         .count += 1
                                     Next
@@ -130,73 +130,73 @@ Partial Public Class comDB
 
                 If InStr(lRecData, "<row>") > 0 Then
                     If .Tables.Contains("row") Then
-                        For Each xrow In xds.Tables("row").Rows
+                        For Each srcRow In xmlDs.Tables("row").Rows
 
 
-                            zrow = xtable.NewRow
+                            newRow = newTable.NewRow
                             rowcnt += 1
 
-                            For f = 0 To imax - 1
+                            For f = 0 To fldCnt - 1
                                 Try
-                                    If IsDBNull(xrow(f)) Then
-                                        Select Case itype(f)
+                                    If IsDBNull(srcRow(f)) Then
+                                        Select Case fldType(f)
                                             Case FieldCls.wkCls.adNumeric, FieldCls.wkCls.adInteger
-                                                zrow(f) = 0
+                                                newRow(f) = 0
                                             Case FieldCls.wkCls.adDate
-                                                zrow(f) = New Date(1911, 1, 1)
+                                                newRow(f) = New Date(1911, 1, 1)
                                             Case FieldCls.wkCls.adBinary
                                             Case Else
-                                                zrow(f) = ""
+                                                newRow(f) = ""
                                         End Select
                                     Else
-                                        Select Case itype(f)
+                                        Select Case fldType(f)
                                             Case FieldCls.wkCls.adText, FieldCls.wkCls.adBinary
-                                                xstr = xrow(f)
-                                                If InStr(xstr, "&") > 0 Then
+                                                cellText = srcRow(f)
+                                                If InStr(cellText, "&") > 0 Then
 
-                                                    If InStr(xstr, "&lt;") > 0 Then
-                                                        xstr = Replace(xstr, "&lt;", "<")
+                                                    If InStr(cellText, "&lt;") > 0 Then
+                                                        cellText = Replace(cellText, "&lt;", "<")
                                                     End If
-                                                    If InStr(xstr, "&gt;") > 0 Then
-                                                        xstr = Replace(xstr, "&gt;", ">")
+                                                    If InStr(cellText, "&gt;") > 0 Then
+                                                        cellText = Replace(cellText, "&gt;", ">")
                                                     End If
-                                                    If InStr(xstr, "&amp;") > 0 Then
-                                                        xstr = Replace(xstr, "&amp;", "&")
+                                                    If InStr(cellText, "&amp;") > 0 Then
+                                                        cellText = Replace(cellText, "&amp;", "&")
                                                     End If
                                                 End If
-                                                If InStr(xstr, "@") > 0 Then
-                                                    If InStr(xstr, "@23@") > 0 Then
-                                                        xstr = Replace(xstr, "@23@", vbCrLf)
+                                                If InStr(cellText, "@") > 0 Then
+                                                    If InStr(cellText, "@23@") > 0 Then
+                                                        cellText = Replace(cellText, "@23@", vbCrLf)
                                                     End If
-                                                    If InStr(xstr, "@13@") > 0 Then
-                                                        xstr = Replace(xstr, "@13@", vbCr)
+                                                    If InStr(cellText, "@13@") > 0 Then
+                                                        cellText = Replace(cellText, "@13@", vbCr)
                                                     End If
-                                                    If InStr(xstr, "@10@") > 0 Then
-                                                        xstr = Replace(xstr, "@10@", vbLf)
+                                                    If InStr(cellText, "@10@") > 0 Then
+                                                        cellText = Replace(cellText, "@10@", vbLf)
                                                     End If
                                                 End If
                                         End Select
 
-                                        Select Case itype(f)
+                                        Select Case fldType(f)
                                             Case FieldCls.wkCls.adInteger, FieldCls.wkCls.adNumeric
-                                                zrow(f) = xrow(f)
+                                                newRow(f) = srcRow(f)
                                             Case FieldCls.wkCls.adDate
-                                                If Len(xrow(f)) = 0 Then
-                                                    zrow(f) = New Date(1911, 1, 1)
+                                                If Len(srcRow(f)) = 0 Then
+                                                    newRow(f) = New Date(1911, 1, 1)
                                                 Else
-                                                    zrow(f) = xrow(f)
+                                                    newRow(f) = srcRow(f)
                                                 End If
                                             Case FieldCls.wkCls.adBinary
                                                 If DBSet(lDB).jspMk = 0 Then
-                                                    zrow(f) = common.decodeStream(0, xstr, 0)
+                                                    newRow(f) = common.decodeStream(0, cellText, 0)
                                                 Else
-                                                    zrow(f) = restoreXml(xstr)
+                                                    newRow(f) = restoreXml(cellText)
                                                 End If
                                             Case FieldCls.wkCls.adText '* 字串
-                                                zrow(f) = xstr
+                                                newRow(f) = cellText
                                             Case Else
-                                                If IsDBNull(xrow(f)) = False Then
-                                                    zrow(f) = xrow(f)
+                                                If IsDBNull(srcRow(f)) = False Then
+                                                    newRow(f) = srcRow(f)
                                                 End If
                                         End Select
                                     End If
@@ -204,36 +204,36 @@ Partial Public Class comDB
                                 End Try
                             Next
                             If seqFld >= 0 Then
-                                zrow(seqFld) = rowcnt
+                                newRow(seqFld) = rowcnt
                             End If
-                            xtable.Rows.Add(zrow)
+                            newTable.Rows.Add(newRow)
 
-                            If rowcnt Mod rowappend = 0 Then
-                                xtable.AcceptChanges()
+                            If rowcnt Mod acceptEvery = 0 Then
+                                newTable.AcceptChanges()
                             End If
                         Next
                     End If
                 End If
-                xtable.AcceptChanges()
+                newTable.AcceptChanges()
 
-                xtable.TableName = lTableCls.tableid
-                lDs.Tables.Add(xtable)
+                newTable.TableName = lTableCls.tableid
+                lDs.Tables.Add(newTable)
                 Try
-                    Kill(xfile)
+                    Kill(xmlFile)
                 Catch xerr As Exception
                 End Try
 
-                If xtable.Rows.Count > 0 Then
+                If newTable.Rows.Count > 0 Then
                     Return True
                 End If
                 Return False
             End With
         Catch ex As Exception
             Try
-                Kill(xfile)
+                Kill(xmlFile)
             Catch xerr As Exception
             End Try
-            showDBMessage("資料庫無法處理:" & lSql & ":" & ex.Message & ":" & xfile)
+            showDBMessage("資料庫無法處理:" & lSql & ":" & ex.Message & ":" & xmlFile)
         End Try
         Return False
     End Function
@@ -274,10 +274,10 @@ Partial Public Class comDB
                     lReader.Table1 = lReader.Reader1.GetSchemaTable
                     Return lReader
                 Case 2
-                    Dim cob As New OleDbConnection
-                    cob.ConnectionString = DBSet(lDb).connect
-                    cob.Open()
-                    comm2 = New OleDbCommand(lSql, cob)
+                    Dim oleConn As New OleDbConnection
+                    oleConn.ConnectionString = DBSet(lDb).connect
+                    oleConn.Open()
+                    comm2 = New OleDbCommand(lSql, oleConn)
                     If lTimeOut = 0 Then
                         If checkSetTimeout(lSql) Then
                             comm2.CommandTimeout = 1800
@@ -397,12 +397,12 @@ Partial Public Class comDB
     Public Shared Function genCsvFile(ByVal lDB As Integer, ByVal lSql As String, ByVal lFile As String) As String
         Dim lString(2) As String
         Dim lBb(0)() As Byte
-        Dim xfile As String
+        Dim csvText As String
 
         lString(1) = lSql
         lString(2) = ""
-        xfile = webQuery(lDB, 3, lString, lBb)
-        My.Computer.FileSystem.WriteAllText(lFile, xfile, False)
+        csvText = webQuery(lDB, 3, lString, lBb)
+        My.Computer.FileSystem.WriteAllText(lFile, csvText, False)
         Return lFile
     End Function
     Public Shared Function genCsvFile(ByVal lDB As Integer, ByVal lSql As String) As String
@@ -466,13 +466,13 @@ Partial Public Class comDB
     End Sub
     Public Shared Function getSqlInjection(ByVal lKind As Integer, ByVal lSql As String) As String
         Dim oSb As New StringBuilder
-        Dim xstr As String = ""
-        Dim ystr As String
+        Dim lineText As String = ""
+        Dim safeComment As String
         Dim xi, xj As Integer
-        Dim xipos As Integer = 1
-        Dim xaft As Integer = 1
-        Dim xsyb As String
-        Dim xcnt As Integer
+        Dim pos As Integer = 1
+        Dim lineEnd As Integer = 1
+        Dim commentPart As String
+        Dim quoteCnt As Integer
         'convert "--'" to"--"
 
         If InStr(lSql, "--") = 0 Then Return lSql
@@ -482,40 +482,40 @@ Partial Public Class comDB
         lSql = common.getReplace(lSql, vbCr, vbLf) & vbLf
         lSql = common.getReplace(lSql, "master.sys", "")
         Do
-            xaft = InStr(xipos, lSql, vbLf)
-            If xaft = 0 Then
+            lineEnd = InStr(pos, lSql, vbLf)
+            If lineEnd = 0 Then
                 Exit Do
             End If
-            xstr = Mid(lSql, xipos, xaft - xipos)
+            lineText = Mid(lSql, pos, lineEnd - pos)
 
-            xipos = InStr(xstr, "--")
+            pos = InStr(lineText, "--")
 
-            If xipos > 0 Then
+            If pos > 0 Then
 
                 Select Case lKind
                     Case 0
-                        If InStr(Mid(xstr, xipos + 1), "'") = 0 Then
+                        If InStr(Mid(lineText, pos + 1), "'") = 0 Then
                             'remove only
-                            xstr = Mid(xstr, 1, xipos - 1)
+                            lineText = Mid(lineText, 1, pos - 1)
                         Else
-                            xcnt = 0
-                            For xj = 1 To xipos - 1
-                                If Mid(xstr, xj, 1) = "'" Then
-                                    xcnt += 1
+                            quoteCnt = 0
+                            For xj = 1 To pos - 1
+                                If Mid(lineText, xj, 1) = "'" Then
+                                    quoteCnt += 1
                                 End If
                             Next
-                            If (xcnt Mod 2) = 0 Then
-                                xstr = Mid(xstr, 1, xipos - 1)
+                            If (quoteCnt Mod 2) = 0 Then
+                                lineText = Mid(lineText, 1, pos - 1)
                             End If
                         End If
                     Case Else
-                        xsyb = Mid(xstr, xipos)
-                        ystr = common.getReplace(xsyb, ";", ",")
-                        xstr = Mid(xstr, 1, xipos - 1) & ystr
+                        commentPart = Mid(lineText, pos)
+                        safeComment = common.getReplace(commentPart, ";", ",")
+                        lineText = Mid(lineText, 1, pos - 1) & safeComment
                 End Select
             End If
-            oSb.Append(xstr).Append(vbLf)
-            xipos = xaft + 1
+            oSb.Append(lineText).Append(vbLf)
+            pos = lineEnd + 1
         Loop
         Return oSb.ToString
     End Function
@@ -527,8 +527,8 @@ Partial Public Class comDB
     End Function
 
     Public Shared Function getSqlselfVar(ByVal lSql As String) As String
-        Dim xdata, xkeyf As String()
-        Dim xdata_imax As Integer
-        Return getSqlselfVar(lSql, xkeyf, xdata, xdata_imax)
+        Dim vals, parms As String()
+        Dim parmCnt As Integer
+        Return getSqlselfVar(lSql, parms, vals, parmCnt)
     End Function
 End Class
