@@ -85,39 +85,39 @@ Partial Public Class comDB
     ''' shifted by n months.
     ''' </summary>
     Public Shared Function getFunConvert(ByVal lOrgSql As String) As String
-        Dim lSt1 As Integer
-        Dim lStr2() As String
-        Dim lMoneth, lMoneth2, lStrDate, lTran As String
-        Dim lYear, lMoneth3 As Integer
+        Dim lStart As Integer
+        Dim lArgs() As String
+        Dim lMoneth, lMoneth2, lStrDate, lCallText As String
+        Dim lYear, lMonth As Integer
 
         If InStr(1, lOrgSql, "dbo.gtMonAdd(") > 0 Then
             gString = lOrgSql
             Do While InStr(1, lOrgSql, "dbo.gtMonAdd(") > 0
-                lSt1 = InStr(1, lOrgSql, "dbo.gtMonAdd(")
+                lStart = InStr(1, lOrgSql, "dbo.gtMonAdd(")
                 ' The first ")" after the call start is taken as its end, so arguments cannot
                 ' contain parentheses. Exactly two comma-separated arguments are expected.
-                Dim lTo = InStr(lSt1 + 10, lOrgSql, ")")
-                lTran = Mid(lOrgSql, lSt1, lTo - lSt1 + 1)
-                lStr2 = Split(Mid(lTran, InStr(lTran, "(") + 1), ",")
-                lStr2(0) = Trim(lStr2(0))
-                gString2 = lTran
-                If InStr(lStr2(1), ")") > 0 Then lStr2(1) = Trim(Mid(lStr2(1), 1, InStr(lStr2(1), ")") - 1))
-                If IsNumeric(lStr2(0)) AndAlso IsNumeric(lStr2(1)) Then
-                    lYear = getInt((Val(lStr2(0)) / 100))
+                Dim lTo = InStr(lStart + 10, lOrgSql, ")")
+                lCallText = Mid(lOrgSql, lStart, lTo - lStart + 1)
+                lArgs = Split(Mid(lCallText, InStr(lCallText, "(") + 1), ",")
+                lArgs(0) = Trim(lArgs(0))
+                gString2 = lCallText
+                If InStr(lArgs(1), ")") > 0 Then lArgs(1) = Trim(Mid(lArgs(1), 1, InStr(lArgs(1), ")") - 1))
+                If IsNumeric(lArgs(0)) AndAlso IsNumeric(lArgs(1)) Then
+                    lYear = getInt((Val(lArgs(0)) / 100))
                     ' For 202311 and 3, month 11+3=14 wraps to 2 and the year part rises by one.
                     ' For 202301 and -1, month 0 wraps to 12 and the year part drops by one.
-                    lMoneth3 = Val(lStr2(0)) Mod 100 + Val(lStr2(1))
-                    Do While lMoneth3 > 12
-                        lMoneth3 -= 12
+                    lMonth = Val(lArgs(0)) Mod 100 + Val(lArgs(1))
+                    Do While lMonth > 12
+                        lMonth -= 12
                         lYear += 1
                     Loop
-                    Do While lMoneth3 <= 0
-                        lMoneth3 += 12
+                    Do While lMonth <= 0
+                        lMonth += 12
                         lYear -= 1
                     Loop
 
-                    lStrDate = Format(lYear * 100 + lMoneth3, "0")
-                    lOrgSql = getReplace(lOrgSql, lTran, lStrDate)
+                    lStrDate = Format(lYear * 100 + lMonth, "0")
+                    lOrgSql = getReplace(lOrgSql, lCallText, lStrDate)
                 Else
 
                     ' The first call with a non-numeric argument stops the loop. That call and
@@ -236,10 +236,10 @@ Partial Public Class comDB
 
     Public Shared Function getKeyWhere(ByVal lDB As Integer, ByVal lMode As Integer, ByVal lTableid As String) As String
         Dim lSql As String
-        Dim lid As Integer
-        Dim lSql2, lFile, lKeyFile As String
+        Dim lSlot As Integer
+        Dim lKeyCols, lFile, lTriedConn As String
         Dim i, lTest As Integer
-        Dim lDBAssist As DBIdxCls
+        Dim lKeyInfo As DBIdxCls
         Dim ltable As DataTable
         Dim lRow As DataRow
         Dim lCntKey As Integer
@@ -253,45 +253,45 @@ Partial Public Class comDB
         If Not DBKeyHash.Contains(lTableid) Then
 
             lSql = "sp_helpindex '" + Replace(lTableid, "'", "''") + "'"
-            For lid = 1 To 5
+            For lSlot = 1 To 5
 
-                If Not IsNothing(DBSet(lid)) Then
+                If Not IsNothing(DBSet(lSlot)) Then
 
                     ' Database slots 1 to 5 are tried, and the first one that opens ends the
                     ' search. A skipped slot records an empty key list unless the table already
                     ' has an entry.
-                    If lid = 1 OrElse (InStr(lKeyFile, DBSet(lid).connect) = 0 AndAlso Len(lSql2) = 0) Then
-                        lKeyFile += DBSet(lid).connect
+                    If lSlot = 1 OrElse (InStr(lTriedConn, DBSet(lSlot).connect) = 0 AndAlso Len(lKeyCols) = 0) Then
+                        lTriedConn += DBSet(lSlot).connect
                         ' Table slot 91 holds the sp_helpindex result. A failed open moves on to
                         ' the next slot.
-                        If tableOpenNoErr(lid, 91, lSql, "") = 0 Then Continue For
+                        If tableOpenNoErr(lSlot, 91, lSql, "") = 0 Then Continue For
                         ltable = tableGetSource(91)
                         For Each lRow In ltable.Rows
                             ' Preference order is an index whose name contains "pkey", then one
                             ' described as unique, then the first listed. Column 2 holds its
                             ' comma-separated key columns.
                             If InStr(1, lRow(0), "pkey") > 0 Then
-                                lSql2 = Trim(lRow(2))
+                                lKeyCols = Trim(lRow(2))
                                 Exit For
                             End If
                         Next
-                        If Len(lSql2) = 0 Then
+                        If Len(lKeyCols) = 0 Then
                             For Each lRow In ltable.Rows
                                 If InStr(1, lRow(1), "unique") > 0 Then
-                                    lSql2 = Trim(lRow(2))
+                                    lKeyCols = Trim(lRow(2))
                                     Exit For
                                 End If
                             Next
                         End If
 
 
-                        If Len(lSql2) = 0 Then
+                        If Len(lKeyCols) = 0 Then
                             For Each lRow In ltable.Rows
-                                lSql2 = Trim(lRow(2))
+                                lKeyCols = Trim(lRow(2))
                                 Exit For
                             Next
                         End If
-                        Call addKeyList(lTableid, lSql2)
+                        Call addKeyList(lTableid, lKeyCols)
                         Exit For
                     Else
                         Call addKeyList(lTableid, "")
@@ -307,8 +307,8 @@ Partial Public Class comDB
                 Dim lSb As New StringBuilder()
                 If DBKeyHash.Contains(lTableid) Then
 
-                    lDBAssist = DBKeyHash(lTableid)
-                    With lDBAssist
+                    lKeyInfo = DBKeyHash(lTableid)
+                    With lKeyInfo
                         For i = 0 To .count - 1
                             ' Keys a and b give "<key><f>a</f></key><key><f>b</f></key>".
                             lSb.Append("<key><f>").Append(.keyfld(i)).Append("</f></key>")
@@ -320,8 +320,8 @@ Partial Public Class comDB
                 Dim lSb As New StringBuilder()
                 If DBKeyHash.Contains(lTableid) Then
 
-                    lDBAssist = DBKeyHash(lTableid)
-                    With lDBAssist
+                    lKeyInfo = DBKeyHash(lTableid)
+                    With lKeyInfo
                         For i = 0 To .count - 1
                             If i = 0 Then
                                 ' Keys a and b give " order by a,b". The result is empty when
@@ -339,12 +339,12 @@ Partial Public Class comDB
                 Dim lSb As New StringBuilder()
                 If DBKeyHash.Contains(lTableid) Then
 
-                    lDBAssist = DBKeyHash(lTableid)
-                    With lDBAssist
+                    lKeyInfo = DBKeyHash(lTableid)
+                    With lKeyInfo
                         If lMode = 11 Then
                             ' Returns the database slot where the lookup stopped, or 0 when the
                             ' table was already cached.
-                            Return Format(lid, "")
+                            Return Format(lSlot, "")
                         End If
                         For i = 0 To .count - 1
                             ' Keys a and b on table t give " t.a=b.a and t.b=b.b" after the
@@ -368,8 +368,8 @@ Partial Public Class comDB
             Case 20
                 If DBKeyHash.Contains(lTableid) Then
 
-                    lDBAssist = DBKeyHash(lTableid)
-                    Return lDBAssist.keyName
+                    lKeyInfo = DBKeyHash(lTableid)
+                    Return lKeyInfo.keyName
 
                 End If
                 Return ""
@@ -387,21 +387,21 @@ L4:
     ''' wins, and later calls do not replace it.
     ''' </summary>
     Public Shared Sub addKeyList(ByVal lTableid As String, ByVal lIdList As String)
-        Dim lyList() As String
-        Dim lDBAssist As New DBIdxCls()
+        Dim lIds() As String
+        Dim lKeyInfo As New DBIdxCls()
         Dim i, lCount As Integer
         lCount = 0
-        lyList = Split(lIdList, ",")
-        lDBAssist.table = lTableid
-        For i = 0 To lyList.Length - 1
-            If Len(lyList(i)) > 0 Then
-                lDBAssist.keyfld(lCount) = Trim(lyList(i))
+        lIds = Split(lIdList, ",")
+        lKeyInfo.table = lTableid
+        For i = 0 To lIds.Length - 1
+            If Len(lIds(i)) > 0 Then
+                lKeyInfo.keyfld(lCount) = Trim(lIds(i))
                 lCount += 1
             End If
         Next
-        lDBAssist.count = lCount
+        lKeyInfo.count = lCount
         If Not DBKeyHash.Contains(lTableid) Then
-            DBKeyHash.Add(lDBAssist, lTableid)
+            DBKeyHash.Add(lKeyInfo, lTableid)
         End If
     End Sub
 
@@ -413,12 +413,12 @@ L4:
     Public Shared Function getKeyList(ByVal lDB As Integer, ByVal lTableid As String) As String
 
         Dim i, p As Integer
-        Dim lTable, lName1, lName, lDel As String
-        Dim ltab As DataTable
+        Dim lTable, lPrevName, lName, lDel As String
+        Dim lIdxCols As DataTable
         Dim lRow As DataRow
         Dim lKeys() As String
         Dim lSb As New StringBuilder()
-        lName1 = ""
+        lPrevName = ""
         lName = ""
         Try
 
@@ -433,15 +433,15 @@ L4:
 
                 Case 0, 1
 
-                    Dim db1 As New SqlConnection
-                    db1.ConnectionString = DBSet(lDB).connect
+                    Dim lConn As New SqlConnection
+                    lConn.ConnectionString = DBSet(lDB).connect
 
-                    db1.Open()
+                    lConn.Open()
 
-                    ltab = db1.GetSchema("IndexColumns")
+                    lIdxCols = lConn.GetSchema("IndexColumns")
 
                     ReDim lKeys(20)
-                    For Each lRow In ltab.Rows
+                    For Each lRow In lIdxCols.Rows
                         ' Option Compare Text makes the table-name match case-insensitive.
                         If lRow("table_name") = lTableid Then
                             ' Each entry is built as constraint, "_", a two-digit ordinal, "#",
@@ -461,18 +461,18 @@ L4:
                     ' first, which is why the reading loop runs from 1 to p.
                     ReDim Preserve lKeys(p)
                     Array.Sort(lKeys)
-                    db1.Close()
-                    db1 = Nothing
+                    lConn.Close()
+                    lConn = Nothing
                     For i = 1 To p
                         ' A new "name:" line starts whenever the constraint name (the text before "_"
                         ' and the ordinal) changes. Each column is appended as "+column", as in "name:+col1+col2".
                         lName = Mid(lKeys(i), 1, InStrRev(lKeys(i), "_", InStr(lKeys(i), "#")) - 1)
-                        If lName <> lName1 Then
-                            If Len(lName1) > 0 Then
+                        If lName <> lPrevName Then
+                            If Len(lPrevName) > 0 Then
                                 lSb.AppendLine()
                             End If
                             lSb.Append(lName).Append(":")
-                            lName1 = lName
+                            lPrevName = lName
                         End If
                         lSb.Append("+").Append(Mid(lKeys(i), InStr(lKeys(i), "#") + 1))
                     Next
@@ -499,8 +499,8 @@ L4:
         Select Case lMode
             Case 0, 1
                 If DBKeyHash.Contains(lTableid) Then
-                    Dim lDBAssist As DBIdxCls = DBKeyHash(lTableid)
-                    With lDBAssist
+                    Dim lKeyInfo As DBIdxCls = DBKeyHash(lTableid)
+                    With lKeyInfo
                         ReDim lFld(.count + 1)
                         For i = 0 To .count - 1
                             lFld(i) = .keyfld(i)
@@ -544,10 +544,10 @@ L4:
                 End If
 
                 If lTest Then
-                    Dim lDbAssist As DBIdxCls = DBKeyHash(lTableid)
+                    Dim lKeyInfo As DBIdxCls = DBKeyHash(lTableid)
                     lCnt = 0
-                    With lDbAssist
-                        Dim lMark As Integer = lDbAssist.mark
+                    With lKeyInfo
+                        Dim lMark As Integer = lKeyInfo.mark
 
                         .mark = 1
                         For i = 0 To .count - 1
@@ -605,7 +605,7 @@ L4:
                         ' in DBKeyHash for later calls.
                         If lCnt > 0 Then
                             DBKeyHash.Remove(lTableid)
-                            DBKeyHash.Add(lDbAssist, lTableid)
+                            DBKeyHash.Add(lKeyInfo, lTableid)
                         End If
                     End With
                     Select Case lMode
