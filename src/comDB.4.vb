@@ -18,7 +18,7 @@ Partial Public Class comDB
 	'**********************************************************
 	Public Shared Function getKeyWhere(lMode As Integer, lTableid As String, lDataRow As DataRow, lAlias As String) As String
 		Dim lFld As Integer = 0
-		Dim sw As Boolean = False
+		Dim hasKey As Boolean = False
 
 		Dim keywhere As String
 		Dim sqlwhere As StringBuilder
@@ -34,14 +34,14 @@ Partial Public Class comDB
 			Case Else
 				tablealias = Trim(lAlias) & "."
 		End Select
-		sw = False
+		hasKey = False
 		tmpStr = getKeyWhere(lMode, lTableid)
 		Select Case lMode
 			Case 0, 1 '依照keyset查keywhere 
-				sw = DBKeyHash.Contains(lTableid)
-				If sw = True Then
-					Dim tkey As DBIdxCls = DBKeyHash(lTableid)
-					With tkey
+				hasKey = DBKeyHash.Contains(lTableid)
+				If hasKey = True Then
+					Dim keyInfo As DBIdxCls = DBKeyHash(lTableid)
+					With keyInfo
 						Dim temp = .mark
 						.mark = 1
 						For lFld = 0 To .count - 1
@@ -213,17 +213,17 @@ L5:
 		Dim pvalue As String
 		Dim blobFldCount As Integer = 0, colcount As Integer
 
-		Dim dbIdx As Integer = tblset(lDsIdx).dbidx
+		Dim dbIdx As Integer = TblSet(lDsIdx).dbidx
 		Dim pchar As String = preChar
 		Dim insertSql As String
 		Dim ret As Integer = 0
 
-		Dim keyStr As StringBuilder = New StringBuilder
+		Dim colStr As StringBuilder = New StringBuilder
 		Dim valueStr As StringBuilder = New StringBuilder
-		Dim esqlCmd As SqlCommand
-		Dim esqlcmdOld As OleDbCommand
+		Dim sqlCmd As SqlCommand
+		Dim oleCmd As OleDbCommand
 
-		lTable = DBSet(tblset(lDsIdx).dbidx).DS.Tables(tblset(lDsIdx).tableid)
+		lTable = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
 		Select Case DBSet(dbIdx).mode
 			Case 2
 				pchar = "'"
@@ -233,10 +233,10 @@ L5:
 		executeSqlCommit()
 
 
-		insertSql = "insert into " & tblset(lDsIdx).orgtbl
+		insertSql = "insert into " & TblSet(lDsIdx).orgtbl
 
 		For colcount = 0 To lTable.Columns.Count - 1
-			keyStr.Append(",").Append(lTable.Columns(colcount).ColumnName)
+			colStr.Append(",").Append(lTable.Columns(colcount).ColumnName)
 			Select Case getDataType(lTable.Columns(colcount).DataType)
 				Case 0 To 9
 					If IsDBNull(lData(colcount)) = True Then
@@ -273,16 +273,16 @@ L5:
 			End Select
 		Next
 		execSql = insertSql
-		pvalue = keyStr.ToString
+		pvalue = colStr.ToString
 		valuesText = valueStr.ToString
 
 		curExecSql = insertSql & " ( " & Mid(pvalue, 2) & " ) values ( " & Mid(valuesText, 2) & ")"
 
 		Select Case DBSet(dbIdx).mode
 			Case 0, 1
-				esqlCmd = getSqlCommand(dbIdx, curExecSql)
+				sqlCmd = getSqlCommand(dbIdx, curExecSql)
 			Case 2
-				esqlcmdOld = getSqlCommand(dbIdx, curExecSql)
+				oleCmd = getSqlCommand(dbIdx, curExecSql)
 			Case 3
 
 				execSql = curExecSql & ""
@@ -295,12 +295,12 @@ L5:
 						Select Case DBSet(dbIdx).mode
 							Case 0, 1
 								pvalue = "@" & lTable.Columns(colcount).ColumnName & "@"
-								esqlCmd.Parameters.Add(pvalue, SqlDbType.Image)
-								esqlCmd.Parameters.Item(pvalue).Value = lData(colcount)
+								sqlCmd.Parameters.Add(pvalue, SqlDbType.Image)
+								sqlCmd.Parameters.Item(pvalue).Value = lData(colcount)
 
 							Case 2
 
-								esqlcmdOld.Parameters.Add(New System.Data.OleDb.OleDbParameter(lTable.Columns(colcount).ColumnName, lData(colcount)))
+								oleCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter(lTable.Columns(colcount).ColumnName, lData(colcount)))
 							Case 3
 								pvalue = "@" & lTable.Columns(colcount).ColumnName & "@"
 
@@ -316,18 +316,18 @@ L5:
 
 		Select Case DBSet(dbIdx).mode
 			Case 0, 1
-				ret = executecommand(tblset(lDsIdx).dbidx, esqlCmd, "新增資料鍵值重複")
+				ret = executeCommand(TblSet(lDsIdx).dbidx, sqlCmd, "新增資料鍵值重複")
 			Case 2
-				ret = executecommand(tblset(lDsIdx).dbidx, esqlcmdOld, "新增資料鍵值重複")
+				ret = executeCommand(TblSet(lDsIdx).dbidx, oleCmd, "新增資料鍵值重複")
 			Case 3
 				If batchOn = 0 Or blobFldCount > 0 Then
 					If blobFldCount > 0 Then
 						executeSqlCommit()
 					End If
 					curExecSql = execSql & ""
-					ret = executeCommand(tblset(lDsIdx).dbidx, execSql, "新增資料鍵值重複")
+					ret = executeCommand(TblSet(lDsIdx).dbidx, execSql, "新增資料鍵值重複")
 				Else
-					executeSql(tblset(lDsIdx).dbidx, execSql)
+					executeSql(TblSet(lDsIdx).dbidx, execSql)
 					ret = 1
 				End If
 		End Select
@@ -346,17 +346,17 @@ L5:
 		Dim pvalue As String
 		Dim blobFldCount As Integer = 0, colcount As Integer
 
-		Dim dbIdx As Integer = tblset(lDsIdx).dbidx
+		Dim dbIdx As Integer = TblSet(lDsIdx).dbidx
 
 		Dim updateSql As String
 		Dim pchar As String
-		Dim keyValue As StringBuilder = New StringBuilder
-		Dim esqlCmd As SqlClient.SqlCommand
-		Dim esqlCmd1 As OleDb.OleDbCommand
+		Dim setStr As StringBuilder = New StringBuilder
+		Dim sqlCmd As SqlClient.SqlCommand
+		Dim oleCmd As OleDb.OleDbCommand
 		Dim ret As Integer = 0
 
 		If Len(lKey) = 0 Then
-			showDBMessage("資料鍵值未定義 (" & tblset(lDsIdx).orgtbl & ")")
+			showDBMessage("資料鍵值未定義 (" & TblSet(lDsIdx).orgtbl & ")")
 			Return 0
 		End If
 
@@ -365,58 +365,58 @@ L5:
 			Case 2
 				pchar = "'"
 		End Select
-		lTable = DBSet(tblset(lDsIdx).dbidx).DS.Tables(tblset(lDsIdx).tableid)
-		updateSql = "update " & tblset(lDsIdx).orgtbl
+		lTable = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
+		updateSql = "update " & TblSet(lDsIdx).orgtbl
 		For colcount = 0 To lTable.Columns.Count - 1
-			keyValue.Append(",").Append(lTable.Columns(colcount).ColumnName).Append("=")
+			setStr.Append(",").Append(lTable.Columns(colcount).ColumnName).Append("=")
 			Select Case getDataType(lTable.Columns(colcount).DataType)
 				Case 0 To 9
 					If IsDBNull(lData(colcount)) = True Then
-						keyValue.Append("0")
+						setStr.Append("0")
 					ElseIf Val(lData(colcount)) = 0 Then
-						keyValue.Append("0")
+						setStr.Append("0")
 					Else
-						keyValue.Append(Format(getValue(lData(colcount))))
+						setStr.Append(Format(getValue(lData(colcount))))
 					End If
 				Case 10 To 19, 30 To 39
 					If IsDBNull(lData(colcount)) = True Then
-						keyValue.Append("' '")
+						setStr.Append("' '")
 					Else
 						lData(colcount) = Trim(lData(colcount))
 						pvalue = getReplace(lData(colcount), "'", "''")
 						If Len(pvalue) = 0 Then
-							keyValue.Append("' '")
+							setStr.Append("' '")
 						Else
 
 							If Len(pvalue) < 256 Then
-								keyValue.Append(pchar).Append(pvalue).Append("'")
+								setStr.Append(pchar).Append(pvalue).Append("'")
 							Else
-								keyValue.Append(pchar).Append(pvalue).Append("'")
+								setStr.Append(pchar).Append(pvalue).Append("'")
 							End If
 						End If
 					End If
 				Case 20 To 29
 					Select Case DBSet(dbIdx).mode
 						Case 2
-							keyValue.Append("?")
+							setStr.Append("?")
 							blobFldCount = blobFldCount + 1
 						Case Else
-							keyValue.Append("@").Append(lTable.Columns(colcount).ColumnName).Append("@")
+							setStr.Append("@").Append(lTable.Columns(colcount).ColumnName).Append("@")
 							blobFldCount = blobFldCount + 1
 					End Select
 			End Select
 		Next
 
 		execSql = updateSql
-		pvalue = keyValue.ToString
+		pvalue = setStr.ToString
 
 		curExecSql = updateSql & " set " & Mid(pvalue, 2) & " where " & lKey
 
 		Select Case DBSet(dbIdx).mode
 			Case 0, 1
-				esqlCmd = getSqlCommand(dbIdx, curExecSql)
+				sqlCmd = getSqlCommand(dbIdx, curExecSql)
 			Case 2
-				esqlCmd1 = getSqlCommand(dbIdx, curExecSql)
+				oleCmd = getSqlCommand(dbIdx, curExecSql)
 			Case 3
 				execSql = curExecSql & ""
 		End Select
@@ -429,10 +429,10 @@ L5:
 						Select Case DBSet(dbIdx).mode
 							Case 0, 1
 								blobParamName = "@" & lTable.Columns(colcount).ColumnName & "@"
-								esqlCmd.Parameters.Add(blobParamName, SqlDbType.Image)
-								esqlCmd.Parameters.Item(blobParamName).Value = lData(colcount)
+								sqlCmd.Parameters.Add(blobParamName, SqlDbType.Image)
+								sqlCmd.Parameters.Item(blobParamName).Value = lData(colcount)
 							Case 2
-								esqlCmd1.Parameters.Add(New System.Data.OleDb.OleDbParameter(lTable.Columns(colcount).ColumnName, lData(colcount)))
+								oleCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter(lTable.Columns(colcount).ColumnName, lData(colcount)))
 							Case 3
 
 								blobParamName = "@" & lTable.Columns(colcount).ColumnName & "@"
@@ -450,18 +450,18 @@ L5:
 
 		Select Case DBSet(dbIdx).mode
 			Case 0, 1
-				ret = executecommand(tblset(lDsIdx).dbidx, esqlCmd)
+				ret = executeCommand(TblSet(lDsIdx).dbidx, sqlCmd)
 			Case 2
-				ret = executecommand(tblset(lDsIdx).dbidx, esqlCmd1)
+				ret = executeCommand(TblSet(lDsIdx).dbidx, oleCmd)
 			Case 3
 				curExecSql = execSql & ""
 				If batchOn = 0 Or blobFldCount > 0 Then
 					If blobFldCount > 0 Then
 						executeSqlCommit()
 					End If
-					ret = executeCommand(tblset(lDsIdx).dbidx, execSql)
+					ret = executeCommand(TblSet(lDsIdx).dbidx, execSql)
 				Else
-					executeSql(tblset(lDsIdx).dbidx, execSql)
+					executeSql(TblSet(lDsIdx).dbidx, execSql)
 					ret = 1
 				End If
 		End Select
@@ -473,28 +473,28 @@ L5:
 
 	End Function
 
-	Public Shared Function tableUpdate(lDsIdx As Integer, lData As DataRow, gOldData As DataRow) As Integer
-		tableUpdate = tableUpdate(lDsIdx, tblset(lDsIdx).orgtbl, lData, gOldData)
+	Public Shared Function tableUpdate(lDsIdx As Integer, lData As DataRow, lOldData As DataRow) As Integer
+		tableUpdate = tableUpdate(lDsIdx, TblSet(lDsIdx).orgtbl, lData, lOldData)
 
 	End Function
 
-	Public Shared Function tableUpdate(lDsIdx As Integer, lTableId As String, lData As DataRow, gOldData As DataRow) As Integer
+	Public Shared Function tableUpdate(lDsIdx As Integer, lTableId As String, lData As DataRow, lOldData As DataRow) As Integer
 		Dim lTable As DataTable
 		Dim execSql As String = ""
-		Dim dbIdx As Integer = tblset(lDsIdx).dbidx
-		Dim gKeyWhere As String
+		Dim dbIdx As Integer = TblSet(lDsIdx).dbidx
+		Dim keyWhere As String
 
 		Dim blobParamName As String
 
 		Dim pvalue As String
 		Dim blobFldCount As Integer = 0, colcount As Integer
 		Dim fieldCount As Integer = 0
-		Dim esqlCmd As SqlCommand
+		Dim sqlCmd As SqlCommand
 
-		Dim keyStr As StringBuilder = New StringBuilder
+		Dim setStr As StringBuilder = New StringBuilder
 		Dim updateSql As String
 		Dim pchar As String
-		Dim esqlCmd1 As OleDbCommand
+		Dim oleCmd As OleDbCommand
 		Dim ret As Integer = 0
 
 		pchar = preChar
@@ -505,45 +505,45 @@ L5:
 		End Select
 		executeSqlCommit()
 
-		lTable = DBSet(tblset(lDsIdx).dbidx).DS.Tables(tblset(lDsIdx).tableid)
-		updateSql = "update " & tblset(lDsIdx).orgtbl
+		lTable = DBSet(TblSet(lDsIdx).dbidx).DS.Tables(TblSet(lDsIdx).tableid)
+		updateSql = "update " & TblSet(lDsIdx).orgtbl
 		For colcount = 0 To lTable.Columns.Count - 1
-			If getDataType(lTable.Columns(colcount).DataType) = 20 OrElse lData(colcount) <> gOldData(colcount) Then
+			If getDataType(lTable.Columns(colcount).DataType) = 20 OrElse lData(colcount) <> lOldData(colcount) Then
 				fieldCount = fieldCount + 1
-				keyStr.Append(",").Append(lTable.Columns(colcount).ColumnName).Append("=")
+				setStr.Append(",").Append(lTable.Columns(colcount).ColumnName).Append("=")
 				Select Case getDataType(lTable.Columns(colcount).DataType)
 					Case 0 To 9
 						If IsDBNull(lData(colcount)) = True Then
-							keyStr.Append("0")
+							setStr.Append("0")
 						ElseIf Val(lData(colcount)) = 0 Then
-							keyStr.Append("0")
+							setStr.Append("0")
 						Else
-							keyStr.Append(Format(getValue(lData(colcount))))
+							setStr.Append(Format(getValue(lData(colcount))))
 						End If
 					Case 10 To 19, 30 To 39
 						If IsDBNull(lData(colcount)) = True Then
-							keyStr.Append("' '")
+							setStr.Append("' '")
 
 						Else
 							lData(colcount) = Trim(lData(colcount))
 							pvalue = getReplace(lData(colcount), "'", "''")
 							If Len(pvalue) = 0 Then
-								keyStr.Append("' '")
+								setStr.Append("' '")
 							Else
 								If Len(pvalue) < 256 Then
-									keyStr.Append(pchar).Append(pvalue).Append("'")
+									setStr.Append(pchar).Append(pvalue).Append("'")
 								Else
-									keyStr.Append(pchar).Append(pvalue).Append("'")
+									setStr.Append(pchar).Append(pvalue).Append("'")
 								End If
 							End If
 						End If
 					Case 20 To 29
 						Select Case DBSet(dbIdx).mode
 							Case 2
-								keyStr.Append("?")
+								setStr.Append("?")
 								blobFldCount = blobFldCount + 1
 							Case Else
-								keyStr.Append("@").Append(lTable.Columns(colcount).ColumnName).Append("@")
+								setStr.Append("@").Append(lTable.Columns(colcount).ColumnName).Append("@")
 								blobFldCount = blobFldCount + 1
 						End Select
 
@@ -552,22 +552,22 @@ L5:
 
 		Next
 		execSql = updateSql
-		pvalue = keyStr.ToString
+		pvalue = setStr.ToString
 
 		If fieldCount > 0 Then
-			gKeyWhere = getKeyWhere(1, lTableId, gOldData)
+			keyWhere = getKeyWhere(1, lTableId, lOldData)
 
-			If Len(gKeyWhere) = 0 Then
-				showDBMessage("資料鍵值未定義 (" & tblset(lDsIdx).orgtbl & ")")
+			If Len(keyWhere) = 0 Then
+				showDBMessage("資料鍵值未定義 (" & TblSet(lDsIdx).orgtbl & ")")
 				Return 0
 			End If
 
-			curExecSql = updateSql & " set " & Mid(pvalue, 2) & " where " & gKeyWhere
+			curExecSql = updateSql & " set " & Mid(pvalue, 2) & " where " & keyWhere
 			Select Case DBSet(dbIdx).mode
 				Case 0, 1
-					esqlCmd = getSqlCommand(dbIdx, curExecSql)
+					sqlCmd = getSqlCommand(dbIdx, curExecSql)
 				Case 2
-					esqlCmd1 = getSqlCommand(dbIdx, curExecSql)
+					oleCmd = getSqlCommand(dbIdx, curExecSql)
 				Case 3
 					execSql = curExecSql & ""
 			End Select
@@ -578,10 +578,10 @@ L5:
 							Select Case DBSet(dbIdx).mode
 								Case 0, 1
 									blobParamName = "@" & lTable.Columns(colcount).ColumnName & "@"
-									esqlCmd.Parameters.Add(blobParamName, SqlDbType.Image)
-									esqlCmd.Parameters.Item(blobParamName).Value = lData(colcount)
+									sqlCmd.Parameters.Add(blobParamName, SqlDbType.Image)
+									sqlCmd.Parameters.Item(blobParamName).Value = lData(colcount)
 								Case 2
-									esqlCmd1.Parameters.Add(New System.Data.OleDb.OleDbParameter(lTable.Columns(colcount).ColumnName, lData(colcount)))
+									oleCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter(lTable.Columns(colcount).ColumnName, lData(colcount)))
 								Case 3
 
 									blobParamName = "@" & lTable.Columns(colcount).ColumnName & "@"
@@ -598,18 +598,18 @@ L5:
 
 			Select Case DBSet(dbIdx).mode
 				Case 0, 1
-					ret = executecommand(tblset(lDsIdx).dbidx, esqlCmd)
+					ret = executeCommand(TblSet(lDsIdx).dbidx, sqlCmd)
 				Case 2
-					ret = executecommand(tblset(lDsIdx).dbidx, esqlCmd1)
+					ret = executeCommand(TblSet(lDsIdx).dbidx, oleCmd)
 				Case 3
 					curExecSql = execSql & ""
 					If batchOn = 0 Or blobFldCount > 0 Then
 						If blobFldCount > 0 Then
 							executeSqlCommit()
 						End If
-						ret = executeCommand(tblset(lDsIdx).dbidx, execSql)
+						ret = executeCommand(TblSet(lDsIdx).dbidx, execSql)
 					Else
-						executeSql(tblset(lDsIdx).dbidx, execSql)
+						executeSql(TblSet(lDsIdx).dbidx, execSql)
 						ret = 1
 					End If
 			End Select
