@@ -20,46 +20,46 @@ Partial Public Class comDB
     '-----------------------------------------------------------------
     Public Shared Function executeMultiSql(ByVal ldb As Integer, ByVal lsouSql As String) As Integer
         Dim ix As Integer
-        Dim liScut As Integer
-        Dim lqSql As String
-        Dim lsSql As String
+        Dim liSemi As Integer
+        Dim lsStmt As String
+        Dim lsBare As String
         Dim liRunCnt As Integer
         Dim lSql As String
-        Dim ikShowMsg As Integer
+        Dim liSvShowMsg As Integer
 
-        ikShowMsg = sshowMsg
+        liSvShowMsg = sshowMsg
         sshowMsg = 1
         '----------------------------
         ix = 1
         liRunCnt = 0
         lSql = lsouSql & ";"
         Do
-            liScut = InStr(ix, lSql, ";", vbTextCompare)
-            If liScut > 0 Then
-                lqSql = Trim(Mid(lSql, ix, liScut - ix))
+            liSemi = InStr(ix, lSql, ";", vbTextCompare)
+            If liSemi > 0 Then
+                lsStmt = Trim(Mid(lSql, ix, liSemi - ix))
             Else
-                lqSql = Trim(Mid(lSql, ix))
+                lsStmt = Trim(Mid(lSql, ix))
             End If
-            lsSql = getReplace(lqSql, vbLf, "")
-            lsSql = Trim(getReplace(lsSql, vbCr, ""))
-            If Len(lsSql) > 0 Then
-                liRunCnt = liRunCnt + executeSql(ldb, lqSql)
+            lsBare = getReplace(lsStmt, vbLf, "")
+            lsBare = Trim(getReplace(lsBare, vbCr, ""))
+            If Len(lsBare) > 0 Then
+                liRunCnt = liRunCnt + executeSql(ldb, lsStmt)
             End If
-            If liScut <= 0 Then Exit Do
-            ix = liScut + 1
+            If liSemi <= 0 Then Exit Do
+            ix = liSemi + 1
         Loop
-        sshowMsg = ikShowMsg
+        sshowMsg = liSvShowMsg
         executeMultiSql = liRunCnt
     End Function
     Public Shared Function executeSqlNoMsg(ByVal ldb As Integer, ByVal lSql As String) As Integer
         Dim iRc As Integer
-        Dim ikShowMsg As Integer
+        Dim liSvShowMsg As Integer
 
-        ikShowMsg = sshowMsg
+        liSvShowMsg = sshowMsg
         sshowMsg = 1
         '----------------------------
         iRc = executeSql(ldb, lSql)
-        sshowMsg = ikShowMsg
+        sshowMsg = liSvShowMsg
         executeSqlNoMsg = iRc
     End Function
     Public Shared Function executeSql(ByVal ldb As Integer, ByVal lSql As String) As Integer
@@ -91,15 +91,15 @@ Partial Public Class comDB
     End Function
     Public Shared Function executeSqlInto(ByVal lDB As Integer, ByVal lOrgSql As String) As Integer
         Dim ix As Integer
-        Dim liFrom As Integer
+        Dim liSelect2 As Integer
         Dim lInto As Integer
         Dim lSelect As Integer
         Dim lsTable As String
         Dim lSql As String
         Dim loTable As DataTable
-        Dim lice As Integer
+        Dim liType As Integer
         Dim lsTmp As String
-        Dim lsTmp1 As String
+        Dim lsChar As String
 
         lsTmp = lOrgSql
         On Error GoTo L00
@@ -117,19 +117,19 @@ Partial Public Class comDB
         End If
         lSelect = InStr(1, lSql, "select ", vbTextCompare)
         If lSelect > 0 Then
-            liFrom = InStr(lSelect + 5, lSql, "select ", vbTextCompare)
+            liSelect2 = InStr(lSelect + 5, lSql, "select ", vbTextCompare)
         End If
         lInto = InStr(1, lSql, " into tmp", vbTextCompare)
         If lInto = 0 Then lInto = InStr(1, lSql, " into temp", vbTextCompare)
         If lInto = 0 Then lInto = InStr(1, lSql, " into wrk", vbTextCompare)
-        If lSelect = 0 Or lInto = 0 Or lSelect > lInto Or liFrom > 0 Then
+        If lSelect = 0 Or lInto = 0 Or lSelect > lInto Or liSelect2 > 0 Then
             executeSqlInto = executeSql(lDB, lOrgSql)
             Exit Function
         End If
         lsTable = ""
         For ix = lInto + 5 To Len(lsTmp)
-            lsTmp1 = Mid(lsTmp, ix, 1)
-            Select Case lsTmp1
+            lsChar = Mid(lsTmp, ix, 1)
+            Select Case lsChar
                 Case " ", vbLf, vbCr, vbTab
                     If Len(lsTable) > 0 Then Exit For
                 Case Else
@@ -154,8 +154,8 @@ Partial Public Class comDB
         loTable = tableGetSource(99)
         If IsNothing(loTable) Then Return 0
         For ix = 0 To loTable.Columns.Count - 1
-            lice = getDataType(loTable.Columns(ix).DataType)
-            Select Case lice
+            liType = getDataType(loTable.Columns(ix).DataType)
+            Select Case liType
                 Case 1
                     executeSqlBatch(2, "alter table " & lsTable & " alter column " & loTable.Columns(ix).ColumnName & " int null")
                 Case 0 To 9
@@ -181,13 +181,13 @@ L00:    '*[錯誤處理]********************************************************
     Public Shared Function executeCommand(ByVal ldb As Integer, ByVal lcomm As Object, ByVal lMsg As String) As Integer
         Dim iRc As Integer
         Dim liRunCnt As Integer
-        Dim lsGa As Long
-        Dim lsrea As String
+        Dim llStart As Long
+        Dim lsReason As String
         Dim lsSql1 As String
 
         iRc = 0            '0 : 正常
         liRunCnt = 0
-        lsGa = Now.Ticks
+        llStart = Now.Ticks
         lsSql1 = curExecSql & ""
         ErrStr = ""
         '------ 執行指令 -------------------
@@ -206,18 +206,18 @@ L00:    '*[錯誤處理]********************************************************
 
                     If Len(lcomm.ToString) > liBuf Then
                         Dim lsSql As String
-                        Dim lsLong As Integer
+                        Dim liSqlLen As Integer
                         Dim liIdx As Integer
                         Dim liOffset As Integer
                         Dim liLen As Integer
-                        Dim lsSqlx As String
+                        Dim lsUpId As String
 
                         lsSql = lcomm.ToString
-                        lsLong = Len(lsSql)
+                        liSqlLen = Len(lsSql)
                         If InStr(lsSql, "|||", vbTextCompare) = 0 Then
                             lsRx(2) = getTmpId(sUserid) & sUniqeCode & Format(Now, "mfffffff")
                             '-----
-                            liOffset = lsLong
+                            liOffset = liSqlLen
                             liLen = liBuf
                             For liIdx = 1 To liOffset Step liLen
                                 lsRx(1) = Mid(lsSql, liIdx, liBuf)
@@ -230,11 +230,11 @@ L00:    '*[錯誤處理]********************************************************
                             Dim lbData1()() As Byte
 
                             lbData1 = New Byte(1)() {}
-                            lsSqlx = getRandom(5)
-                            liOffset = lsLong
+                            lsUpId = getRandom(5)
+                            liOffset = liSqlLen
                             liLen = liBuf
                             For liIdx = 1 To liOffset Step liLen
-                                lsRx(1) = lsSqlx
+                                lsRx(1) = lsUpId
                                 lsRx(3) = gWebTemp
                                 lbData1(1) = System.Text.Encoding.Default.GetBytes(Mid(lsSql, liIdx, liBuf))
                                 If liIdx = 1 Then
@@ -249,7 +249,7 @@ L00:    '*[錯誤處理]********************************************************
                             Next
                             '--------------------------------
                             lbData(0) = System.Text.Encoding.Default.GetBytes("")
-                            lsRx(1) = lsSqlx
+                            lsRx(1) = lsUpId
                             lsRx(3) = gWebTemp
                             lsReturn = webQuery(1, 11, lsRx, lbData)
                         End If
@@ -280,16 +280,16 @@ L00:    '*[錯誤處理]********************************************************
                         If (InStr(ErrStr, "死結", vbTextCompare) > 0) Or (InStr(1, ErrStr, "deadlock", vbTextCompare) > 0) Then
                             If liRunCnt <= 5 Then
                                 gLockCnt = gLockCnt + 1
-                                lsrea = ErrStr
+                                lsReason = ErrStr
                                 ErrStr = ""
                                 Err.Clear()
                                 liRunCnt = liRunCnt + 1
                                 Call lcomm.connection.close()
-                                Dim ti As Long
-                                ti = (Now.Ticks - lsGa) / tickBase * 2
-                                If ti >= 300 Then ti = 300
-                                ti = ti + liRunCnt * 20
-                                setSleep(ti)
+                                Dim llWait As Long
+                                llWait = (Now.Ticks - llStart) / tickBase * 2
+                                If llWait >= 300 Then llWait = 300
+                                llWait = llWait + liRunCnt * 20
+                                setSleep(llWait)
                                 dropSqlTempTable(ldb, lsSql1)
                                 lcomm = getSqlCommand(ldb, lsSql1)
                             Else
@@ -340,10 +340,10 @@ L00:
             If InStr(1, lsSql1, "drop ", vbTextCompare) = 0 Then
                 Call insertMail(0, sSmtpMail, sSmtpName, "dbalert@support.example", "", "deadlock (execute) ", _
                                             sUserid & ":" & gPgmId & ":" & Format(liRunCnt) & _
-                                            " (" & Format((Now.Ticks - lsGa) / tickBase, "#,##0.0") & _
+                                            " (" & Format((Now.Ticks - llStart) / tickBase, "#,##0.0") & _
                                             " cnt:" & Format(iRc) & ") " & _
                                             Format(Now, "HH:mm:ss") & _
-                                            lsrea _
+                                            lsReason _
                                             & sRtnMark & lsSql1 & sRtnMark & ErrStr _
                                             & sRtnMark & ":" & gPgmId & ":" & hideParm(sCommand) & sRtnMark & getVer, "")
                 Select Case sUnitMode
@@ -351,10 +351,10 @@ L00:
                         If InStr(1, DBSet(1).connect, "mojst1", vbTextCompare) > 0 Then
                             Call insertMail(0, sUserMail, sUserName, "dbadmin@agency.example", "", "deadlock (execute)", _
                                             sUserid & ":" & gPgmId & ":" & Format(liRunCnt) & _
-                                            " (" & Format((Now.Ticks - lsGa) / tickBase, "#,##0.0") & _
+                                            " (" & Format((Now.Ticks - llStart) / tickBase, "#,##0.0") & _
                                             " cnt:" & Format(iRc) & ") " & _
                                             Format(Now, "HH:mm:ss") & _
-                                            lsrea _
+                                            lsReason _
                                             & sRtnMark & lsSql1 & sRtnMark & ErrStr _
                                             & sRtnMark & ":" & gPgmId & ":" & hideParm(sCommand) & sRtnMark & getVer, "")
                         End If
@@ -366,7 +366,7 @@ L00:
     '------
     Public Shared Sub dropSqlTempTable(ByVal lDB As Integer, ByVal lSql As String)
         Dim ix As Integer
-        Dim lTal() As String
+        Dim lsWords() As String
         Dim lSql1 As String
 
         If InStr(1, lSql, "select", vbTextCompare) = 0 Then Exit Sub
@@ -376,12 +376,12 @@ L00:
         If InStr(1, Mid(lSql, 1, 15), "insert", vbTextCompare) > 0 Then Exit Sub
         If InStr(1, lSql, " into ", vbTextCompare) = 0 Then Exit Sub
         If InStr(1, lSql, " tmp", vbTextCompare) = 0 And InStr(1, lSql, " wrk", vbTextCompare) = 0 Then Exit Sub
-        lTal = Split(LCase(Trim(Mid(lSql, InStr(1, lSql, " into ", vbTextCompare), 50))), " ")
+        lsWords = Split(LCase(Trim(Mid(lSql, InStr(1, lSql, " into ", vbTextCompare), 50))), " ")
         lSql1 = curExecSql & ""
-        For ix = 0 To lTal.Length - 2
-            If InStr(lTal(ix), "into", vbTextCompare) > 0 Then
-                If InStr(lTal(ix + 1), "tmp", vbTextCompare) > 0 Or InStr(lTal(ix + 1), "wrk", vbTextCompare) > 0 Then
-                    Call executeSqlNoMsg(lDB, "drop table " & lTal(ix + 1))
+        For ix = 0 To lsWords.Length - 2
+            If InStr(lsWords(ix), "into", vbTextCompare) > 0 Then
+                If InStr(lsWords(ix + 1), "tmp", vbTextCompare) > 0 Or InStr(lsWords(ix + 1), "wrk", vbTextCompare) > 0 Then
+                    Call executeSqlNoMsg(lDB, "drop table " & lsWords(ix + 1))
                     Exit For
                 End If
             End If
@@ -414,9 +414,9 @@ L00:
                     getSqlCommand = newComm
 
                 Case 2
-                    Dim ctn As New System.Data.OleDb.OleDbConnection(DBSet(ldb).connect)
-                    ctn.Open()
-                    Dim newComm As New System.Data.OleDb.OleDbCommand(lSql, ctn)
+                    Dim oleCnn As New System.Data.OleDb.OleDbConnection(DBSet(ldb).connect)
+                    oleCnn.Open()
+                    Dim newComm As New System.Data.OleDb.OleDbCommand(lSql, oleCnn)
                     If checkSetTimeout(lSql) Then newComm.CommandTimeout = lTimeOut
                     getSqlCommand = newComm
                 Case 3
@@ -445,12 +445,12 @@ L00:
         Dim r As New BinaryReader(fs)
         If IsNothing(fs) Then Exit Sub
         Dim ascEnc As New System.Text.ASCIIEncoding
-        Dim ccc As String
+        Dim lsName As String
         '----
         Select Case sUnitMode
             Case 23
-                ccc = Dir(lFile)
-                If InStr(1, ccc, "st", vbTextCompare) > 0 Or InStr(1, ccc, "sd", vbTextCompare) > 0 Then
+                lsName = Dir(lFile)
+                If InStr(1, lsName, "st", vbTextCompare) > 0 Or InStr(1, lsName, "sd", vbTextCompare) > 0 Then
                     lKind = 3
                 End If
         End Select
