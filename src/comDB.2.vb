@@ -22,8 +22,6 @@ Partial Public Class comDB
     ByVal lSql As String, ByVal lTable As String _
     ) As Integer
         Dim cellText As String
-        Dim i As Integer
-        Dim s As String
         Dim xmlDs As New DataSet
         Dim f As Integer
         Dim newTable As DataTable
@@ -34,9 +32,6 @@ Partial Public Class comDB
         Dim rowcnt As Integer = 0
         Dim acceptEvery As Integer = 300
         Dim seqFld As Integer = -1
-        Dim lColumnCnt As Integer
-        Dim lString(2) As String
-        Dim lBb(0)() As Byte
         Dim xmlFile As String = common.getRandom(6) & ".xml"
         If InStr(DBSet(lDB).connect, ".jsp") > 0 Then
             My.Computer.FileSystem.WriteAllText(xmlFile, lRecData, False, System.Text.Encoding.GetEncoding("Big5"))
@@ -51,7 +46,6 @@ Partial Public Class comDB
                 Dim fldTypeByName As New Microsoft.VisualBasic.Collection
 
                 'read data view and filter
-                Dim xdata As DataTable = xmlDs.Tables("data")
 
                 fldCnt = xmlDs.Tables("fld").Rows.Count
                 ReDim fldType(fldCnt)
@@ -304,9 +298,6 @@ Partial Public Class comDB
         ByRef lSql As String, _
         ByRef lTable As String _
         ) As Integer
-        Dim xstr As String
-        Dim comm1 As SqlCommand
-        Dim comm2 As OleDbCommand
 
         Err.Clear()
         With lTableCls
@@ -446,7 +437,6 @@ Partial Public Class comDB
         Return TblSet(lDsIdx).curTable.Rows(TblSet(lDsIdx).curPos)
     End Function
     Public Shared Sub setTableRowNext(ByVal lDsIdx As Integer)
-        Dim xstr As String
         If IsNothing(TblSet(lDsIdx)) Then
             Exit Sub
         End If
@@ -468,7 +458,7 @@ Partial Public Class comDB
         Dim oSb As New StringBuilder
         Dim lineText As String = ""
         Dim safeComment As String
-        Dim xi, xj As Integer
+        Dim xj As Integer
         Dim pos As Integer = 1
         Dim lineEnd As Integer = 1
         Dim commentPart As String

@@ -87,7 +87,7 @@ Partial Public Class comDB
     Public Shared Function getFunConvert(ByVal lOrgSql As String) As String
         Dim lStart As Integer
         Dim lArgs() As String
-        Dim lMoneth, lMoneth2, lStrDate, lCallText As String
+        Dim lStrDate, lCallText As String
         Dim lYear, lMonth As Integer
 
         If InStr(1, lOrgSql, "dbo.gtMonAdd(") > 0 Then
@@ -133,8 +133,7 @@ Partial Public Class comDB
     Public Shared Function clearSqlInjection(ByVal lKind As Integer, ByVal lSql As String) As String
         Dim lComa As String
         Dim lID As Integer
-        Dim lScom As Integer = 1
-        Dim lid2, lCunt, lTest As Integer
+        Dim lid2, lTest As Integer
         Dim lSqlOut As String
         lTest = 0
 
@@ -242,9 +241,7 @@ Partial Public Class comDB
         Dim lKeyInfo As DBIdxCls
         Dim ltable As DataTable
         Dim lRow As DataRow
-        Dim lCntKey As Integer
         lSql = ""
-        lFile = Format(lMode, "") + "A"
         lTableid = LCase(lTableid)
         ' Any error resumes at the next statement.
         On Error GoTo L4
@@ -413,7 +410,7 @@ L4:
     Public Shared Function getKeyList(ByVal lDB As Integer, ByVal lTableid As String) As String
 
         Dim i, p As Integer
-        Dim lTable, lPrevName, lName, lDel As String
+        Dim lPrevName, lName As String
         Dim lIdxCols As DataTable
         Dim lRow As DataRow
         Dim lKeys() As String
@@ -519,9 +516,8 @@ L4:
     ''' modes return the key text for the table.
     ''' </summary>
     Public Shared Function getKeyWhere(ByVal lMode As Integer, ByVal lTableid As String, ByVal lDataRow As DataRow) As String
-        Dim i, lTest, lTest2, lTest3, lCnt As Integer
+        Dim i, lTest, lCnt As Integer
         Dim lTemp As String
-        Dim lStrTemp As String
         Dim lSb As New StringBuilder()
         getKeyWhere = ""
         On Error GoTo L5
@@ -547,7 +543,6 @@ L4:
                     Dim lKeyInfo As DBIdxCls = DBKeyHash(lTableid)
                     lCnt = 0
                     With lKeyInfo
-                        Dim lMark As Integer = lKeyInfo.mark
 
                         .mark = 1
                         For i = 0 To .count - 1

@@ -42,7 +42,6 @@ Partial Public Class comDB
 				If hasKey = True Then
 					Dim keyInfo As DBIdxCls = DBKeyHash(lTableid)
 					With keyInfo
-						Dim temp = .mark
 						.mark = 1
 						For lFld = 0 To .count - 1
 							If lDataRow.Table.Columns.Contains(.keyfld(lFld)) = True Then

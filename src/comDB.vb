@@ -174,8 +174,6 @@ Partial Public Class comDB
                 'sysCol指令
                 If InStr(1, lSql, " sysrev", CompareMethod.Text) > 0 OrElse
                     InStr(1, lSql, " syscol", CompareMethod.Text) > 0 Then
-                    Dim ds As New DataSet
-                    Dim sql1 As New Text.StringBuilder
                     getTmpTable("new")
 
                     If InStr(1, lSql, " sysrev", CompareMethod.Text) > 0 Then
