@@ -208,8 +208,6 @@ L00:    '*[錯誤處理]********************************************************
                         Dim lsSql As String
                         Dim liSqlLen As Integer
                         Dim liIdx As Integer
-                        Dim liOffset As Integer
-                        Dim liLen As Integer
                         Dim lsUpId As String
 
                         lsSql = lcomm.ToString
@@ -217,9 +215,7 @@ L00:    '*[錯誤處理]********************************************************
                         If InStr(lsSql, "|||", vbTextCompare) = 0 Then
                             lsRx(2) = getTmpId(sUserid) & sUniqeCode & Format(Now, "mfffffff")
                             '-----
-                            liOffset = liSqlLen
-                            liLen = liBuf
-                            For liIdx = 1 To liOffset Step liLen
+                            For liIdx = 1 To liSqlLen Step liBuf
                                 lsRx(1) = Mid(lsSql, liIdx, liBuf)
                                 lsReturn = webQuery(ldb, 12, lsRx, lbData)
                             Next
@@ -231,9 +227,7 @@ L00:    '*[錯誤處理]********************************************************
 
                             lbData1 = New Byte(1)() {}
                             lsUpId = getRandom(5)
-                            liOffset = liSqlLen
-                            liLen = liBuf
-                            For liIdx = 1 To liOffset Step liLen
+                            For liIdx = 1 To liSqlLen Step liBuf
                                 lsRx(1) = lsUpId
                                 lsRx(3) = gWebTemp
                                 lbData1(1) = System.Text.Encoding.Default.GetBytes(Mid(lsSql, liIdx, liBuf))
