@@ -103,7 +103,7 @@ Partial Public Class comDB
                 gString2 = lCallText
                 If InStr(lArgs(1), ")") > 0 Then lArgs(1) = Trim(Mid(lArgs(1), 1, InStr(lArgs(1), ")") - 1))
                 If IsNumeric(lArgs(0)) AndAlso IsNumeric(lArgs(1)) Then
-                    lYear = getInt((Val(lArgs(0)) / 100))
+                    lYear = getInt(Val(lArgs(0)) / 100)
                     ' For 202311 and 3, month 11+3=14 wraps to 2 and the year part rises by one.
                     ' For 202301 and -1, month 0 wraps to 12 and the year part drops by one.
                     lMonth = Val(lArgs(0)) Mod 100 + Val(lArgs(1))
@@ -502,7 +502,7 @@ L4:
                         For i = 0 To .count - 1
                             lFld(i) = .keyfld(i)
                         Next
-                        Return (.count)
+                        Return .count
                     End With
                 End If
             Case Else

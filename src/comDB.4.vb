@@ -39,7 +39,7 @@ Partial Public Class comDB
 		Select Case lMode
 			Case 0, 1 '依照keyset查keywhere 
 				hasKey = DBKeyHash.Contains(lTableid)
-				If hasKey = True Then
+				If hasKey Then
 					Dim keyInfo As DBIdxCls = DBKeyHash(lTableid)
 					With keyInfo
 						.mark = 1
@@ -87,10 +87,10 @@ Partial Public Class comDB
 								Select Case getDataKeyType(lDataRow(lFld))
 									Case 0 To 9
 										sqlwhere.Append(" and ").Append(.Columns(lFld).ColumnName)
-										sqlwhere.Append("=").Append((Format(lDataRow(lFld), "#0.###############")))
+										sqlwhere.Append("=").Append(Format(lDataRow(lFld), "#0.###############"))
 									Case 10 To 19, 30 To 39
 										sqlwhere.Append(" and ").Append(.Columns(lFld).ColumnName)
-										lDataValue = Trim((lDataRow(lFld)))
+										lDataValue = Trim(lDataRow(lFld))
 										tmpStr = getReplace(lDataValue, "'", "''")
 										sqlwhere.Append("=N'").Append(tmpStr).Append("' ")
 								End Select
@@ -122,7 +122,7 @@ L5:
 			Select Case lVal
 				Case GetType(String)
 					iResult = 10
-				Case GetType(Integer), GetType(Byte), GetType(SByte), GetType(Short), GetType(UShort), GetType(UInteger), GetType(ULong), GetType(Long), GetType(Int32), GetType(Int64)
+				Case GetType(Integer), GetType(Byte), GetType(SByte), GetType(Short), GetType(UShort), GetType(UInteger), GetType(ULong), GetType(Long)
 					iResult = 1
 				Case GetType(Single), GetType(Double), GetType(Decimal), GetType(SqlTypes.SqlMoney)
 					iResult = 2
