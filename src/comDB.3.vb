@@ -131,16 +131,16 @@ Partial Public Class comDB
     End Function
 
     Public Shared Function clearSqlInjection(ByVal lKind As Integer, ByVal lSql As String) As String
-        Dim lComa As String
+        Dim lComment As String
         Dim lID As Integer
-        Dim lid2, lTest As Integer
+        Dim lid2, lIsDdl As Integer
         Dim lSqlOut As String
-        lTest = 0
+        lIsDdl = 0
 
         ' Text containing function, procedure or " view " in any case skips getSqlInjection and
         ' comment removal.
-        If InStr(1, lSql, "function") > 0 OrElse InStr(1, lSql, "procedure") > 0 OrElse InStr(1, lSql, " view ") > 0 Then lTest = 1
-        If lTest = 0 Then
+        If InStr(1, lSql, "function") > 0 OrElse InStr(1, lSql, "procedure") > 0 OrElse InStr(1, lSql, " view ") > 0 Then lIsDdl = 1
+        If lIsDdl = 0 Then
 
             lSql = getSqlInjection(lSql)
             lID = 1
@@ -151,7 +151,7 @@ Partial Public Class comDB
                 lid2 = InStr(lID + 2, lSql, "*/")
                 If lid2 <= lID Then Exit Do
 
-                If lTest = 0 Then
+                If lIsDdl = 0 Then
                     If lID <= 1 Then
                         lSql = Mid(lSql, lid2 + 2)
                     Else
@@ -159,15 +159,15 @@ Partial Public Class comDB
                     End If
                 Else
                     lSqlOut = Mid(lSql, lID, lid2 - lID)
-                    lComa = getReplace(lSqlOut, ";", ",")
+                    lComment = getReplace(lSqlOut, ";", ",")
                     If lID <= 1 Then
-                        lSql = lComa + Mid(lSql, lid2 + 2)
+                        lSql = lComment + Mid(lSql, lid2 + 2)
                     Else
-                        lSql = Mid(lSql, 1, lID - 1) + lComa + Mid(lSql, lid2 + 2)
+                        lSql = Mid(lSql, 1, lID - 1) + lComment + Mid(lSql, lid2 + 2)
                     End If
 
                 End If
-                If lTest <> 0 Then lID = lID + 2
+                If lIsDdl <> 0 Then lID = lID + 2
 
             Loop
         End If
@@ -516,37 +516,37 @@ L4:
     ''' modes return the key text for the table.
     ''' </summary>
     Public Shared Function getKeyWhere(ByVal lMode As Integer, ByVal lTableid As String, ByVal lDataRow As DataRow) As String
-        Dim i, lTest, lCnt As Integer
-        Dim lTemp As String
+        Dim i, lFound, lCnt As Integer
+        Dim lKeyText As String
         Dim lSb As New StringBuilder()
         getKeyWhere = ""
         On Error GoTo L5
         ' This call runs the index lookup when the table is not in DBKeyHash yet. For modes 0, 1
         ' and 5 its text is not used; other modes return it unchanged.
-        lTemp = getKeyWhere(lMode, lTableid)
+        lKeyText = getKeyWhere(lMode, lTableid)
         Select Case lMode
             Case 0, 1, 5
 
-                lTest = DBKeyHash.Contains(lTableid)
-                If Not lTest Then
+                lFound = DBKeyHash.Contains(lTableid)
+                If Not lFound Then
                     ' The lookup is retried only after 600 units of Now.Ticks / tickBase have
                     ' passed since the last retry. This keeps a table without index info from
                     ' being queried for every row.
                     If DBIdxTick + 600 < Now.Ticks / tickBase Then
-                        lTemp = getKeyWhere(lMode, lTableid)
-                        lTest = DBKeyHash.Contains(lTableid)
+                        lKeyText = getKeyWhere(lMode, lTableid)
+                        lFound = DBKeyHash.Contains(lTableid)
                         DBIdxTick = Now.Ticks / tickBase
                     End If
                 End If
 
-                If lTest Then
+                If lFound Then
                     Dim lKeyInfo As DBIdxCls = DBKeyHash(lTableid)
                     lCnt = 0
                     With lKeyInfo
 
                         .mark = 1
                         For i = 0 To .count - 1
-                            lTest = 1
+                            lFound = 1
                             If lDataRow.Table.Columns.Contains(.keyfld(i)) Then
 
 
@@ -648,14 +648,14 @@ L4:
                 End If
                 Return getKeyWhere
             Case Else
-                Return lTemp
+                Return lKeyText
         End Select
 
         Return ""
 
-' Any runtime error sets lTest to 0 and resumes at the next statement.
+' Any runtime error sets lFound to 0 and resumes at the next statement.
 L5:
-        lTest = 0
+        lFound = 0
         Resume Next
     End Function
 End Class
