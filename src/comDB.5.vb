@@ -451,38 +451,38 @@ L00:
         '--
         Select Case lKind
             Case 1
-                Dim bb As Byte()
-                Dim cc As Byte()
-                Dim dd As Byte()
-                bb = ascEnc.GetBytes("#@" & Format(fs.Length, "0000000000"))
-                cc = r.ReadBytes(fs.Length * 4)
-                dd = New Byte(fs.Length + 11) {}
-                Array.Copy(bb, 0, dd, 0, 12)
-                Array.Copy(cc, 0, dd, 12, cc.Length)
-                lDataRow.Item(lFldid) = dd
+                Dim lbHead As Byte()
+                Dim lbBody As Byte()
+                Dim lbAll As Byte()
+                lbHead = ascEnc.GetBytes("#@" & Format(fs.Length, "0000000000"))
+                lbBody = r.ReadBytes(fs.Length * 4)
+                lbAll = New Byte(fs.Length + 11) {}
+                Array.Copy(lbHead, 0, lbAll, 0, 12)
+                Array.Copy(lbBody, 0, lbAll, 12, lbBody.Length)
+                lDataRow.Item(lFldid) = lbAll
             Case 3
-                Dim bb As Byte()
-                Dim cc As Byte()
-                Dim dd As Byte()
-                bb = ascEnc.GetBytes("#$" & Format(fs.Length, "0000000000"))
-                cc = r.ReadBytes(fs.Length * 4)
-                dd = New Byte(fs.Length + 11) {}
+                Dim lbHead As Byte()
+                Dim lbBody As Byte()
+                Dim lbAll As Byte()
+                lbHead = ascEnc.GetBytes("#$" & Format(fs.Length, "0000000000"))
+                lbBody = r.ReadBytes(fs.Length * 4)
+                lbAll = New Byte(fs.Length + 11) {}
                 Dim ix As Integer
-                For ix = 0 To cc.Length - 1
-                    Select Case cc(ix)
+                For ix = 0 To lbBody.Length - 1
+                    Select Case lbBody(ix)
                         Case 1 To 125
-                            cc(ix) = cc(ix) + 2
+                            lbBody(ix) = lbBody(ix) + 2
                         Case 126 To 127
-                            cc(ix) = cc(ix) - 125
+                            lbBody(ix) = lbBody(ix) - 125
                     End Select
                 Next
-                Array.Copy(bb, 0, dd, 0, 12)
-                Array.Copy(cc, 0, dd, 12, cc.Length)
-                lDataRow.Item(lFldid) = dd
+                Array.Copy(lbHead, 0, lbAll, 0, 12)
+                Array.Copy(lbBody, 0, lbAll, 12, lbBody.Length)
+                lDataRow.Item(lFldid) = lbAll
             Case Else
-                Dim cc() As Byte
-                cc = r.ReadBytes(fs.Length * 4)
-                lDataRow.Item(lFldid) = cc
+                Dim lbBody() As Byte
+                lbBody = r.ReadBytes(fs.Length * 4)
+                lDataRow.Item(lFldid) = lbBody
         End Select
         r.Close()
         fs.Close()
