@@ -13,16 +13,16 @@ Partial Public Class comDB
     ''' </summary>
     Public Shared Function getDefSqlParseItem(ByVal lType As Integer, ByVal lPre As String, ByVal lFld As String, ByVal lText As String) As String
         getDefSqlParseItem = ""
-        Dim i, eCnt, mCnt As Integer
+        Dim i, lJoin, lOper As Integer
         Dim lWhStr As String
-        Dim lStr, lStr0, lStr1 As String
+        Dim lStr, lOpenMark, lCloseMark As String
         lWhStr = ""
-        lStr0 = ""
-        lStr1 = ""
-        Dim lTp1, lTp3 As Integer
-        Dim lSpilt1, lSpilt2 As String
-        lSpilt1 = ""
-        lSpilt2 = ""
+        lOpenMark = ""
+        lCloseMark = ""
+        Dim lEndPos, lOpenCnt As Integer
+        Dim lTerm, lPrevTerm As String
+        lTerm = ""
+        lPrevTerm = ""
         Dim lRange As Integer = 0
         Dim lTp As Integer
         lTp = lType
@@ -48,152 +48,152 @@ Partial Public Class comDB
         ' is emitted and "" is returned.
         If Len(Trim(lText)) > 0 Then lText = Trim(lText) & ","
         lText = Trim(lText)
-        eCnt = 0
-        mCnt = 0
-        lTp3 = 0
-        Dim lCheck1 As String
+        lJoin = 0
+        lOper = 0
+        lOpenCnt = 0
+        Dim lChar As String
 
         For i = 1 To Len(lText)
 
-            lCheck1 = Mid(lText, i, 1)
-            Select Case lCheck1
+            lChar = Mid(lText, i, 1)
+            Select Case lChar
                 ' The text collected so far becomes the lower bound. The text after '-' becomes
                 ' the upper bound.
                 Case "-"
-                    lSpilt2 = lSpilt1
-                    lSpilt1 = ""
+                    lPrevTerm = lTerm
+                    lTerm = ""
                     lRange = 1
-                    mCnt = 0
+                    lOper = 0
                 ' Only one operator is kept per term, and the last one seen before the separator
                 ' applies.
                 Case "="
-                    mCnt = 1
+                    lOper = 1
                 Case "<"
-                    mCnt = 2
+                    lOper = 2
                 Case ">"
-                    mCnt = 3
+                    lOper = 3
                 ' Spaces never reach a value.
                 Case " "
                 Case "("
-                    mCnt = 0
-                    lStr0 = "("
-                    lTp1 = InStr(i, lText, ")")
-                    If lTp1 > 0 Then
-                        lStr = Mid(lText, i + 1, lTp1 - i - 1)
+                    lOper = 0
+                    lOpenMark = "("
+                    lEndPos = InStr(i, lText, ")")
+                    If lEndPos > 0 Then
+                        lStr = Mid(lText, i + 1, lEndPos - i - 1)
 
                         ' Lists containing '-' or '&' are not turned into an in-list. They are
-                        ' parsed character by character, with "(" carried in lStr0 and ")" added
+                        ' parsed character by character, with "(" carried in lOpenMark and ")" added
                         ' after the term.
                         If InStr(lStr, "-") = 0 And InStr(lStr, "&") = 0 Then
 
                             Dim lList As String = getSqlInList(lType, lStr)
-                            Select Case eCnt
+                            Select Case lJoin
                                 Case 0
                                     lWhStr = lWhStr & " or " & lFld & " in (" & lList & ") "
                                 ' As at a separator, ") " closes an earlier term only when there
                                 ' is one.
                                 Case 1
-                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lTp3 = lTp3 + 1
+                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lOpenCnt = lOpenCnt + 1
                                     lWhStr = lWhStr & "and not ( " & lFld & " in (" & lList & ") "
                                 Case 2
-                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lTp3 = lTp3 + 1
+                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lOpenCnt = lOpenCnt + 1
                                     lWhStr = lWhStr & "and (" & lFld & " in (" & lList & ") "
                                 Case 4
-                                    lTp3 = lTp3 + 1
+                                    lOpenCnt = lOpenCnt + 1
                                     lWhStr = lWhStr & ") and " & lFld & getDefWord(10, lStr)
                                 Case 5
-                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lTp3 = lTp3 + 1
+                                    If Len(lWhStr) > 0 Then lWhStr = lWhStr & ") " : lOpenCnt = lOpenCnt + 1
                                     lWhStr = lWhStr & "or (" & lFld & getDefWord(10, lStr)
                             End Select
-                            If eCnt > 0 Then lWhStr = lWhStr & ") "
-                            lWhStr = lWhStr + lStr1
-                            lStr0 = ""
-                            lStr1 = ""
-                            lSpilt2 = ""
-                            lSpilt1 = ""
-                            eCnt = 0
+                            If lJoin > 0 Then lWhStr = lWhStr & ") "
+                            lWhStr = lWhStr + lCloseMark
+                            lOpenMark = ""
+                            lCloseMark = ""
+                            lPrevTerm = ""
+                            lTerm = ""
+                            lJoin = 0
                             lRange = 0
                             ' Together with the loop's own increment, this also skips the
                             ' character after ')', which is normally the separator that closes the
                             ' list.
-                            i = lTp1 + 1
+                            i = lEndPos + 1
 
                         End If
 
                     End If
 
                 Case ")"
-                    lStr1 = ")"
-                    mCnt = 0
+                    lCloseMark = ")"
+                    lOper = 0
 
                 ' The separator closes the current term using the joiner chosen by the previous
-                ' separator, then it sets eCnt for the next term.
+                ' separator, then it sets lJoin for the next term.
                 Case ",", "!", "&", "*"
                     lStr = lWhStr
-                    Select Case eCnt
+                    Select Case lJoin
                         Case 0
-                            lWhStr = lWhStr & " or " & lStr0 & lFld
+                            lWhStr = lWhStr & " or " & lOpenMark & lFld
                         Case 1
 
                             If Len(lWhStr) > 0 Then
                                 lWhStr = lWhStr + ") "
-                                lTp3 = lTp3 + 1
+                                lOpenCnt = lOpenCnt + 1
                             End If
-                            lWhStr = lWhStr & "and not (" & lStr0 & lFld
+                            lWhStr = lWhStr & "and not (" & lOpenMark & lFld
 
                         Case 2
 
                             If Len(lWhStr) > 0 Then
                                 lWhStr = lWhStr + ") "
-                                lTp3 = lTp3 + 1
+                                lOpenCnt = lOpenCnt + 1
                             End If
-                            lWhStr = lWhStr & "and  (" & lStr0 & lFld
+                            lWhStr = lWhStr & "and  (" & lOpenMark & lFld
 
                         Case 3
 
                             If Len(lWhStr) > 0 Then
                                 lWhStr = lWhStr + ") "
-                                lTp3 = lTp3 + 1
+                                lOpenCnt = lOpenCnt + 1
                             End If
-                            lWhStr = lWhStr & "and  (" & lStr0 & lFld
+                            lWhStr = lWhStr & "and  (" & lOpenMark & lFld
                         Case 4
 
                             If Len(lWhStr) > 0 Then
                                 lWhStr = lWhStr + ") "
-                                lTp3 = lTp3 + 1
+                                lOpenCnt = lOpenCnt + 1
                             End If
-                            lWhStr = lWhStr & " and  (" & lStr0 & lFld
+                            lWhStr = lWhStr & " and  (" & lOpenMark & lFld
                         Case 5
 
                             If Len(lWhStr) > 0 Then
                                 lWhStr = lWhStr + ") "
-                                lTp3 = lTp3 + 1
+                                lOpenCnt = lOpenCnt + 1
                             End If
-                            lWhStr = lWhStr & "  or  (" & lStr0 & lFld
+                            lWhStr = lWhStr & "  or  (" & lOpenMark & lFld
                     End Select
 
                     ' Quotes are doubled because the values go into N'...' literals.
-                    lSpilt1 = Replace(lSpilt1, "'", "''")
-                    lSpilt2 = Replace(lSpilt2, "'", "''")
+                    lTerm = Replace(lTerm, "'", "''")
+                    lPrevTerm = Replace(lPrevTerm, "'", "''")
                     ' A like match is used only for text types. Numeric input with '%' was already
                     ' switched to type 2.
-                    If InStr(lSpilt1, "%") = 0 Or lType <= 1 Then
-                        Select Case mCnt
+                    If InStr(lTerm, "%") = 0 Or lType <= 1 Then
+                        Select Case lOper
                             Case 1
-                                lWhStr = lWhStr & "=N'" & lSpilt1 & "'"
+                                lWhStr = lWhStr & "=N'" & lTerm & "'"
                             Case 2
-                                lWhStr = lWhStr & "<N'" & lSpilt1 & "'"
+                                lWhStr = lWhStr & "<N'" & lTerm & "'"
                             Case 3
-                                lWhStr = lWhStr & ">N'" & lSpilt1 & "'"
+                                lWhStr = lWhStr & ">N'" & lTerm & "'"
                             Case Else
                                 If lRange > 0 Then
                                     lWhStr = lWhStr + " between "
-                                    ' The first bound was moved to lSpilt2 at '-', so swapping
+                                    ' The first bound was moved to lPrevTerm at '-', so swapping
                                     ' puts the bounds back in typed order for "between".
-                                    Dim lSwap As String = lSpilt2
-                                    lSpilt2 = lSpilt1
-                                    lSpilt1 = lSwap
-                                ElseIf eCnt <> 4 And eCnt <> 5 Then
+                                    Dim lSwap As String = lPrevTerm
+                                    lPrevTerm = lTerm
+                                    lTerm = lSwap
+                                ElseIf lJoin <> 4 And lJoin <> 5 Then
                                     lWhStr = lWhStr + "="
                                 End If
 
@@ -202,16 +202,16 @@ Partial Public Class comDB
                                         ' Numeric types always emit a number. Text that Val cannot
                                         ' read becomes 0, so no quoted text reaches a numeric
                                         ' column.
-                                        If Val(lSpilt1) = 0 Then
+                                        If Val(lTerm) = 0 Then
                                             lWhStr = lWhStr & "0"
                                         Else
-                                            lWhStr = lWhStr & Format(Val(lSpilt1), "")
+                                            lWhStr = lWhStr & Format(Val(lTerm), "")
                                         End If
                                     Case Else
-                                        If eCnt = 4 Or eCnt = 5 Then
-                                            lWhStr = lWhStr & getDefWord(10, lSpilt1)
+                                        If lJoin = 4 Or lJoin = 5 Then
+                                            lWhStr = lWhStr & getDefWord(10, lTerm)
                                         Else
-                                            lWhStr = lWhStr & "N'" & lSpilt1 & "'"
+                                            lWhStr = lWhStr & "N'" & lTerm & "'"
                                         End If
                                 End Select
 
@@ -220,50 +220,50 @@ Partial Public Class comDB
                                     lWhStr = lWhStr + " and "
                                     Select Case lType
                                         Case 0, 1
-                                            If Val(lSpilt2) = 0 Then
+                                            If Val(lPrevTerm) = 0 Then
                                                 lWhStr = lWhStr & "0"
                                             Else
-                                                lWhStr = lWhStr & Format(Val(lSpilt2), "")
+                                                lWhStr = lWhStr & Format(Val(lPrevTerm), "")
                                             End If
                                         Case Else
-                                            lWhStr = lWhStr & "N'" & lSpilt2 & "'"
+                                            lWhStr = lWhStr & "N'" & lPrevTerm & "'"
                                     End Select
                                     lRange = 0
                                 End If
 
                         End Select
                     Else
-                        lWhStr = lWhStr & " like N'" & lSpilt1 & "'"
+                        lWhStr = lWhStr & " like N'" & lTerm & "'"
                     End If
 
-                    If eCnt > 0 Then lWhStr = lWhStr + ") "
-                    lWhStr = lWhStr + lStr1
-                    mCnt = 0
-                    Select Case lCheck1
+                    If lJoin > 0 Then lWhStr = lWhStr + ") "
+                    lWhStr = lWhStr + lCloseMark
+                    lOper = 0
+                    Select Case lChar
                         Case "!"
 
                             ' '!' throws away the term it closes unless lRange is still set, so it
                             ' acts as a prefix that marks the next term as excluded. In "1-10,!5"
                             ' the empty term before '!' is dropped.
                             If lRange = 0 Then lWhStr = lStr
-                            eCnt = 1
+                            lJoin = 1
                         Case "*"
 
                             ' Like '!', a bare '*' drops the empty term it closes. '&' never drops
                             ' one, so it works between two terms.
-                            If Len(lSpilt1) = 0 Then lWhStr = lStr
-                            eCnt = 5
+                            If Len(lTerm) = 0 Then lWhStr = lStr
+                            lJoin = 5
                         Case "&"
-                            eCnt = 2
+                            lJoin = 2
                         Case Else
-                            eCnt = 0
+                            lJoin = 0
                     End Select
-                    lStr0 = ""
-                    lStr1 = ""
-                    lSpilt2 = ""
-                    lSpilt1 = ""
+                    lOpenMark = ""
+                    lCloseMark = ""
+                    lPrevTerm = ""
+                    lTerm = ""
                 Case Else
-                    lSpilt1 = lSpilt1 & Mid(lText, i, 1)
+                    lTerm = lTerm & Mid(lText, i, 1)
             End Select
         Next i
 
@@ -272,10 +272,10 @@ Partial Public Class comDB
             ' first 3 characters removes the leading one. For example, "1-10,!5" on type 0 becomes
             ' "(fld between 1 and 10) and not (fld=5)".
             lWhStr = Mid(Trim(lWhStr), 4)
-            ' lTp3 counts the ") " inserted before connectives, so the same number of "(" is
+            ' lOpenCnt counts the ") " inserted before connectives, so the same number of "(" is
             ' prepended to keep the parentheses balanced.
-            If lTp3 > 0 Then
-                For i = 1 To lTp3
+            If lOpenCnt > 0 Then
+                For i = 1 To lOpenCnt
                     lWhStr = "(" + lWhStr
                 Next i
             End If
