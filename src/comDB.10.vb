@@ -34,9 +34,9 @@ Partial Public Class comDB
         Dim I As Integer
         Dim lSqlVer As String
         Dim lSqlChar As String
-        Dim lTmpVal As String
+        Dim lFmtText As String
         Dim lSqlVerN As Integer
-        Dim lTmp As String
+        Dim lFile As String
         Dim lColName As String
 
         bcpInit()
@@ -57,11 +57,11 @@ Partial Public Class comDB
         lSqlVerN = Val(lSqlVer)
         If Len(lSqlChar) = 0 Then lSqlChar = "SQLCHAR"
 
-        lTmp = lSouFile
-        If Len(lTmp) = 0 Then lTmp = common.getRandom(6) & Trim(Mid(lTableId & " ", 1, 10))
-        gBcpFile = lTmp : Kill(lTmp & ".fmt") : Kill(lTmp & ".txt")
-        lTmpVal = Format(lSqlVer, "") & common.sRtnMark
-        lTmpVal &= Format(gBcpDs.Columns.Count, "") & common.sRtnMark
+        lFile = lSouFile
+        If Len(lFile) = 0 Then lFile = common.getRandom(6) & Trim(Mid(lTableId & " ", 1, 10))
+        gBcpFile = lFile : Kill(lFile & ".fmt") : Kill(lFile & ".txt")
+        lFmtText = Format(lSqlVer, "") & common.sRtnMark
+        lFmtText &= Format(gBcpDs.Columns.Count, "") & common.sRtnMark
 
         If Len(gBcpFldMk) = 0 Then gBcpFldMk = "[!]"
         If Len(gBcpEndMk) = 0 Then gBcpEndMk = "{!}"
@@ -72,7 +72,7 @@ Partial Public Class comDB
         gBcpFldCnt = gBcpDs.Columns.Count : ReDim gBcpMapIdx(gBcpFldCnt), gBcpType(gBcpFldCnt)
         gBcpUpdateSql = ""
         For I = 0 To gBcpDs.Columns.Count - 1 : gBcpMapIdx(I) = I
-            lTmpVal &= Format(I + 1, "") & vbTab & "SQLCHAR   " & vbTab
+            lFmtText &= Format(I + 1, "") & vbTab & "SQLCHAR   " & vbTab
             lColName = LCase(gBcpDs.Columns(I).ColumnName)
             gBcpType(I) = getDataType(gBcpDs.Columns(I).DataType)
             If InStr(lColName, "sysseq", vbTextCompare) = 0 Then
@@ -80,10 +80,10 @@ Partial Public Class comDB
             End If
             Select Case gBcpType(I)
                 Case 0 To 9, 30 '日期也寫成文字 (bcpWriteRow), 不用前置長度
-                    lTmpVal &= "0" & vbTab & "30" : gBCPLen += 5
+                    lFmtText &= "0" & vbTab & "30" : gBCPLen += 5
                 Case 10 To 19
                     If gBcpDs.Columns(I).MaxLength > 0 Then
-                        lTmpVal &= "0" & vbTab & Format(gBcpDs.Columns(I).MaxLength, "0")
+                        lFmtText &= "0" & vbTab & Format(gBcpDs.Columns(I).MaxLength, "0")
                     Else
                         If InStr(lColName, "remark", vbTextCompare) > 0 OrElse
                                 InStr(lColName, "rmk", vbTextCompare) > 0 OrElse
@@ -91,35 +91,35 @@ Partial Public Class comDB
                                 InStr(lColName, "desc", vbTextCompare) > 0 OrElse
                                 InStr(lColName, "content", vbTextCompare) > 0 OrElse
                                 InStr(lColName, "text", vbTextCompare) > 0 Then
-                            lTmpVal &= "0" & vbTab & "4000"
+                            lFmtText &= "0" & vbTab & "4000"
                         Else
-                            lTmpVal &= "0" & vbTab & "255"
+                            lFmtText &= "0" & vbTab & "255"
                         End If
                     End If
                     gBCPLen += 30
                 Case Else
                     Select Case lSqlVerN
                         Case Is < 10
-                            lTmpVal &= "0" & vbTab & "0"
+                            lFmtText &= "0" & vbTab & "0"
                         Case Else
-                            lTmpVal &= "4" & vbTab & "0"
+                            lFmtText &= "4" & vbTab & "0"
                     End Select
                     gBCPLen += 500
             End Select
 
             If I = gBcpDs.Columns.Count - 1 Then
-                lTmpVal &= vbTab & """" & Replace(Replace(gBcpEndMk, vbCr, "\r"), vbLf, "\n") & """" '格式檔中的換行寫成 \r\n
+                lFmtText &= vbTab & """" & Replace(Replace(gBcpEndMk, vbCr, "\r"), vbLf, "\n") & """" '格式檔中的換行寫成 \r\n
             Else
-                lTmpVal &= vbTab & """" & gBcpFldMk & """"
+                lFmtText &= vbTab & """" & gBcpFldMk & """"
             End If
 
-            lTmpVal &= vbTab & Format(I + 1, "") & vbTab & gBcpDs.Columns(I).ColumnName
-            If lSqlVerN >= 10 Then lTmpVal &= vbTab & """"""
+            lFmtText &= vbTab & Format(I + 1, "") & vbTab & gBcpDs.Columns(I).ColumnName
+            If lSqlVerN >= 10 Then lFmtText &= vbTab & """"""
 
-            lTmpVal &= common.sRtnMark
+            lFmtText &= common.sRtnMark
         Next
-        gBcpFmtText = lTmpVal
-        comIO.writeFileText(1, lTmp & ".fmt", lTmpVal, 0)
+        gBcpFmtText = lFmtText
+        comIO.writeFileText(1, lFile & ".fmt", lFmtText, 0)
         gBcpTableTmp = gBCPTable : gBcpTableTmpKey = 0 : gBcpUniCode = 0
         If gBCPDup > 0 Then
             gBcpTableTmp = getTmpTable(gBCPTable)
@@ -405,11 +405,11 @@ L0:
     '----------------------------------------------------------------------------------------
     Public Shared Function restoreXml(ByVal lOrgText As String) As Byte()
         Dim I As Integer
-        Dim lByte00() As Byte : Dim lLen As Integer
+        Dim lBytes() As Byte : Dim lLen As Integer
         Dim lbyteNo As Integer
         Dim lIdx As Integer
         Dim j As Integer
-        Dim lLen1 As Long
+        Dim lStartPos As Long
         Dim lInt As Integer
         Dim lChr As Byte
         Dim lFound As Boolean
@@ -434,22 +434,22 @@ L0:
 
         lIdx = Val(Mid(lOrgText, 1, 1))
         If lIdx = 0 Then  '文字為第0筆第3 - 12byte  不處理
-            lLen = Val(Mid(lOrgText, 1, 10)) : lLen1 = 11
+            lLen = Val(Mid(lOrgText, 1, 10)) : lStartPos = 11
         Else  '文字為第0筆第3,length
-            lLen = Val(Mid(lOrgText, 2, lIdx)) : lLen1 = lIdx + 2
+            lLen = Val(Mid(lOrgText, 2, lIdx)) : lStartPos = lIdx + 2
         End If
 
         lIdx = Len(lOrgText)
         If lLen = 0 Then
-            ReDim lByte00(1) : Return lByte00
+            ReDim lBytes(1) : Return lBytes
         Else
-            ReDim lByte00(lLen) : lbyteNo = 0
-            For I = lLen1 To lIdx
+            ReDim lBytes(lLen) : lbyteNo = 0
+            For I = lStartPos To lIdx
 
                 lChr = Asc(Mid(lOrgText, I, 1))
                 Select Case lChr
                     Case 48 To 57, 65 To 90, 97 To 122 ' 數字 0 --9 65-90 97-122 a-z
-                        lByte00(lbyteNo) = lChr : lbyteNo += 2
+                        lBytes(lbyteNo) = lChr : lbyteNo += 2
                     Case Else
                         lFound = False
                         For j = 0 To 9
@@ -464,7 +464,7 @@ L0:
                                     Case 97 To 122
                                         lInt -= 61
                                 End Select
-                                lByte00(lbyteNo) = lInt
+                                lBytes(lbyteNo) = lInt
                                 If j <= 4 Then
                                     Exit For
                                 Else
@@ -487,7 +487,7 @@ L0:
                                         Case 97 To 122
                                             lInt -= 61
                                     End Select
-                                    lByte00(lbyteNo) = lInt
+                                    lBytes(lbyteNo) = lInt
                                     Exit For
                                 End If
                             Next
@@ -496,7 +496,7 @@ L0:
                 End Select
 
             Next
-            Return lByte00
+            Return lBytes
         End If
     End Function
     '----------------------------------------------------------------------------------------

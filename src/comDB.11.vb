@@ -27,7 +27,7 @@ Partial Public Class comDB
         Dim rtn As String = lParm
         If lKind <= 1 Then
             Dim I, J As Integer
-            Dim K1, K2 As String
+            Dim lCh1, lCh2 As String
             ' The list is built once, and gDBWAFparm must already have at least 30 slots.
             If gDBWAFCnt = 0 Then
                 gDBWAFparm(gDBWAFCnt) = "and" : gDBWAFCnt += 1
@@ -65,28 +65,28 @@ Partial Public Class comDB
                 ' Replace compares case-sensitively (CompareMethod.Binary), so all four case mixes
                 ' are stored. For "select", se, sE, Se and SE map to s@e, s@E, S@e and S@E.
                 For I = 0 To gDBWAFCnt - 1
-                    K1 = Mid(gDBWAFparm(I), 1, 1)
-                    K2 = Mid(gDBWAFparm(I), 2, 1)
+                    lCh1 = Mid(gDBWAFparm(I), 1, 1)
+                    lCh2 = Mid(gDBWAFparm(I), 2, 1)
 
-                    K1 = LCase(K1)
-                    K2 = LCase(K2)
-                    gDBWAFFrom(I, 0) = K1 & K2
-                    gDBWAFTo(I, 0) = K1 & "@" & K2
+                    lCh1 = LCase(lCh1)
+                    lCh2 = LCase(lCh2)
+                    gDBWAFFrom(I, 0) = lCh1 & lCh2
+                    gDBWAFTo(I, 0) = lCh1 & "@" & lCh2
 
-                    K1 = LCase(K1)
-                    K2 = UCase(K2)
-                    gDBWAFFrom(I, 1) = K1 & K2
-                    gDBWAFTo(I, 1) = K1 & "@" & K2
+                    lCh1 = LCase(lCh1)
+                    lCh2 = UCase(lCh2)
+                    gDBWAFFrom(I, 1) = lCh1 & lCh2
+                    gDBWAFTo(I, 1) = lCh1 & "@" & lCh2
 
-                    K1 = UCase(K1)
-                    K2 = LCase(K2)
-                    gDBWAFFrom(I, 2) = K1 & K2
-                    gDBWAFTo(I, 2) = K1 & "@" & K2
+                    lCh1 = UCase(lCh1)
+                    lCh2 = LCase(lCh2)
+                    gDBWAFFrom(I, 2) = lCh1 & lCh2
+                    gDBWAFTo(I, 2) = lCh1 & "@" & lCh2
 
-                    K1 = UCase(K1)
-                    K2 = UCase(K2)
-                    gDBWAFFrom(I, 3) = K1 & K2
-                    gDBWAFTo(I, 3) = K1 & "@" & K2
+                    lCh1 = UCase(lCh1)
+                    lCh2 = UCase(lCh2)
+                    gDBWAFFrom(I, 3) = lCh1 & lCh2
+                    gDBWAFTo(I, 3) = lCh1 & "@" & lCh2
                 Next
             End If
             For I = 0 To gDBWAFCnt - 1
@@ -112,10 +112,10 @@ Partial Public Class comDB
     ''' text into gString1. Returns 0 when type 2 or 9 finds nothing, otherwise -1.
     ''' </summary>
     Public Shared Function alterTable(lDB As Integer, lType As Integer, lTable As String, lFldid As String, lAttr As Integer, lLength As Integer) As Integer
-        Dim K1, K2, K3 As String, I As Integer
+        Dim lSuffix, lDdl, lFillSql As String, I As Integer
         Dim RS As rtnTableCls
         Dim RSx As DataTable
-        Dim sshowmsg As Integer = DBshowMsg
+        Dim lKeepMsg As Integer = DBshowMsg
         On Error Resume Next
         Select Case lType
             Case 1, 2, 11 '---------------------------------------------------
@@ -139,85 +139,85 @@ Partial Public Class comDB
                 Select Case lType
                     Case 1, 3, 11, 13
                         '新增欄位
-                        K2 = "alter table " & lTable & " add " & lFldid
-                        K1 = " null "
-                        K3 = "update " & lTable & " set " & lFldid
+                        lDdl = "alter table " & lTable & " add " & lFldid
+                        lSuffix = " null "
+                        lFillSql = "update " & lTable & " set " & lFldid
                         Select Case lAttr
                             ' Existing rows of the new nullable column get 0 for types 1 to 7 and
                             ' a blank for 8 and 9; other types stay null.
                             Case 1 To 7
-                                K3 = K3 & "=0  where " & lFldid & " is null "
+                                lFillSql = lFillSql & "=0  where " & lFldid & " is null "
                             Case 8, 9
-                                K3 = K3 & "=' ' where " & lFldid & " is null "
+                                lFillSql = lFillSql & "=' ' where " & lFldid & " is null "
                             Case Else
-                                K3 = ""
+                                lFillSql = ""
                         End Select
                     Case 5, 15
-                        K2 = "alter table " & lTable & " alter column " & lFldid
-                        K1 = " "
+                        lDdl = "alter table " & lTable & " alter column " & lFldid
+                        lSuffix = " "
                     Case 6
-                        K2 = lFldid
-                        K1 = ","
+                        lDdl = lFldid
+                        lSuffix = ","
                     Case 7
-                        K2 = lFldid
-                        K1 = ","
+                        lDdl = lFldid
+                        lSuffix = ","
                         Select Case lAttr
                             Case 1 To 9
                                 ' The fragment is meant for a column list; attributes outside 1 to
                                 ' 9 keep the bare "," separator.
-                                K1 = " not null, "
+                                lSuffix = " not null, "
                             Case Else
                         End Select
                 End Select
                 Select Case lAttr
                     Case 1
-                        K2 = K2 & " tinyint " & K1
+                        lDdl = lDdl & " tinyint " & lSuffix
                     Case 2
-                        K2 = K2 & " smallint " & K1
+                        lDdl = lDdl & " smallint " & lSuffix
                     Case 3
-                        K2 = K2 & " int " & K1
+                        lDdl = lDdl & " int " & lSuffix
                     Case 4
-                        K2 = K2 & " money " & K1
+                        lDdl = lDdl & " money " & lSuffix
                     Case 5, 6
-                        K2 = K2 & " real " & K1
+                        lDdl = lDdl & " real " & lSuffix
                     Case 7
-                        K2 = K2 & " float " & K1
+                        lDdl = lDdl & " float " & lSuffix
                     Case 8
                         ' Below 3 uses fixed char, with 0 or less raised to 1. Length 2 gives
                         ' char(2) and 10 gives varchar(10).
                         If lLength < 3 Then
                             If lLength <= 0 Then lLength = 1
-                            K2 = K2 & " char(" & Format(lLength, "0") & ") " & K1
+                            lDdl = lDdl & " char(" & Format(lLength, "0") & ") " & lSuffix
                         Else
-                            K2 = K2 & " varchar(" & Format(lLength, "0") & ") " & K1
+                            lDdl = lDdl & " varchar(" & Format(lLength, "0") & ") " & lSuffix
                         End If
                     Case 20
-                        K2 = K2 & " image " & K1
+                        lDdl = lDdl & " image " & lSuffix
                     Case 9
                         ' A length of 0 means varchar(255).
                         If lLength = 0 Then
-                            K2 = K2 & " varchar(255) " & K1
+                            lDdl = lDdl & " varchar(255) " & lSuffix
                         Else
-                            K2 = K2 & " varchar(" & Format(lLength, "0") & ") " & K1
+                            lDdl = lDdl & " varchar(" & Format(lLength, "0") & ") " & lSuffix
                         End If
                     Case 10
-                        K2 = K2 & " text " & K1
+                        lDdl = lDdl & " text " & lSuffix
                 End Select
                 Select Case lType
                     Case 1, 11, 13, 15, 16
                         executeSqlCommit()
-                        executeSql(lDB, K2)
-                        If Len(K3) > 0 Then
+                        executeSql(lDB, lDdl)
+                        If Len(lFillSql) > 0 Then
                             If lType <> 11 Then
-                                executeSql(lDB, K3)
+                                executeSql(lDB, lFillSql)
                             End If
                         End If
                     Case 3, 5, 6, 7
-                        gString1 = K2
+                        gString1 = lDdl
                 End Select
             Case Else
         End Select
-        DBshowMsg = sshowmsg
+        DBshowMsg = lKeepMsg
         Return -1
     End Function
     ''' <summary>
@@ -279,30 +279,30 @@ Partial Public Class comDB
                     Case 1
                         executeSql(lDestDb, "truncate table " & lDestTable)
                     Case 2
-                        Dim K1 As String
-                        K1 = lSql & ""
+                        Dim lWhere As String
+                        lWhere = lSql & ""
                         ' The WHERE text runs to " order " or " group ". "select a from t where
                         ' y=1 order by a" deletes with "where y=1", so its columns must exist in
                         ' the destination. With no WHERE, every destination row is deleted.
-                        If InStr(1, K1, " where ", CompareMethod.Text) > 0 Then
-                            K1 = Mid(K1, InStr(1, K1, " where ", CompareMethod.Text))
+                        If InStr(1, lWhere, " where ", CompareMethod.Text) > 0 Then
+                            lWhere = Mid(lWhere, InStr(1, lWhere, " where ", CompareMethod.Text))
                         Else
-                            K1 = ""
+                            lWhere = ""
                         End If
-                        If InStr(1, K1, " order ", CompareMethod.Text) > 0 Then
-                            K1 = Mid(K1, 1, InStr(1, K1, " order ", CompareMethod.Text) - 1)
+                        If InStr(1, lWhere, " order ", CompareMethod.Text) > 0 Then
+                            lWhere = Mid(lWhere, 1, InStr(1, lWhere, " order ", CompareMethod.Text) - 1)
                         End If
-                        If InStr(1, K1, " group ", CompareMethod.Text) > 0 Then
-                            K1 = Mid(K1, 1, InStr(1, K1, " group ", CompareMethod.Text) - 1)
+                        If InStr(1, lWhere, " group ", CompareMethod.Text) > 0 Then
+                            lWhere = Mid(lWhere, 1, InStr(1, lWhere, " group ", CompareMethod.Text) - 1)
                         End If
-                        executeSql(lDestDb, "delete " & lDestTable & " " & K1)
+                        executeSql(lDestDb, "delete " & lDestTable & " " & lWhere)
                     Case 0
                 End Select
                 bulkSql.DestinationTableName = lDestTable
                 Try
-                    Dim tCnt As Long = Now.Ticks
+                    Dim tStart As Long = Now.Ticks
                     bulkSql.WriteToServer(rs)
-                    writeLog("bulkcopy: 錯誤 " & Format((Now.Ticks - tCnt) / tickBase, "##,##0.0") & ">" & lDestTable & " SQL:" & lSql)
+                    writeLog("bulkcopy: 錯誤 " & Format((Now.Ticks - tStart) / tickBase, "##,##0.0") & ">" & lDestTable & " SQL:" & lSql)
                 Catch ex As Exception
                     DBErrMsg = ex.Message
                     writeLog("bulkcopy error:" & ex.Message & "  > " & lDestTable & " SQL:" & lSql)
@@ -429,22 +429,22 @@ Partial Public Class comDB
                 If Now.Ticks Mod 3 > 0 Then Exit Sub
         End Select
         On Error Resume Next
-        Dim K1 As String
+        Dim lSql As String
         Dim RS As DataTable
         Dim RSx As DataRow, I As Integer, J As Integer
-        Dim sshowmsg As Integer = DBshowMsg
+        Dim lKeepMsg As Integer = DBshowMsg
         Dim wTable(5) As String, wKind(5) As Integer
-        Dim wN1 As Integer, wLoopCnt As Integer, wRows As Integer, wOK As Integer
+        Dim wMaxLoop As Integer, wLoopCnt As Integer, wRows As Integer, wDeleted As Integer
 
-        wN1 = 150
+        wMaxLoop = 150
         ' Blocks a second purge while one runs. On Error Resume Next lets the reset at the end be
         ' reached after errors.
         If SClearProcMk > 0 Then Exit Sub
         SClearProcMk = 1
         If sDate <= 0 Then sDate = Format(Now, "yyyyMMdd") - 19110000
         ' Covers stm02, stw02 and those names followed by i or t.
-        K1 = "select name from sysobjects where  name like 'st[mw]02' or name like 'st[mw]02[it]'  order by 1 "
-        If tableOpen(1, 70, K1, "sysobjects") Then
+        lSql = "select name from sysobjects where  name like 'st[mw]02' or name like 'st[mw]02[it]'  order by 1 "
+        If tableOpen(1, 70, lSql, "sysobjects") Then
             RS = tableGetSource(70)
             ReDim wTable(RS.Rows.Count + 1), wKind(RS.Rows.Count + 1)
             I = 0
@@ -466,20 +466,20 @@ Partial Public Class comDB
 
             Do
                 DBshowMsg = 1
-                K1 = "delete top (" & Format(wRows, "0") & ") from " & wTable(J) & " where fldid>1000000000 "
-                wOK = executeSqlNoMsg(1, K1)
-                DBshowMsg = sshowmsg
+                lSql = "delete top (" & Format(wRows, "0") & ") from " & wTable(J) & " where fldid>1000000000 "
+                wDeleted = executeSqlNoMsg(1, lSql)
+                DBshowMsg = lKeepMsg
                 ' A short batch means nothing is left. At most 152 batches run per table, and any
                 ' sErrStr stops the loop.
-                If wOK < wRows Then Exit Do
-                If wLoopCnt > wN1 Then Exit Do
+                If wDeleted < wRows Then Exit Do
+                If wLoopCnt > wMaxLoop Then Exit Do
                 If Len(sErrStr) > 0 Then Exit Do
                 System.Threading.Thread.Sleep(Now.Ticks Mod 500)
                 wLoopCnt += 1
             Loop
         Next
         SClearProcMk = 0
-        DBshowMsg = sshowmsg
+        DBshowMsg = lKeepMsg
         Return
     End Sub
     Public Shared Sub clearTempTable()
@@ -497,14 +497,14 @@ Partial Public Class comDB
         If DBSet(lDB).mode = 2 Then Exit Sub
         If InStr(1, DBSet(lDB).connect, "oracle", CompareMethod.Text) > 0 Then Exit Sub '---oledb
         On Error Resume Next
-        Dim K1 As String
+        Dim lSql As String
         Dim RS As DataTable
         Dim RSx As DataRow
         ' A name must start with lPre and with tmp or temppgm. The tempdb part also accepts wrk
         ' and adds "tempdb.." for the drop.
-        K1 = "Select name from sysobjects With(nolock) where type='U' and name like '" & Replace(lPre, "'", "''") & "%' and (name like 'tmp%' or name like 'temppgm%' ) "
-        If sGenTempDB > 0 Then K1 = K1 & " union Select 'tempdb..'+name from tempdb..sysobjects With(nolock) where type='U' and name like '" & Replace(lPre, "'", "''") & "%' and (name like 'tmp%' or name like 'temppgm%' or name like 'wrk%' ) "
-        If tableOpen(lDB, 70, K1, "sysobjects") Then
+        lSql = "Select name from sysobjects With(nolock) where type='U' and name like '" & Replace(lPre, "'", "''") & "%' and (name like 'tmp%' or name like 'temppgm%' ) "
+        If sGenTempDB > 0 Then lSql = lSql & " union Select 'tempdb..'+name from tempdb..sysobjects With(nolock) where type='U' and name like '" & Replace(lPre, "'", "''") & "%' and (name like 'tmp%' or name like 'temppgm%' or name like 'wrk%' ) "
+        If tableOpen(lDB, 70, lSql, "sysobjects") Then
             Dim keepmsg As Integer = sshowmsg, keepmsg2 As Integer = DBshowMsg
             DBshowMsg = 1
             sshowmsg = 1
@@ -548,30 +548,30 @@ ErrHandler:
     Public Shared Function setDBMsg(lIdx As Integer, lErr As String) As String
         ' An index past the array stores nothing and returns lErr unchanged.
         If lIdx >= DBErrMsg2.Length Then Return lErr
-        Dim K1 As String = lErr
+        Dim lMsg As String = lErr
         ' Keeps the text after the first ":", cuts before a later "System.Data." and two more
         ' characters, cuts at "於" and drops CR/LF. "SqlException: Invalid column name 'x'."
         ' becomes "Invalid column name 'x'."
         If Len(lErr) > 0 Then
-            If InStr(K1, ":", CompareMethod.Text) > 0 Then
-                K1 = Mid(K1, InStr(K1, ":", CompareMethod.Text) + 1)
+            If InStr(lMsg, ":", CompareMethod.Text) > 0 Then
+                lMsg = Mid(lMsg, InStr(lMsg, ":", CompareMethod.Text) + 1)
             End If
-            If InStr(K1, "System.Data.", CompareMethod.Text) > 2 Then
-                K1 = Mid(K1, 1, InStr(K1, "System.Data.", CompareMethod.Text) - 3)
+            If InStr(lMsg, "System.Data.", CompareMethod.Text) > 2 Then
+                lMsg = Mid(lMsg, 1, InStr(lMsg, "System.Data.", CompareMethod.Text) - 3)
             End If
-            If InStr(K1, "於", CompareMethod.Text) > 0 Then
-                K1 = Mid(K1, 1, InStr(K1, "於", CompareMethod.Text) - 1)
+            If InStr(lMsg, "於", CompareMethod.Text) > 0 Then
+                lMsg = Mid(lMsg, 1, InStr(lMsg, "於", CompareMethod.Text) - 1)
             End If
-            K1 = getReplace(K1, ChrW(13), "")
-            K1 = getReplace(K1, ChrW(10), "")
-            K1 = Trim(K1)
+            lMsg = getReplace(lMsg, ChrW(13), "")
+            lMsg = getReplace(lMsg, ChrW(10), "")
+            lMsg = Trim(lMsg)
         End If
         If lIdx > 0 Then
-            DBErrMsg2(lIdx) = K1
+            DBErrMsg2(lIdx) = lMsg
         Else
-            DBErrMsg = K1
+            DBErrMsg = lMsg
         End If
-        Return K1
+        Return lMsg
     End Function
     Public Shared Function setDBMsg(lErr As String) As String
         Return setDBMsg(DBErrIdx, lErr)

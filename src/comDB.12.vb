@@ -23,38 +23,38 @@ Partial Public Class comDB
         On Error Resume Next
         getDateToInt = 0
         Dim lDate1, lDate2 As Long
-        Dim llRr As Double = 0
+        Dim lNum As Double = 0
         lDate1 = 0
         lDate2 = 0
         Dim lDate8 As DateTime
-        Dim lsVal As Integer
+        Dim lLead As Integer
         If IsNumeric(lSouDate) Then
-            llRr = Val(lSouDate)
+            lNum = Val(lSouDate)
         Else
             If IsDate(lSouDate) Then
                 lDate8 = Convert.ToDateTime(lSouDate)
-                lsVal = Val(lSouDate)
+                lLead = Val(lSouDate)
                 If lDate8.Year > 1911 Then
                     ' Val reads only the leading digits, so "2024/03/07" gives 2024 and the year
                     ' counts from 1911 (113). If the leading number is 1000 or less, the year
                     ' counts from 1900 instead.
-                    If lsVal > 1000 Then
-                        llRr = (lDate8.Year - 1911) * 10000
+                    If lLead > 1000 Then
+                        lNum = (lDate8.Year - 1911) * 10000
                     Else
-                        llRr = (lDate8.Year - 1900) * 10000
+                        lNum = (lDate8.Year - 1900) * 10000
                     End If
                 Else
                     ' Years up to 1911 are kept as parsed, so the text is taken as already holding
                     ' an ROC year.
-                    llRr = lDate8.Year * 10000
+                    lNum = lDate8.Year * 10000
                 End If
-                llRr = llRr + lDate8.Month * 10 ^ 2 + lDate8.Day
+                lNum = lNum + lDate8.Month * 10 ^ 2 + lDate8.Day
                 Select Case lKind
                     Case 0, 1, 3
                     Case Else
                         ' Every kind except 0, 1 and 3 gets HHmmss appended, so the value lands in
                         ' one of the 12 to 14 digit ranges below.
-                        llRr = llRr * 10 ^ 6 + lDate8.Hour * 10 ^ 4 + lDate8.Minute * 10 ^ 2 + lDate8.Second
+                        lNum = lNum * 10 ^ 6 + lDate8.Hour * 10 ^ 4 + lDate8.Minute * 10 ^ 2 + lDate8.Second
                 End Select
             Else
                 ' Separators, spaces and AM/PM markers are removed so that Val can read one
@@ -67,34 +67,34 @@ Partial Public Class comDB
                 lSouDate = getReplace(lSouDate, "AM", "")
                 lSouDate = getReplace(lSouDate, "PM", "")
                 lSouDate = getReplace(lSouDate, " ", "")
-                llRr = Val(lSouDate)
+                lNum = Val(lSouDate)
             End If
         End If
         ' The ranges are tried in order and do not overlap. A value in none of them, such as
         ' 5000000, leaves both date and time at 0.
-        Select Case llRr
+        Select Case lNum
             ' An ROC yyyMMdd date up to year 128 passes through unchanged.
             Case 0 To 1281231
-                lDate1 = llRr
+                lDate1 = lNum
             ' An ROC date followed by a four-digit time: 11303071230 gives date 1130307 and time
             ' 1230.
             Case 1000000000 To 25612319999
-                lDate1 = llRr \ 10000
-                lDate2 = llRr Mod 10000
+                lDate1 = lNum \ 10000
+                lDate2 = lNum Mod 10000
             ' A Western yyyyMMdd becomes ROC yyyMMdd: 20240307 - 19110000 = 1130307.
             Case 19110000 To 25990000
-                lDate1 = llRr - 19110000
+                lDate1 = lNum - 19110000
             ' A Western yyyyMMddHHmmss: 20240307153000 gives date 1130307 and time 153000.
             Case 19110000000000 To 25990000000000
-                lDate1 = llRr \ 10 ^ 6
+                lDate1 = lNum \ 10 ^ 6
                 If lDate1 > 19110000 Then
                     lDate1 = lDate1 - 19110000
                 End If
-                lDate2 = llRr Mod 10 ^ 6
+                lDate2 = lNum Mod 10 ^ 6
             ' An ROC yyyMMddHHmmss: 1130307153000 gives date 1130307 and time 153000.
             Case 800000000000 To 2561231245959
-                lDate1 = llRr \ 10 ^ 6
-                lDate2 = llRr Mod 10 ^ 6
+                lDate1 = lNum \ 10 ^ 6
+                lDate2 = lNum Mod 10 ^ 6
         End Select
         Select Case lKind
             Case 0, 1
@@ -109,14 +109,14 @@ Partial Public Class comDB
     End Function
 
     Public Shared Function getJosin(ByVal lTable As DataTable) As String
-        Dim lOUt As New StringBuilder
+        Dim lOut As New StringBuilder
         Dim lRow As DataRow
         Dim T As Integer
         Dim lSt As String
         For Each lRow In lTable.Rows
-            lOUt.Append("{")
+            lOut.Append("{")
             For T = 0 To lTable.Columns.Count - 1
-                If T > 0 Then lOUt.Append(",")
+                If T > 0 Then lOut.Append(",")
                 If IsDBNull(lRow(T)) Then
                     lSt = ""
                 Else
@@ -127,12 +127,12 @@ Partial Public Class comDB
                 lSt = getReplace(lSt, """", "'")
                 lSt = getReplace(lSt, vbLf, "")
                 lSt = getReplace(lSt, vbCr, "")
-                lOUt.Append(Chr(34)).Append(lTable.Columns(T).ColumnName).Append(Chr(34)).Append(Chr(58)).Append(Chr(34)).Append(lSt).Append(Chr(34))
+                lOut.Append(Chr(34)).Append(lTable.Columns(T).ColumnName).Append(Chr(34)).Append(Chr(58)).Append(Chr(34)).Append(lSt).Append(Chr(34))
             Next
             ' Rows are not wrapped in an array. Each object ends with " |$" as the row separator.
-            lOUt.Append("} |$")
+            lOut.Append("} |$")
         Next
-        getJosin = lOUt.ToString
+        getJosin = lOut.ToString
     End Function
     Public Shared Function getMemory(ByVal lDB As Integer) As String
         Dim T As Integer
@@ -235,7 +235,7 @@ L0:
     Public Shared Function getJson(ByVal lKind As Integer, ByVal lTable As DataTable) As String
         ' An error skips the failing statement and output continues.
         On Error GoTo L0
-        Dim lOUt As New StringBuilder
+        Dim lOut As New StringBuilder
         getJson = ""
         '轉json三種模式
         '   1-rpt  {"index":1,"name":"某欄位名稱"},{...}
@@ -264,17 +264,17 @@ L0:
             Case 2, 12, 13
                 nL = "{"
                 nR = "}"
-                lOUt.Append("[")
+                lOut.Append("[")
         End Select
         For Each lRow In lTable.Rows
             lNo = lNo + 1
             Select Case lKind
                 Case 2, 12, 13
-                    If lNo > 1 Then lOUt.Append(",")
+                    If lNo > 1 Then lOut.Append(",")
             End Select
-            lOUt.Append(nL)
+            lOut.Append(nL)
             For T = 0 To lTable.Columns.Count - 1
-                If T > 0 Then lOUt.Append(",")
+                If T > 0 Then lOut.Append(",")
                 If IsDBNull(lRow(T)) Then
                     Select Case lType(T)
                         Case 0 To 9
@@ -319,27 +319,27 @@ L0:
                     End Select
                 End If
                 ' Column names go through changeJson kind 3 so they become bare identifiers.
-                lOUt.Append(Chr(34)).Append(changeJson(3, lTable.Columns(T).ColumnName)).Append(Chr(34)).Append(Chr(58))
+                lOut.Append(Chr(34)).Append(changeJson(3, lTable.Columns(T).ColumnName)).Append(Chr(34)).Append(Chr(58))
                 ' Types 0 to 9 are written unquoted as numbers. A null number is written as 0 so
                 ' the output stays numeric.
                 Select Case lType(T)
                     Case 0 To 9
-                        lOUt.Append(lSt)
+                        lOut.Append(lSt)
                     Case Else
-                        lOUt.Append(Chr(34)).Append(lSt).Append(Chr(34))
+                        lOut.Append(Chr(34)).Append(lSt).Append(Chr(34))
                 End Select
             Next
-            lOUt.Append(nR)
+            lOut.Append(nR)
             Select Case lKind
                 Case 2, 12, 13
-                    lOUt.AppendLine()
+                    lOut.AppendLine()
             End Select
         Next
         Select Case lKind
             Case 2, 12, 13
-                lOUt.Append("]")
+                lOut.Append("]")
         End Select
-        getJson = lOUt.ToString
+        getJson = lOut.ToString
         Exit Function
 L0:
         Resume Next

@@ -11,7 +11,7 @@ Partial Public Class comDB
         Dim n As Integer, m As Integer
         Dim lRetS As String = ""
         Dim keyW0() As String, keyC0 As Integer
-        Dim saveT As String
+        Dim keyAll As String
         Dim lFld0 As String = lFld
         lFld = "#####"
         m = Len(lText)
@@ -107,7 +107,7 @@ Partial Public Class comDB
                             lRetS &= " and not "
                     End Select
                 End If
-                If lKind > 0 Then saveT &= keyW(i)
+                If lKind > 0 Then keyAll &= keyW(i)
 
                 keyC0 = getAIWord(keyW(i), keyW0)
                 If keyC0 = 0 Then
@@ -142,22 +142,22 @@ Partial Public Class comDB
             End If
         Next
         lRetS = Replace(lRetS, "$$", "**", 1, -1, CompareMethod.Text)
-        If lKind > 0 AndAlso Len(saveT) > 0 Then
-            Dim strx As String = ""
-            Dim keyT() As String = New String(Len(saveT) + 1) {}
-            Dim keyT1() As String = New String(Len(saveT) + 1) {}
+        If lKind > 0 AndAlso Len(keyAll) > 0 Then
+            Dim keyChars As String = ""
+            Dim keyT() As String = New String(Len(keyAll) + 1) {}
+            Dim keyT1() As String = New String(Len(keyAll) + 1) {}
             Dim keyTc As Integer = 0
 
-            For i = 1 To Len(saveT)
-                If InStr(strx, Mid(saveT, i, 1), CompareMethod.Text) = 0 Then
-                    strx += Mid(saveT, i, 1)
-                    keyT(keyTc) = Mid(saveT, i, 1)
+            For i = 1 To Len(keyAll)
+                If InStr(keyChars, Mid(keyAll, i, 1), CompareMethod.Text) = 0 Then
+                    keyChars += Mid(keyAll, i, 1)
+                    keyT(keyTc) = Mid(keyAll, i, 1)
                     keyTc += 1
                 End If
             Next
 
 
-            If keyTc > 1 AndAlso tableOpen(1, 69, "select * from stl29 where kinds=5 and word1 like N'%[" & saveT & "]%'", "stl29") Then
+            If keyTc > 1 AndAlso tableOpen(1, 69, "select * from stl29 where kinds=5 and word1 like N'%[" & keyAll & "]%'", "stl29") Then
                 For Each rowk As DataRow In tableGetSource(69).Rows
                     For ix1 = 0 To keyTc - 1
                         If InStr(1, rowk("word1"), keyT(ix1), CompareMethod.Text) > 0 Then
@@ -172,7 +172,7 @@ Partial Public Class comDB
                 For j = 1 To UBound(lPart) Step 2
                     Dim lPat As String = ""
                     For ix1 = 1 To Len(lPart(j))
-                        i = InStr(strx, Mid(lPart(j), ix1, 1), CompareMethod.Text) - 1
+                        i = InStr(keyChars, Mid(lPart(j), ix1, 1), CompareMethod.Text) - 1
                         If i >= 0 AndAlso Len(keyT1(i)) > 1 Then
                             lPat &= "[" & keyT1(i) & "]"
                         Else
@@ -307,8 +307,8 @@ Partial Public Class comDB
     End Function
     Public Shared Function webQueryXml(ByVal lUrl As String, ByVal lOutFile As String) As Integer
         Dim lResultStr As String = webQuery(2, lUrl)
-        Dim w(5) As String
-        Dim anI As Integer
+        Dim lTags(5) As String
+        Dim lEndPos As Integer
         Dim p As Integer = 1
         Dim timeOutCnt As Integer
 
@@ -322,18 +322,18 @@ Partial Public Class comDB
             lResultStr = getReplace(lResultStr, "<br/>", "$cr$")
             lResultStr = getReplace(lResultStr, "<br />", "$cr$")
         End If
-        w(0) = "ul"
-        w(1) = "ol"
-        w(2) = "li"
+        lTags(0) = "ul"
+        lTags(1) = "ol"
+        lTags(2) = "li"
         For i = 0 To 2
-            lResultStr = getReplace(lResultStr, "<" & w(i) & ">", "")
-            lResultStr = getReplace(lResultStr, "</" & w(i) & ">", "$cr$")
+            lResultStr = getReplace(lResultStr, "<" & lTags(i) & ">", "")
+            lResultStr = getReplace(lResultStr, "</" & lTags(i) & ">", "$cr$")
             p = 1
-            Do While InStr(p, lResultStr, "<" & w(i) & " ", CompareMethod.Text) > 0
-                p = InStr(p, lResultStr, "<" & w(i) & " ", CompareMethod.Text)
-                anI = InStr(p + 3, lResultStr, ">", CompareMethod.Text)
-                If anI < 1 Then Exit Do
-                lResultStr = Mid(lResultStr, 1, p - 1) & Mid(lResultStr, anI + 1)
+            Do While InStr(p, lResultStr, "<" & lTags(i) & " ", CompareMethod.Text) > 0
+                p = InStr(p, lResultStr, "<" & lTags(i) & " ", CompareMethod.Text)
+                lEndPos = InStr(p + 3, lResultStr, ">", CompareMethod.Text)
+                If lEndPos < 1 Then Exit Do
+                lResultStr = Mid(lResultStr, 1, p - 1) & Mid(lResultStr, lEndPos + 1)
             Loop
         Next
         lResultStr = getReplace(lResultStr, "$cr$$cr$", "$cr$")
@@ -346,11 +346,11 @@ Partial Public Class comDB
         If InStr(lResultStr, "&") > 0 Then
             Do While InStr(p, lResultStr, "&") > 0
                 p = InStr(p, lResultStr, "&")
-                anI = InStr(p + 1, lResultStr, ";")
-                If anI > p + 5 Then
-                    Dim EE As String = Mid(lResultStr, p, p + 5)
-                    Dim B As String = getReplace(EE, "&", "$$")
-                    lResultStr = getReplace(lResultStr, EE, B)
+                lEndPos = InStr(p + 1, lResultStr, ";")
+                If lEndPos > p + 5 Then
+                    Dim lEntity As String = Mid(lResultStr, p, p + 5)
+                    Dim lMarked As String = getReplace(lEntity, "&", "$$")
+                    lResultStr = getReplace(lResultStr, lEntity, lMarked)
                 End If
                 p += 1
             Loop

@@ -102,8 +102,8 @@ Partial Public Class comDB
         Dim xTimeOut As Integer
 
         Dim xServerDateTime As Integer
-        Dim xCer1Len As Integer, xI2 As Integer
-        Dim xCer1Total As Integer
+        Dim xAllLen As Integer, xRetry As Integer
+        Dim xTextLen As Integer
         If Len(gPgmId2) = 0 Then
             gPgmId2 = getReplaceID(gPgmId)
         End If
@@ -115,18 +115,18 @@ Partial Public Class comDB
         ' contains sLogFile or one of sPassParm(0) to sPassParm(2).
         If gLoginMk = 0 And lSysid = 1 Then
             If Len(lSouParm(1)) > 0 Then
-                Dim xChk As Boolean = True
+                Dim xDrop As Boolean = True
                 If InStr(lSouParm(1), sLogFile, CompareMethod.Text) > 0 Then
-                    xChk = False
+                    xDrop = False
                 End If
-                If xChk Then
+                If xDrop Then
                     For xK As Integer = 0 To 2
                         If InStr(lSouParm(1), sPassParm(xK), CompareMethod.Text) > 0 Then
-                            xChk = False
+                            xDrop = False
                             Exit For
                         End If
                     Next
-                    If xChk Then
+                    If xDrop Then
                         Return ""
                     End If
                 End If
@@ -146,16 +146,16 @@ Partial Public Class comDB
             ' on every odd miss, plus 0.2 if the previous throttle was less than 0.6 seconds ago,
             ' so at most 0.5.
             If sOpenCnt >= gXmlMaxSession Then
-                Dim xSDouble As Single
-                xSDouble = 0.1
+                Dim xDelay As Single
+                xDelay = 0.1
                 gXmlMissHit += 1
                 If gXmlMissHit Mod 2 = 1 Then
-                    xSDouble = xSDouble + 0.2
+                    xDelay = xDelay + 0.2
                 End If
                 If gXmlPrvTick > Now.Ticks Then
-                    xSDouble = xSDouble + 0.2
+                    xDelay = xDelay + 0.2
                 End If
-                setSleep(xSDouble)
+                setSleep(xDelay)
                 ' 20 * 1000 * 300 = 6,000,000 ticks of 100 ns, which is 0.6 seconds.
                 gXmlPrvTick = Now.Ticks + 20 * 1000 * 300
             End If
@@ -210,23 +210,23 @@ Partial Public Class comDB
         ' counts text plus bytes; for parameters "ab" and "cde" and one 4-byte array, ccr2 is 5
         ' and ccr is 9. lSouByte(0) is never sent.
         For xP = 1 To lSouParm.Length - 1
-            xCer1Len += Len(lSouParm(xP))
+            xAllLen += Len(lSouParm(xP))
         Next
-        xCer1Total = xCer1Len
+        xTextLen = xAllLen
         For xC = 1 To lSouByte.Length - 1
-            xCer1Len += lSouByte(xC).Length
+            xAllLen += lSouByte(xC).Length
         Next
         xUrl = DBSet(lDb).connect & "?sys=" & Format(lSysid, "") & "&post=1"
 
         xUrl = xUrl & "&sr=" & sUserid & "&sp=" & xPgmId & "&sdb=" & Format(lDb, "") & "&tmo=" & Format(xTimeOut, "") _
-            & "&sf=" & gPgmFunid & "&ver=" & Format(sServerVer, "") & "&ccr=" & Format(xCer1Len, "") & "&ccr2=" & Format(xCer1Total, "") & "&dcr=" & Format(sServerCer, "") _
+            & "&sf=" & gPgmFunid & "&ver=" & Format(sServerVer, "") & "&ccr=" & Format(xAllLen, "") & "&ccr2=" & Format(xTextLen, "") & "&dcr=" & Format(sServerCer, "") _
         & "&tm=" & Format(xServerDateTime + 168888, "") & "&su=" & sUserOrg & "&conn=" & Format(sUnitMode, "")
 
         xBuf.Clear()
         ' The lengths must be appended before getQxeEncode, so that p0 carries them in encoded
         ' form.
-        lSouParm(0) = lSouParm(0) & gDBPCon1 & Format(xCer1Len, "")
-        lSouParm(0) = lSouParm(0) & gDBPCon2 & Format(xCer1Total, "")
+        lSouParm(0) = lSouParm(0) & gDBPCon1 & Format(xAllLen, "")
+        lSouParm(0) = lSouParm(0) & gDBPCon2 & Format(xTextLen, "")
         lSouParm(0) = getQxeEncode(21, lSouParm(0))
         xP = 0
         Do While xP <= lSouParm.Length - 1
@@ -370,12 +370,12 @@ L1:
             sErrLogFile = getRandom(7) & ".log"
         End If
         comIO.writeFileText(8, sErrLogFile, "WebQuery錯誤:" & lSouParm(1) & " :" & lSouParm(2) & "  >> " & xErr, -1)
-        ' The match is on "500" anywhere in the message. With xI2 counting 1, 2, 3, two retries
+        ' The match is on "500" anywhere in the message. With xRetry counting 1, 2, 3, two retries
         ' follow short sleeps and the third failure goes to L2, which skips the log at the end.
         If InStr(xErr, "500", CompareMethod.Text) > 0 Then
-            xI2 += 1
-            Thread.Sleep(xI2)
-            If xI2 > 2 Then
+            xRetry += 1
+            Thread.Sleep(xRetry)
+            If xRetry > 2 Then
                 GoTo L2
             Else
                 Err.Clear()
