@@ -501,17 +501,10 @@ L0:
     End Function
     '----------------------------------------------------------------------------------------
     Public Shared Function getReplaceID(ByVal lPgmid As String) As String
-        Dim lOrgStr As String
-        Dim lDestStr As String
-
-        lOrgStr = ".exe" : lDestStr = ""
-        lPgmid = common.getReplace(lPgmid, lOrgStr, lDestStr)
-        lOrgStr = ".dll" : lDestStr = ""
-        lPgmid = common.getReplace(lPgmid, lOrgStr, lDestStr)
-        lOrgStr = ".ocx" : lDestStr = ""
-        lPgmid = common.getReplace(lPgmid, lOrgStr, lDestStr)
-        lOrgStr = ".msi" : lDestStr = ""
-        lPgmid = common.getReplace(lPgmid, lOrgStr, lDestStr)
+        lPgmid = common.getReplace(lPgmid, ".exe", "")
+        lPgmid = common.getReplace(lPgmid, ".dll", "")
+        lPgmid = common.getReplace(lPgmid, ".ocx", "")
+        lPgmid = common.getReplace(lPgmid, ".msi", "")
         Return lPgmid
     End Function
 End Class

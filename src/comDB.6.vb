@@ -278,26 +278,18 @@ Partial Public Class comDB
     End Function
     Public Shared Function getDefSqlParse(lType As Integer, lPre As String, lFld As String, lText As String) As String
 
-        Dim lPos As Integer, lCPos As Integer, lItem As String
+        Dim lPos As Integer, lCPos As Integer
         Dim lText1 As String, lText2 As String
-        Dim lText3 As String, lValue As String, lSql As String
+        Dim lText3 As String, lSql As String
         ' REMOVE OR (WRITE SQL COMMAND WILL ERROR , ORACLE SQL) 2008/11/18 (START)
-        lValue = " or "
-        lItem = ","
-        lText = getReplace(lText, lValue, lItem)
-        lItem = " and "
-        lValue = " & "
-        lText = getReplace(lText, lItem, lValue)
-        lValue = " not "
-        lItem = " ! "
-        lText = getReplace(lText, lValue, lItem)
+        lText = getReplace(lText, " or ", ",")
+        lText = getReplace(lText, " and ", " & ")
+        lText = getReplace(lText, " not ", " ! ")
         lText = Replace(lText, "'", "")
         lText = Replace(lText, """", "")
         lText = Replace(lText, ";", "")
         lText = Replace(lText, "--", "@@")
-        lItem = ". "
-        lValue = ","
-        lText = getReplace(lText, lItem, lValue)
+        lText = getReplace(lText, ". ", ",")
         ' REMOVE OR (WRITE SQL COMMAND WILL ERROR , ORACLE SQL) 2008/11/18 (END)
         If InStr(lText, "&") > 0 And InStr(lText, ",") > 0 And InStr(lText, "!") = 0 And InStr(lText, "%") = 0 And
             InStr(lText, "*") = 0 And InStr(lText, "-") = 0 And lType <= 1 Then
@@ -308,12 +300,8 @@ Partial Public Class comDB
                 lText2 = Mid(lText, lPos + 1) & ","
 
                 lPos = 1
-                lValue = "("
-                lItem = ""
-                lText2 = getReplace(lText2, lValue, lItem)
-                lItem = ")"
-                lValue = ""
-                lText2 = getReplace(lText2, lItem, lValue)
+                lText2 = getReplace(lText2, "(", "")
+                lText2 = getReplace(lText2, ")", "")
 
                 Dim m, i As Integer
                 Dim lValues(10) As Integer
@@ -362,12 +350,8 @@ Partial Public Class comDB
         lSql = getDefSqlParseItem(lType, lPre, lFld, lText3)
 
         ' "#big#" is turned into two Chr(255) only after the SQL is built.
-        lValue = "#big#"
-        lItem = Chr(255) & Chr(255)
-        lSql = getReplace(lSql, lValue, lItem)
-        lItem = "@@"
-        lValue = "-"
-        lSql = getReplace(lSql, lItem, lValue)
+        lSql = getReplace(lSql, "#big#", Chr(255) & Chr(255))
+        lSql = getReplace(lSql, "@@", "-")
 
         Return lSql
     End Function

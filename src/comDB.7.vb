@@ -24,10 +24,8 @@ Partial Public Class comDB
         lTerm = ""
         lPrevTerm = ""
         Dim lRange As Integer = 0
-        Dim lTp As Integer
-        lTp = lType
 
-        Select Case lTp
+        Select Case lType
             Case 0, 1
                 ' Wildcards on a numeric field need a text comparison, so the field is cast to
                 ' text and the rest of the parse treats the value as text.

@@ -412,92 +412,37 @@ L2:
     ''' are also replaced inside longer names.
     ''' </summary>
     Public Shared Function getJspConvertSql(lOrg As String) As String
-        Dim xFr, xTo As String
-        xFr = "insert "
-        xTo = "$ins$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "update "
-        xTo = "$upd$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "delete "
-        xTo = "$del$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "drop "
-        xTo = "$drp$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "truncate "
-        xTo = "$tru$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "create "
-        xTo = "$crt$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "alter "
-        xTo = "$atr$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "dump "
-        xTo = "$dmp$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " into "
-        xTo = "$ito$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "sysobjects"
-        xTo = "$sobj$"
-        lOrg = getReplace(lOrg, xFr, xTo)
+        lOrg = getReplace(lOrg, "insert ", "$ins$")
+        lOrg = getReplace(lOrg, "update ", "$upd$")
+        lOrg = getReplace(lOrg, "delete ", "$del$")
+        lOrg = getReplace(lOrg, "drop ", "$drp$")
+        lOrg = getReplace(lOrg, "truncate ", "$tru$")
+        lOrg = getReplace(lOrg, "create ", "$crt$")
+        lOrg = getReplace(lOrg, "alter ", "$atr$")
+        lOrg = getReplace(lOrg, "dump ", "$dmp$")
+        lOrg = getReplace(lOrg, " into ", "$ito$")
+        lOrg = getReplace(lOrg, "sysobjects", "$sobj$")
 
-        xFr = "select "
-        xTo = "$sel$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " where "
-        xTo = "$whr$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " join "
-        xTo = "$jin$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " from "
-        xTo = "$frm$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " table "
-        xTo = "$tbl$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " view "
-        xTo = "$viw$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " and "
-        xTo = "$ad$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " or "
-        xTo = "$rr$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " like "
-        xTo = "$lik$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " order "
-        xTo = "$ord$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " values "
-        xTo = "$val$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = " between "
-        xTo = "$btw$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "having"
-        xTo = "$hav$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = "group"
-        xTo = "$grp$"
-        lOrg = getReplace(lOrg, xFr, xTo)
+        lOrg = getReplace(lOrg, "select ", "$sel$")
+        lOrg = getReplace(lOrg, " where ", "$whr$")
+        lOrg = getReplace(lOrg, " join ", "$jin$")
+        lOrg = getReplace(lOrg, " from ", "$frm$")
+        lOrg = getReplace(lOrg, " table ", "$tbl$")
+        lOrg = getReplace(lOrg, " view ", "$viw$")
+        lOrg = getReplace(lOrg, " and ", "$ad$")
+        lOrg = getReplace(lOrg, " or ", "$rr$")
+        lOrg = getReplace(lOrg, " like ", "$lik$")
+        lOrg = getReplace(lOrg, " order ", "$ord$")
+        lOrg = getReplace(lOrg, " values ", "$val$")
+        lOrg = getReplace(lOrg, " between ", "$btw$")
+        lOrg = getReplace(lOrg, "having", "$hav$")
+        lOrg = getReplace(lOrg, "group", "$grp$")
 
-        xFr = "<"
-        xTo = "$sml$"
-        lOrg = getReplace(lOrg, xFr, xTo)
-        xFr = ">"
-        xTo = "$big$"
-        lOrg = getReplace(lOrg, xFr, xTo)
+        lOrg = getReplace(lOrg, "<", "$sml$")
+        lOrg = getReplace(lOrg, ">", "$big$")
 
         ' In a URL query a literal + is read as a space; webQueryJsp URL-encodes the result.
-        xFr = "+"
-        xTo = "$p$"
-        lOrg = getReplace(lOrg, xFr, xTo)
+        lOrg = getReplace(lOrg, "+", "$p$")
 
         Return lOrg
     End Function
