@@ -60,7 +60,7 @@ Partial Public Class comDB
         lFile = lSouFile
         If Len(lFile) = 0 Then lFile = common.getRandom(6) & Trim(Mid(lTableId & " ", 1, 10))
         gBcpFile = lFile : Kill(lFile & ".fmt") : Kill(lFile & ".txt")
-        lFmtText = Format(lSqlVer, "") & common.sRtnMark
+        lFmtText = lSqlVer & common.sRtnMark
         lFmtText &= Format(gBcpDs.Columns.Count, "") & common.sRtnMark
 
         If Len(gBcpFldMk) = 0 Then gBcpFldMk = "[!]"

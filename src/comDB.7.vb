@@ -518,7 +518,7 @@ Partial Public Class comDB
         Select Case lType
             Case 11
                 If lLen < Len(lRptId) Then
-                    lStr = Format(lRptId, "")
+                    lStr = lRptId
                     ' The last lLen characters of the code become 0s and 9s. "123456" with lLen 2
                     ' gives " between 123400 And 123499 ".
                     Return " between " + Mid(lStr, 1, Len(lRptId) - lLen) + Mid("000000000000", 1, lLen) + " And " + Mid(lStr, 1, Len(lRptId) - lLen) + Mid("999999999999", 1, lLen) + " "

@@ -395,7 +395,7 @@ WeberrHand:
         Return -1
 WeberrHand:
         If Len(sErrStr) = 0 Then sErrStr = Err.Description
-        writeLog("webQuery 錯誤:" & Err.Description & "  >" & Format(lUrl) & ":" & lOutFile)
+        writeLog("webQuery 錯誤:" & Err.Description & "  >" & lUrl & ":" & lOutFile)
         Return 0
     End Function
     Public Shared Function webQueryData(ByVal lUrl As String, ByVal lOutFile As String) As Integer
