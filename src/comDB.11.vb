@@ -562,8 +562,8 @@ ErrHandler:
             If InStr(lMsg, "於", CompareMethod.Text) > 0 Then
                 lMsg = Mid(lMsg, 1, InStr(lMsg, "於", CompareMethod.Text) - 1)
             End If
-            lMsg = getReplace(lMsg, ChrW(13), "")
-            lMsg = getReplace(lMsg, ChrW(10), "")
+            lMsg = getReplace(lMsg, vbCr, "")
+            lMsg = getReplace(lMsg, vbLf, "")
             lMsg = Trim(lMsg)
         End If
         If lIdx > 0 Then

@@ -477,7 +477,7 @@ L0:
                 lSql = getReplace(lSql, "    and", " and")
                 lSql = getReplace(lSql, "  and", " and")
             Loop
-            lSql = getReplace(lSql, Chr(9), " ")
+            lSql = getReplace(lSql, vbTab, " ")
             lSql = getReplace(lSql, vbCrLf & "and", vbCrLf & " and") '20210315
             lSql = getReplace(lSql, vbLf & "and", vbLf & " and")
             lSql = getReplace(lSql, vbCrLf & "on ", vbCrLf & " on ") '20220106
