@@ -22,10 +22,10 @@ Partial Public Class comDB
         ' A failing step is skipped, and the result starts at 0, so unreadable input returns 0.
         On Error Resume Next
         getDateToInt = 0
-        Dim lDate1, lDate2 As Long
+        Dim lDate, lTime As Long
         Dim lNum As Double = 0
-        lDate1 = 0
-        lDate2 = 0
+        lDate = 0
+        lTime = 0
         Dim lDate8 As DateTime
         Dim lLead As Integer
         If IsNumeric(lSouDate) Then
@@ -75,36 +75,36 @@ Partial Public Class comDB
         Select Case lNum
             ' An ROC yyyMMdd date up to year 128 passes through unchanged.
             Case 0 To 1281231
-                lDate1 = lNum
+                lDate = lNum
             ' An ROC date followed by a four-digit time: 11303071230 gives date 1130307 and time
             ' 1230.
             Case 1000000000 To 25612319999
-                lDate1 = lNum \ 10000
-                lDate2 = lNum Mod 10000
+                lDate = lNum \ 10000
+                lTime = lNum Mod 10000
             ' A Western yyyyMMdd becomes ROC yyyMMdd: 20240307 - 19110000 = 1130307.
             Case 19110000 To 25990000
-                lDate1 = lNum - 19110000
+                lDate = lNum - 19110000
             ' A Western yyyyMMddHHmmss: 20240307153000 gives date 1130307 and time 153000.
             Case 19110000000000 To 25990000000000
-                lDate1 = lNum \ 10 ^ 6
-                If lDate1 > 19110000 Then
-                    lDate1 = lDate1 - 19110000
+                lDate = lNum \ 10 ^ 6
+                If lDate > 19110000 Then
+                    lDate = lDate - 19110000
                 End If
-                lDate2 = lNum Mod 10 ^ 6
+                lTime = lNum Mod 10 ^ 6
             ' An ROC yyyMMddHHmmss: 1130307153000 gives date 1130307 and time 153000.
             Case 800000000000 To 2561231245959
-                lDate1 = lNum \ 10 ^ 6
-                lDate2 = lNum Mod 10 ^ 6
+                lDate = lNum \ 10 ^ 6
+                lTime = lNum Mod 10 ^ 6
         End Select
         Select Case lKind
             Case 0, 1
-                getDateToInt = lDate1
+                getDateToInt = lDate
             Case 2
-                getDateToInt = lDate2
+                getDateToInt = lTime
             Case 3
-                getDateToInt = lDate1 + 19110000
+                getDateToInt = lDate + 19110000
             Case Else
-                getDateToInt = lDate1 * 10 ^ 6 + lDate2
+                getDateToInt = lDate * 10 ^ 6 + lTime
         End Select
     End Function
 

@@ -10,7 +10,7 @@ Partial Public Class comDB
         Dim i As Integer, j As Integer
         Dim n As Integer, m As Integer
         Dim lRetS As String = ""
-        Dim keyW0() As String, keyC0 As Integer
+        Dim keyAlt() As String, keyAltCnt As Integer
         Dim keyAll As String
         Dim lFld0 As String = lFld
         lFld = "#####"
@@ -109,8 +109,8 @@ Partial Public Class comDB
                 End If
                 If lKind > 0 Then keyAll &= keyW(i)
 
-                keyC0 = getAIWord(keyW(i), keyW0)
-                If keyC0 = 0 Then
+                keyAltCnt = getAIWord(keyW(i), keyAlt)
+                If keyAltCnt = 0 Then
                     lRetS &= " ( " & lFld & " like "
                     If DBSet(1).mode = 0 Then
                         lRetS &= "'*" & Trim(keyW(i)) & "*'"
@@ -126,15 +126,15 @@ Partial Public Class comDB
                     Else
                         lRetS &= "N'%" & Trim(keyW(i)) & "%'"
                     End If
-                    For j = 1 To keyC0
-                        If Not keyActive.Contains(keyW0(j)) Then
+                    For j = 1 To keyAltCnt
+                        If Not keyActive.Contains(keyAlt(j)) Then
                             lRetS &= " or " & lFld & " like "
                             If DBSet(1).mode = 0 Then
-                                lRetS &= "'*" & Trim(keyW0(j)) & "*'"
+                                lRetS &= "'*" & Trim(keyAlt(j)) & "*'"
                             Else
-                                lRetS &= "N'%" & Trim(keyW0(j)) & "%'"
+                                lRetS &= "N'%" & Trim(keyAlt(j)) & "%'"
                             End If
-                            keyActive.Add(keyW0(j), keyW0(j))
+                            keyActive.Add(keyAlt(j), keyAlt(j))
                         End If
                     Next
                     lRetS &= ") "
