@@ -17,7 +17,7 @@ create table stl12 (msgkind int not null default 0, grpid int not null default 0
   senduser nvarchar(50) not null default '', rmk1 nvarchar(500) not null default '',
   vlddt int not null default 0, vldtime int not null default 0);
 
--- report jobs (comDB.12 genODSFile)
+-- report jobs (comDB.Json genODSFile)
 create table stl13 (kinds int not null default 0, types int not null default 0, rptid bigint not null default 0,
   cycle int not null default 0, ymf int not null default 0, ymt int not null default 0,
   outmode int not null default 0, trsdate int not null default 0, trstime int not null default 0,
@@ -40,7 +40,7 @@ create table stl26 (seq1 bigint not null default 0, procmk int not null default 
   transdate int not null default 0, transtime int not null default 0,
   primary key (seq1));
 
--- word-pair counts (comDB.7)
+-- word-pair counts (comDB.SqlFilter)
 create table stl29 (kinds int not null default 0, word1 nvarchar(100) not null default '',
   word2 nvarchar(100) not null default '', cnt int not null default 0,
   primary key (kinds, word1, word2));
