@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Net
 Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
-Imports O = Microsoft.VisualBasic.FileIO
+Imports FileIO = Microsoft.VisualBasic.FileIO
 
 ''' <summary>
 ''' Shared state: read and write streams are held in slots chosen by the caller's index.
@@ -126,9 +126,9 @@ Public Class comIO
                 Dim big5Sw As New StreamWriter(lFile, True, big5Encoding)
                 ' Characters that Big5 cannot hold are replaced by the encoding's fallback before
                 ' writing.
-                Dim utf8Bytes As Byte() = Encoding.Convert(Encoding.Unicode, big5Encoding, Encoding.Unicode.GetBytes(lText))
+                Dim big5Bytes As Byte() = Encoding.Convert(Encoding.Unicode, big5Encoding, Encoding.Unicode.GetBytes(lText))
 
-                big5Sw.Write(big5Encoding.GetString(utf8Bytes))
+                big5Sw.Write(big5Encoding.GetString(big5Bytes))
                 big5Sw.Flush()
                 big5Sw.Close()
             End If
@@ -219,7 +219,7 @@ Public Class comIO
         End If
         Dim lTimes As Integer = 0
 
-REDIM_1:
+RETRY_OPEN:
         Try
             If lKind <= 1 Then
                 gReadStream(lIdx) = My.Computer.FileSystem.OpenTextFileReader(lFile)
@@ -238,7 +238,7 @@ REDIM_1:
                 readFileOpen = 0
                 Exit Function
             End If
-            GoTo REDIM_1
+            GoTo RETRY_OPEN
         End Try
     End Function
     ' ============================================================================================================
@@ -359,7 +359,7 @@ REDIM_1:
         Dim lRtn As String = ""
         Dim lText As New System.Text.StringBuilder
         Dim lTab As String
-        Dim lTem As String
+        Dim lKeyText As String
 
         If Len(gDupPreFile) = 0 Then
             ' The prefix is built once per process and holds the two-digit month, so each month
@@ -398,10 +398,10 @@ REDIM_1:
             lText.Append(comDB.DBSet(1).DBNM)
             lText.Append(comDB.DBSet(1).connect)
         End If
-        lTem = lText.ToString & lSql ' 原來檔案
+        lKeyText = lText.ToString & lSql ' 原來檔案
         lText.Clear()
 
-        lTab = common.getEncryptShaPlus(lTem)
+        lTab = common.getEncryptShaPlus(lKeyText)
         lRtn = gDupPreFile & lTab
 
         ' The name is cut to 230 characters so that, with ".dat" added, the full path stays under
@@ -483,7 +483,7 @@ L_END:
             lFtpUrl &= "/"
         End If
         Try
-            Dim lResFtp As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & lUploadFile)
+            Dim lFtpReq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & lUploadFile)
 
             ' lFptSSL: a nonzero ones digit turns on FTPS, and a tens digit (10 or more) turns on
             ' active mode. For example, 1 is FTPS passive, 10 is plain active, and 11 is FTPS
@@ -495,16 +495,16 @@ L_END:
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) errors = SslPolicyErrors.None
             End If
 
-            lResFtp.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
-            lResFtp.Method = WebRequestMethods.Ftp.UploadFile '設定FTP為上傳模式
-            lResFtp.UsePassive = True '被動模式(此模式會使用隨機的通訊埠，而非21Port，如非必要，請盡量使用被動模式)
-            If lFptSSL >= 10 Then lResFtp.UsePassive = False
-            If lFptSSL Mod 10 > 0 Then lResFtp.EnableSsl = True
+            lFtpReq.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
+            lFtpReq.Method = WebRequestMethods.Ftp.UploadFile '設定FTP為上傳模式
+            lFtpReq.UsePassive = True '被動模式(此模式會使用隨機的通訊埠，而非21Port，如非必要，請盡量使用被動模式)
+            If lFptSSL >= 10 Then lFtpReq.UsePassive = False
+            If lFptSSL Mod 10 > 0 Then lFtpReq.EnableSsl = True
 
-            lResFtp.Timeout = 360000 '設定上傳的TimeOut為6分鐘
-            Dim lOpenFile As Byte() = System.IO.File.ReadAllBytes(lFptFile)
-            Dim lStmResFtp As IO.Stream = lResFtp.GetRequestStream '取得資料流
-            lStmResFtp.Write(lOpenFile, 0, lOpenFile.Length) '開始上傳檔案
+            lFtpReq.Timeout = 360000 '設定上傳的TimeOut為6分鐘
+            Dim lFileBytes As Byte() = System.IO.File.ReadAllBytes(lFptFile)
+            Dim lStmResFtp As IO.Stream = lFtpReq.GetRequestStream '取得資料流
+            lStmResFtp.Write(lFileBytes, 0, lFileBytes.Length) '開始上傳檔案
             lStmResFtp.Close()
             lStmResFtp.Dispose()
             Return -1
@@ -541,25 +541,25 @@ L_END:
         If Len(lFile) = 0 Then lFile = common.getRandom(1)
         Try
             ' 建立一個FtpWebRequest物件(會指定使用者要求的檔案是什麼?!)
-            Dim lResFtp As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & lFptFile)
+            Dim lFtpReq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & lFptFile)
 
             '設定使用者密碼(此為FTP上的密碼，並非個人電腦或是虛擬主機後台密碼)
-            lResFtp.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
+            lFtpReq.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
 
             If lFptSSL Mod 10 > 0 Then
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) errors = SslPolicyErrors.None
             End If
 
             ' 認證使用者帳號密碼
-            lResFtp.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
+            lFtpReq.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
 
             ' 設定 FTP要求方法為下載檔案
-            lResFtp.Method = WebRequestMethods.Ftp.DownloadFile '定FTP為下載模式
-            If lFptSSL >= 10 Then lResFtp.UsePassive = False
-            If lFptSSL Mod 10 > 0 Then lResFtp.EnableSsl = True
+            lFtpReq.Method = WebRequestMethods.Ftp.DownloadFile '定FTP為下載模式
+            If lFptSSL >= 10 Then lFtpReq.UsePassive = False
+            If lFptSSL Mod 10 > 0 Then lFtpReq.EnableSsl = True
 
             ' 用 FtpWebResponse 來取得 FTP 回應
-            Dim lFtpResp As System.Net.FtpWebResponse = lResFtp.GetResponse
+            Dim lFtpResp As System.Net.FtpWebResponse = lFtpReq.GetResponse
 
             ' 用 Stream 來接收 FTP 伺服器傳過來的檔案資料內容
             Dim lResStream As System.IO.Stream = lFtpResp.GetResponseStream()
@@ -610,15 +610,15 @@ L_END:
             ' 取得下回應
             Dim lResFtpResp As FtpWebResponse = lFtp.GetResponse()
 
-            Dim lResStreamReader$ = New System.IO.StreamReader(lResFtpResp.GetResponseStream()).ReadToEnd()
+            Dim lListing$ = New System.IO.StreamReader(lResFtpResp.GetResponseStream()).ReadToEnd()
             lResFtpResp.Close()
 
             ' Line ends are folded to CR before the split. For example, "a" CRLF "b" CRLF becomes
             ' "a","b","".
-            lResStreamReader = common.getReplace(lResStreamReader, vbCrLf, vbCr)
-            lResStreamReader = common.getReplace(lResStreamReader, vbLf, vbCr)
+            lListing = common.getReplace(lListing, vbCrLf, vbCr)
+            lListing = common.getReplace(lListing, vbLf, vbCr)
 
-            ldown = lResStreamReader.Split(CChar(vbCr))
+            ldown = lListing.Split(CChar(vbCr))
 
         Catch ex As Exception
             '顯示錯誤訊息
@@ -635,16 +635,16 @@ L_END:
             ElseIf Len(ldown(kk)) > 0 Then
                 Try
                     ' A bare name from the listing is fetched from the listed directory lDir.
-                    Dim lResFtp As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & If(Len(lDir) > 0 AndAlso InStr(ldown(kk), "/") = 0, lDir.TrimEnd("/"c) & "/", "") & ldown(kk))
+                    Dim lFtpReq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(lFtpUrl & If(Len(lDir) > 0 AndAlso InStr(ldown(kk), "/") = 0, lDir.TrimEnd("/"c) & "/", "") & ldown(kk))
 
                     ' 認證使用者帳號密碼
-                    lResFtp.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
+                    lFtpReq.Credentials = New NetworkCredential(lFtpUid, lFtpPwd)
 
                     ' 設定 FTP要求方法為下載檔案
-                    lResFtp.Method = WebRequestMethods.Ftp.DownloadFile
+                    lFtpReq.Method = WebRequestMethods.Ftp.DownloadFile
 
                     ' 用 FtpWebResponse 來取得 FTP 回應
-                    Dim lFtpResp As System.Net.FtpWebResponse = lResFtp.GetResponse
+                    Dim lFtpResp As System.Net.FtpWebResponse = lFtpReq.GetResponse
 
                     ' 用 Stream 來接收 FTP 伺服器傳過來的檔案資料內容
                     Dim lResStream As System.IO.Stream = lFtpResp.GetResponseStream()
@@ -703,7 +703,7 @@ L_END:
         Dim lBin As Byte()()
 
         Dim lSendLen As Integer '送出長度
-        Dim lBufLen As Integer
+        Dim lOffset As Integer
         Dim lLen As Integer = comDB.sXmlBuf
 
         Dim lFileSize As Integer
@@ -722,13 +722,13 @@ L_END:
             Dim lFilVal As String
             ' For an empty file lLen is 0 and the loop does not run, so nothing is sent and -1 is
             ' returned.
-            For lBufLen = 0 To lFileSize - 1 Step lLen
+            For lOffset = 0 To lFileSize - 1 Step lLen
                 lSendLen = lLen
                 'bin 欄位, 是檔案
                 lBin(1) = lReader.ReadBytes(lSendLen)
                 ' The first chunk goes as request 80 and later chunks as 81, so the receiver can
                 ' tell a new file from a continuation.
-                If lBufLen = 0 Then
+                If lOffset = 0 Then
                     lFilVal = comDB.webQuery(lDB, 80, lParams, lBin)
                 Else
                     lFilVal = comDB.webQuery(lDB, 81, lParams, lBin)
@@ -755,50 +755,50 @@ L_END:
         ByVal lPos As Integer, ByVal lLen As Integer) As String
         '   取出字串
         Dim lPosit As Integer
-        Dim lShort As Integer
+        Dim lWidth As Integer
         Dim lChr As Integer
         '   取出字串
-        Dim lS As String
+        Dim lPart As String
 
         If lLen = 0 OrElse Len(lSou) = 0 Then
             Return ""
         End If
-        lShort = 0
+        lWidth = 0
         For lPosit = 1 To Len(lSou)
             lChr = Asc(Mid(lSou, lPosit, 1))
             Select Case lChr
                 Case 0 To 255
-                    lShort += 1
+                    lWidth += 1
                 Case Else
-                    lShort += 2
+                    lWidth += 2
             End Select
             ' The start is the character where the running width first reaches lPos, so a
             ' double-width character that straddles lPos is kept whole. For example, "AB中文" with
             ' lPos 3 and lLen 2 starts at "中" and takes "中文".
-            If lShort >= lPos Then
-                lS = Mid(lSou, lPosit, lLen)
+            If lWidth >= lPos Then
+                lPart = Mid(lSou, lPosit, lLen)
                 Exit For
             End If
         Next
-        lShort = 0
-        For lPosit = 1 To Len(lS)
-            lChr = Asc(Mid(lS, lPosit, 1))
+        lWidth = 0
+        For lPosit = 1 To Len(lPart)
+            lChr = Asc(Mid(lPart, lPosit, 1))
             Select Case lChr
                 Case 0 To 255
-                    lShort += 1
+                    lWidth += 1
                 Case Else
-                    lShort += 2
+                    lWidth += 2
             End Select
             ' The result is cut after the character that brings the width to lLen. In the example,
             ' "中" already has width 2, so the result is "中".
-            If lShort >= lLen Then
-                lS = Mid(lS, 1, lPosit)
+            If lWidth >= lLen Then
+                lPart = Mid(lPart, 1, lPosit)
                 Exit For
             End If
         Next
 
         ' When lPos is past the total width, no start is found and Nothing is returned.
-        Return lS
+        Return lPart
     End Function
     Public Shared Sub fileCopy2(ByRef lSouFile As String, ByRef lDestFile As String)
         '   複製檔案   VB function
@@ -809,7 +809,7 @@ L_END:
         ' The destination is removed first, clearing read-only, so the copy can overwrite it.
         ' Errors are skipped.
         killFile(lDestFile)
-        O.FileSystem.CopyFile(lSouFile, lDestFile, True)
+        FileIO.FileSystem.CopyFile(lSouFile, lDestFile, True)
         Exit Sub
 L_Error:
         Resume Next
