@@ -34,13 +34,13 @@ Public Class comMail
             strSql = "select userid,username,email from std10 where userid like 'sys%' "
             Dim sysTable As comDB.rtnTableCls
             sysTable = comDB.tableOpenTable(1, strSql, "")
-            Dim tweb As DataRow
+            Dim sysRow As DataRow
             Dim strVal As String
-            For Each tweb In sysTable.table.Rows
-                strVal = Trim(tweb("userid"))
+            For Each sysRow In sysTable.table.Rows
+                strVal = Trim(sysRow("userid"))
                 If strVal = "sys0" Then
-                    sSmtpMail = Trim(tweb("email"))
-                    sSmtpName = Trim(tweb("username"))
+                    sSmtpMail = Trim(sysRow("email"))
+                    sSmtpName = Trim(sysRow("username"))
                     ' The sys0 email field may hold "address|host:port". For example,
                     ' "a@x|smtp.x:465" gives sender a@x, host smtp.x and port 465.
                     If InStr(sSmtpMail, "|") > 0 Then
@@ -52,14 +52,14 @@ Public Class comMail
                         End If
                     End If
                 ElseIf strVal = "sys1" Then
-                    sysMail = Trim(tweb("email"))
-                    sysMailNm = Trim(tweb("username"))
+                    sysMail = Trim(sysRow("email"))
+                    sysMailNm = Trim(sysRow("username"))
                 ElseIf strVal = "sys2" Then
-                    sysMail2 = Trim(tweb("email"))
-                    sysMailNm2 = Trim(tweb("username"))
+                    sysMail2 = Trim(sysRow("email"))
+                    sysMailNm2 = Trim(sysRow("username"))
                 ElseIf strVal = "sys3" Then
-                    sysMail3 = Trim(tweb("email"))
-                    sysMailNm3 = Trim(tweb("username"))
+                    sysMail3 = Trim(sysRow("email"))
+                    sysMailNm3 = Trim(sysRow("username"))
                 End If
             Next
             ' Fallbacks: sys1 defaults to the SMTP sender, and sys2 and sys3 default to sys1.
@@ -225,24 +225,24 @@ Public Class comMail
     ''' </summary>
     Public Shared Function getMailIP(ByRef lMail As String) As String
         Dim rtnIP, strVal, strKey As String
-        Dim cnt As String
+        Dim entry As String
         getMailIP = ""
         strKey = ""
         ' The added "; " ensures the last entry also ends in a separator.
         strVal = lMail + "; "
         Do
-            cnt = Trim(Mid(strVal, 1, InStr(strVal, ";") - 1))
+            entry = Trim(Mid(strVal, 1, InStr(strVal, ";") - 1))
             strVal = Trim(Mid(strVal, InStr(strVal, ";") + 1))
-            If InStr(cnt, "(") > 0 Then
-                rtnIP = Mid(cnt, InStr(cnt, "(") + 1)
+            If InStr(entry, "(") > 0 Then
+                rtnIP = Mid(entry, InStr(entry, "(") + 1)
                 rtnIP = Trim(getReplace(rtnIP, ")", ""))
-                cnt = Trim(Mid(cnt, 1, InStr(cnt, "(") - 1))
+                entry = Trim(Mid(entry, 1, InStr(entry, "(") - 1))
             Else
-                rtnIP = cnt
+                rtnIP = entry
             End If
-            If Len(cnt) > 0 Then
+            If Len(entry) > 0 Then
                 getMailIP = getMailIP + rtnIP + ";"
-                strKey = strKey + cnt + ";"
+                strKey = strKey + entry + ";"
             End If
         Loop While Len(Trim(strVal)) > 0
         lMail = strKey
@@ -447,8 +447,8 @@ Public Class comMail
         Dim vDvs As DataTable
         Dim vDvsrow As DataRow
         Dim strSql As String
-        Dim tid, fid As String
-        Dim temp As String '是否有手動寄信用的email
+        Dim tid, recName As String
+        Dim recMail As String '是否有手動寄信用的email
         Dim fichiname As String
         Dim fEmail As String
         tid = lRecId
@@ -458,36 +458,36 @@ Public Class comMail
         strSql = "select chiname,ipmail,1 srt from stc01 where orgid='" + Replace(tid, "'", "''") + "' "
         strSql = strSql + " union select username,email,2 srt from std10 where userid='" + Replace(tid, "'", "''") + "' "
         strSql = strSql + " order by srt"
-        fid = lRecId
-        temp = lRecId
+        recName = lRecId
+        recMail = lRecId
         If comDB.tableOpen(1, 79, strSql, "") Then
             vDvs = comDB.tableGetSource(79)
             For Each vDvsrow In vDvs.Rows
-                fid = Trim(vDvsrow("chiname"))
+                recName = Trim(vDvsrow("chiname"))
                 If InStr(vDvsrow("ipmail"), "@") > 0 Then
-                    temp = Trim(vDvsrow("ipmail"))
+                    recMail = Trim(vDvsrow("ipmail"))
                     Exit For
                 End If
             Next
             ' A "|" list of addresses: lSrl 0 sends to all of them. Otherwise the lSrl-th entry
             ' (1-based) is used, or the first entry if that one is empty. "a@x|b@y" with lSrl 2
             ' gives b@y.
-            If InStr(temp, "|") > 0 Then
+            If InStr(recMail, "|") > 0 Then
                 If lSrl = 0 Then
-                    temp = Replace(temp, "|", ";")
+                    recMail = Replace(recMail, "|", ";")
                 Else
                     Dim sMail() As String
-                    sMail = Split(temp, "|")
+                    sMail = Split(recMail, "|")
                     If lSrl <= sMail.Length Then
-                        temp = sMail(lSrl - 1)
+                        recMail = sMail(lSrl - 1)
                     End If
-                    If Len(temp) = 0 Then
-                        temp = sMail(0)
+                    If Len(recMail) = 0 Then
+                        recMail = sMail(0)
                     End If
                 End If
             End If
         End If
-        insertMail = insertMail(lSrl, "", "", temp, fid, lSubject, lContent, lFile, lImpMark)
+        insertMail = insertMail(lSrl, "", "", recMail, recName, lSubject, lContent, lFile, lImpMark)
 
     End Function
 
@@ -523,7 +523,7 @@ Public Class comMail
     ''' </summary>
     Public Shared Function insertMail(ByVal lSrl As Integer, ByVal lSendMail As String, ByVal lSendNm As String,
                                       ByVal lRecMail As String, ByVal lRecNm As String,
-                                      ByVal lSubject As String, ByVal lContent As String, ByVal lFile As String, ByVal limpMark As Integer) As Integer
+                                      ByVal lSubject As String, ByVal lContent As String, ByVal lFile As String, ByVal lImpMark As Integer) As Integer
         Dim Email As String
         Dim fileCnt As Integer
         Dim afile() As String
@@ -584,14 +584,14 @@ Public Class comMail
         If mailCnt > 10000 Then
             mailCnt = 0
         End If
-        Dim msGetMail, msRecMail, str As String
-        str = curExecSql
+        Dim msSendMail, msRecMail, savedSql As String
+        savedSql = curExecSql
         If Len(lSendNm) = 0 And Len(lSendMail) = 0 Then
             lSendMail = sSmtpMail
             lSendNm = sSmtpName
         End If
         msRecMail = getIpAddress(lSrl, lRecMail)
-        msGetMail = getIpAddress(lSrl, lSendMail)
+        msSendMail = getIpAddress(lSrl, lSendMail)
 
         ' Server time plus the sequence number form the key shared by the mail row and its
         ' attachment rows.
@@ -599,7 +599,7 @@ Public Class comMail
         Dim dbseq As Integer = mailCnt
         ReDim afile(5)
         mailRow1 = mailTable1.NewRow()
-        If Len(msGetMail) = 0 Then msGetMail = getIpAddress(lSrl, sUserMail)
+        If Len(msSendMail) = 0 Then msSendMail = getIpAddress(lSrl, sUserMail)
         If Len(lSendNm) = 0 Then lSendNm = sUserName
         If Len(lRecMail) > 0 And Len(lRecNm) = 0 Then lRecNm = lRecMail
         logMsg = logMsg + "b0"
@@ -618,22 +618,22 @@ Public Class comMail
         '20140430 ADD 防止與參數相同
         mailRow1("sendtime") = dbtime
         mailRow1("sendseq") = dbseq
-        mailRow1("impmark") = limpMark
+        mailRow1("impmark") = lImpMark
         logMsg = logMsg + "b"
         mailRow1("sendid") = sUserid
         ' Parentheses left from "name(address)" input are removed, and only the first sender
         ' address is kept.
-        msGetMail = Replace(msGetMail, "(", "")
-        msGetMail = Replace(msGetMail, ")", "")
+        msSendMail = Replace(msSendMail, "(", "")
+        msSendMail = Replace(msSendMail, ")", "")
         msRecMail = Replace(msRecMail, "(", "")
         msRecMail = Replace(msRecMail, ")", "")
         logMsg = logMsg + "b1"
-        If InStr(msGetMail, ";") > 0 Then
-            msGetMail = Trim(Mid(msGetMail, 1, InStr(msGetMail, ";") - 1))
+        If InStr(msSendMail, ";") > 0 Then
+            msSendMail = Trim(Mid(msSendMail, 1, InStr(msSendMail, ";") - 1))
         End If
         ' Trim(x + " ") turns Nothing into an empty string before the value is cut to the column
         ' limit. Addresses and names are cut to 250 characters, subject and text to 2000.
-        mailRow1("sendmail") = Mid(Trim(msGetMail + " "), 1, 250)
+        mailRow1("sendmail") = Mid(Trim(msSendMail + " "), 1, 250)
         mailRow1("sendnm") = Mid(Trim(lSendNm + " "), 1, 250)
         mailRow1("recmail") = Mid(Trim(msRecMail + " "), 1, 250)
         mailRow1("recnm") = Mid(Trim(lRecNm + " "), 1, 250)
@@ -710,10 +710,10 @@ Public Class comMail
             Case 3
                 sendMail()
             Case Else
-                sendMail(msGetMail, sUserName, msRecMail, lRecNm, Trim(lSubject), Trim(lContent), fileCnt, afile)
+                sendMail(msSendMail, sUserName, msRecMail, lRecNm, Trim(lSubject), Trim(lContent), fileCnt, afile)
         End Select
         ' Restores the last executed SQL text, which the database calls above may overwrite.
-        curExecSql = str
+        curExecSql = savedSql
         insertMail = -1
         Exit Function
 SQLError:
