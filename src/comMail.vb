@@ -104,8 +104,6 @@ Public Class comMail
         Return sendMail(0)
     End Function
     Public Shared Function sendMail(lKind As Integer) As Integer
-        Dim myMail As New SmtpClient
-
         ' In mode 3 with kind 0 the queue is flushed by a remote call carrying this computer's
         ' name. Nothing is sent locally.
         If lKind = 0 Then
@@ -121,11 +119,8 @@ Public Class comMail
                     End If
             End Select
         End If
-        Dim myMail1 As MailMessage
-        Dim sendMsg As String
         Dim tmail As DataRow
         Dim tfile As DataRow
-        Dim iStr As String
         Dim strSql As String
         Dim sendTable As comDB.rtnTableCls
         Dim fileTable As comDB.rtnTableCls
@@ -147,7 +142,6 @@ Public Class comMail
         End If
         sendTable = comDB.tableOpenTable(1, strSql, "stn11")
         For Each tmail In sendTable.table.Rows
-            myMail1 = New MailMessage
             ' Rows whose recipient has no "@" keep sendmark 0 and are selected again on every run.
             If InStr(Trim(tmail("recmail")), "@") > 0 Then
                 fileWhere = " where senddt=" + Format(tmail("senddt"), "0") + _
@@ -289,9 +283,6 @@ Public Class comMail
                                      ByVal lRecMail As String, ByVal lRecNm As String,
                                      ByVal lSubject As String, ByVal lContent As String,
                                      ByVal lFileCnt As Integer, ByVal lFile() As String) As Integer
-        Dim myMail As New SmtpClient
-
-        Dim attachFile As Attachment
         Dim myMail1 As MailMessage
         Dim fStr As String
         Dim fSubject As String
@@ -301,7 +292,6 @@ Public Class comMail
         Dim fLoc As Integer
         Dim fRetry As Integer
 
-        Dim strSql As String
         Dim logMsg As String
 
         fCnt = 0
@@ -449,8 +439,6 @@ Public Class comMail
         Dim strSql As String
         Dim tid, recName As String
         Dim recMail As String '是否有手動寄信用的email
-        Dim fichiname As String
-        Dim fEmail As String
         tid = lRecId
         If InStr(tid, ";") > 0 Then
             tid = Mid(tid, 1, InStr(tid, ";") - 1)
@@ -499,7 +487,6 @@ Public Class comMail
         Dim vDvsrow As DataRow
         Dim strSql As String
         Dim tid As String
-        Dim temp As String '是否有手動寄信用的email
         tid = lRecId
         If InStr(tid, ";") > 0 Then
             tid = Mid(tid, 1, InStr(tid, ";") - 1)
@@ -524,7 +511,6 @@ Public Class comMail
     Public Shared Function insertMail(ByVal lSrl As Integer, ByVal lSendMail As String, ByVal lSendNm As String,
                                       ByVal lRecMail As String, ByVal lRecNm As String,
                                       ByVal lSubject As String, ByVal lContent As String, ByVal lFile As String, ByVal lImpMark As Integer) As Integer
-        Dim Email As String
         Dim fileCnt As Integer
         Dim afile() As String
         Dim checkStr As String
@@ -540,7 +526,6 @@ Public Class comMail
         If Len(lRecNm) > 0 And Len(lRecMail) = 0 Then
             lRecMail = getMailIP(lRecNm)
         End If
-        Email = ""
         checkStr = "A"
         ' Any later error is logged and the function returns 0 (False).
         On Error GoTo SQLError
