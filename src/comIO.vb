@@ -115,8 +115,7 @@ Public Class comIO
         '   寫入資料
         Try
             If lKind <= 1 Then
-                Dim lBig5 As Encoding = Encoding.GetEncoding("Big5")
-                My.Computer.FileSystem.WriteAllText(lFile, lText, lAppend <> 0, lBig5)
+                My.Computer.FileSystem.WriteAllText(lFile, lText, lAppend <> 0, Encoding.GetEncoding("Big5"))
             ElseIf lKind = 8 Then
                 My.Computer.FileSystem.WriteAllText(lFile, lText, lAppend <> 0, Encoding.UTF8)
             Else
@@ -702,7 +701,6 @@ L_END:
         Dim lParams(3) As String
         Dim lBin As Byte()()
 
-        Dim lSendLen As Integer '送出長度
         Dim lOffset As Integer
         Dim lLen As Integer = comDB.sXmlBuf
 
@@ -723,9 +721,8 @@ L_END:
             ' For an empty file lLen is 0 and the loop does not run, so nothing is sent and -1 is
             ' returned.
             For lOffset = 0 To lFileSize - 1 Step lLen
-                lSendLen = lLen
                 'bin 欄位, 是檔案
-                lBin(1) = lReader.ReadBytes(lSendLen)
+                lBin(1) = lReader.ReadBytes(lLen)
                 ' The first chunk goes as request 80 and later chunks as 81, so the receiver can
                 ' tell a new file from a continuation.
                 If lOffset = 0 Then
