@@ -283,7 +283,7 @@ Public Class comMail
                                      ByVal lRecMail As String, ByVal lRecNm As String,
                                      ByVal lSubject As String, ByVal lContent As String,
                                      ByVal lFileCnt As Integer, ByVal lFile() As String) As Integer
-        Dim myMail1 As MailMessage
+        Dim myMail As MailMessage
         Dim fStr As String
         Dim fSubject As String
         Dim fRecMail As String
@@ -307,8 +307,8 @@ Public Class comMail
             If fRetry = fLoc Then
                 '新增 mail 教定字串
                 fStr = "A"
-                myMail1 = New MailMessage
-                With myMail1
+                myMail = New MailMessage
+                With myMail
 
                     If InStr(lRecMail, "@") > 0 Then
                         Try
@@ -401,7 +401,7 @@ Public Class comMail
                                     nSmtp.UseDefaultCredentials = True
                                 Catch ex As NotImplementedException
                                 End Try
-                                nSmtp.Send(myMail1)
+                                nSmtp.Send(myMail)
                                 ' 釋放附件檔案與連線
                                 .Attachments.Dispose()
                                 nSmtp.Dispose()
