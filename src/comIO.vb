@@ -502,10 +502,10 @@ L_END:
 
             lFtpReq.Timeout = 360000 '設定上傳的TimeOut為6分鐘
             Dim lFileBytes As Byte() = System.IO.File.ReadAllBytes(lFptFile)
-            Dim lStmResFtp As IO.Stream = lFtpReq.GetRequestStream '取得資料流
-            lStmResFtp.Write(lFileBytes, 0, lFileBytes.Length) '開始上傳檔案
-            lStmResFtp.Close()
-            lStmResFtp.Dispose()
+            Dim lStmFtpReq As IO.Stream = lFtpReq.GetRequestStream '取得資料流
+            lStmFtpReq.Write(lFileBytes, 0, lFileBytes.Length) '開始上傳檔案
+            lStmFtpReq.Close()
+            lStmFtpReq.Dispose()
             Return -1
         Catch ex As Exception
             '顯示錯誤訊息
